@@ -22,7 +22,7 @@ Public Class clsNotifs
   Sub New(Optional ByVal pKey As String = "")
     If pKey = "" Then
       ' An empty key gets a generated key.
-      Me.Key = IXVINOR_ClassLib.Objets.TimeStamp
+      Me.Key = MG2S_ClassLib.Objets.TimeStamp
     Else
       Me.Key = pKey
     End If
