@@ -1,4 +1,4 @@
-Imports IXVINOR_ClassLib.Objets
+Imports MG2S_ClassLib.Objets
 
 Public Class frmParams
 
@@ -12,7 +12,7 @@ Public Class frmParams
         tBase.Text = GlobalGetSetting("VelvoLix", "Params", "tBase", "", Nothing)
         ' An empty stored password is left as is rather than passed to StrDecrypt.
         If tPassword.Text <> "" Then
-            tPassword.Text = StrDecrypt(tPassword.Text, "CRYPT_KEY_PLACEHOLDER", False)
+            tPassword.Text = StrDecrypt(tPassword.Text, modMaster.K, False)
         End If
         ' Must stay after cReplaceLogin: checking cReplaceLogin re-enables the login fields, and
         ' this line's handler then disables them again when Windows authentication is on.
@@ -24,7 +24,7 @@ Public Class frmParams
         tLoginSMTP.Text = GlobalGetSetting("VelvoLix", "Params", "tLoginSMTP", "", Nothing)
         tPasswordSMTP.Text = GlobalGetSetting("VelvoLix", "Params", "tPasswordSMTP", "", Nothing)
         If tPasswordSMTP.Text <> "" Then
-            tPasswordSMTP.Text = StrDecrypt(tPasswordSMTP.Text, "CRYPT_KEY_PLACEHOLDER", False)
+            tPasswordSMTP.Text = StrDecrypt(tPasswordSMTP.Text, modMaster.K, False)
         End If
         tExpediteur.Text = GlobalGetSetting("VelvoLix", "Params", "tExpediteur", "IXVINOR Crystal Viewer Export <email@societe.example>", Nothing)
         cFormatMail.Text = GlobalGetSetting("VelvoLix", "Params", "cFormatMail", "HTML", Nothing)
@@ -43,14 +43,14 @@ Public Class frmParams
         GlobalSaveSetting("VelvoLix", "Params", "tLogin", tLogin.Text, Nothing)
         ' Passwords are always encrypted on save, even when empty or disabled; the key must match
         ' the one given to StrDecrypt in Load, or saved passwords can no longer be read back.
-        GlobalSaveSetting("VelvoLix", "Params", "tPassword", StrCrypt(tPassword.Text, "CRYPT_KEY_PLACEHOLDER"), Nothing)
+        GlobalSaveSetting("VelvoLix", "Params", "tPassword", StrCrypt(tPassword.Text, modMaster.K), Nothing)
 
         GlobalSaveSetting("VelvoLix", "Params", "cAuthWin", cAuthWin.Checked, Nothing)
 
         GlobalSaveSetting("VelvoLix", "Params", "tServeurSMTP", tServeurSMTP.Text, Nothing)
         GlobalSaveSetting("VelvoLix", "Params", "cSMTPAuth", cSMTPAuth.Checked, Nothing)
         GlobalSaveSetting("VelvoLix", "Params", "tLoginSMTP", tLoginSMTP.Text, Nothing)
-        GlobalSaveSetting("VelvoLix", "Params", "tPasswordSMTP", StrCrypt(tPasswordSMTP.Text, "CRYPT_KEY_PLACEHOLDER"), Nothing)
+        GlobalSaveSetting("VelvoLix", "Params", "tPasswordSMTP", StrCrypt(tPasswordSMTP.Text, modMaster.K), Nothing)
         GlobalSaveSetting("VelvoLix", "Params", "tExpediteur", tExpediteur.Text, Nothing)
         GlobalSaveSetting("VelvoLix", "Params", "cFormatMail", cFormatMail.Text, Nothing)
 

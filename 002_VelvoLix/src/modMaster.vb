@@ -1,4 +1,4 @@
-Imports IXVINOR_ClassLib.Objets
+Imports MG2S_ClassLib.Objets
 
 ''' <summary>
 ''' Entry point and report actions of the tool. State lives in shared fields, so all calls share one
@@ -11,7 +11,7 @@ Public Class modMaster
     Public Shared LogNiveauDetail As Integer = 3
     Private Shared _LastErrorString As String = ""
     Private Shared _RunMode As enRunMode = enRunMode.ModeService
-    Private Shared _Crystal As IXVINOR_CrystalInterface.ICrystalDefinition = Nothing
+    Private Shared _Crystal As MG2S_CrystalInterface.ICrystalDefinition = Nothing
     Public Shared Initialized As Boolean = False
     Public Shared ReadOnly Property LastErrorString() As String
         Get
@@ -41,7 +41,7 @@ Public Class modMaster
         End If
     End Sub
 
-    Public Shared ReadOnly Property Crystal() As IXVINOR_CrystalInterface.ICrystalDefinition
+    Public Shared ReadOnly Property Crystal() As MG2S_CrystalInterface.ICrystalDefinition
         Get
             ' Created on first use and kept for the rest of the process.
             If _Crystal Is Nothing Then
@@ -106,7 +106,7 @@ Public Class modMaster
             AddLog("Appel de DoPreview impossible en mode service.", 1)
             Exit Sub
         End If
-        Dim lCrystalReport As IXVINOR_CrystalInterface.ICrystalDefinition.ICrystalReport
+        Dim lCrystalReport As MG2S_CrystalInterface.ICrystalDefinition.ICrystalReport
 
         If pCommand = "" Then pCommand = Command()
         Dim FileName As String = pCommand
@@ -126,7 +126,7 @@ Public Class modMaster
         lCrystalReport.Dispose()
     End Sub
 
-    Public Shared Function ApplySet(ByRef pReport As IXVINOR_CrystalInterface.ICrystalDefinition.ICrystalReport, Optional ByVal pCommand As String = "") As Boolean
+    Public Shared Function ApplySet(ByRef pReport As MG2S_CrystalInterface.ICrystalDefinition.ICrystalReport, Optional ByVal pCommand As String = "") As Boolean
         Dim lCnxTo As String = ""
         Dim lUsr As String = ""
         Dim lMdp As String = ""
@@ -283,7 +283,7 @@ Public Class modMaster
         Dim lSujet As String
         Dim lBoby As String
         Dim lTo As String
-        Dim lCrystalReport As IXVINOR_CrystalInterface.ICrystalDefinition.ICrystalReport
+        Dim lCrystalReport As MG2S_CrystalInterface.ICrystalDefinition.ICrystalReport
 
         Dim lFileName As String = ""
 
@@ -463,7 +463,7 @@ Public Class modMaster
     Public Shared Function DoPrint(Optional ByVal pCommand As String = "") As enExportStatut
         Dim lFileName As String = ""
         Dim lPrint As String = ""
-        Dim lCrystalReports As IXVINOR_CrystalInterface.ICrystalDefinition.ICrystalReport
+        Dim lCrystalReports As MG2S_CrystalInterface.ICrystalDefinition.ICrystalReport
         Dim lNbExemp As Integer
 
         If pCommand = "" Then pCommand = Command()
