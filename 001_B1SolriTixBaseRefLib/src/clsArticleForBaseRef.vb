@@ -857,7 +857,7 @@ OitmEnumConvert:
                     If Rs.EoF = False Then
                         ' In Add mode an existing reference row is ignored, and in Update mode a
                         ' missing one is ignored. Both cases return IGNORE, not ERREUR.
-                        If pTypeImport = clsObjectForBaseRef.enImportMode.Add Then
+                        If pTypeImport = clsObjectForBaseRef.enImportMode.eCreation Then
                             result.SetValue("IGNORE", 0)
                             result.SetValue("Cette article existe déja dans la base", 2)
                             Return result
@@ -868,7 +868,7 @@ OitmEnumConvert:
                         End If
 
                     Else
-                        If pTypeImport = clsObjectForBaseRef.enImportMode.Update Then
+                        If pTypeImport = clsObjectForBaseRef.enImportMode.eModification Then
                             result.SetValue("IGNORE", 0)
                             result.SetValue("Article introuvable pour mise à jour...", 2)
                             Return result

@@ -49,10 +49,10 @@ Public Class clsMapps
         Dim rsetMapp As SAPbobsCOM.Recordset
         rsetMapp = ObjForBaseRef.sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
-        If TypeMapp <> clsObjectForBaseRef.enImportObjectType.Tables_Utlisateur Then
-            rsetMapp.DoQuery("Select ""U_MAP_NAME"" from ""@IXVINOR_DVT_MAPS"" Where ""U_MAP_TYPE""='" & IXVINOR_ClassLib.Objets.StrClean(TypeMappStr, False) & "' group by ""U_MAP_NAME""")
+        If TypeMapp <> clsObjectForBaseRef.enImportObjectType.eUserTable Then
+            rsetMapp.DoQuery("Select ""U_MAP_NAME"" from ""@IXVINOR_DVT_MAPS"" Where ""U_MAP_TYPE""='" & MG2S_ClassLib.Objets.StrClean(TypeMappStr, False) & "' group by ""U_MAP_NAME""")
         Else
-            rsetMapp.DoQuery("Select ""U_MAP_NAME"" from ""@IXVINOR_DVT_MAPS"" Where ""U_MAP_TYPE""='" & IXVINOR_ClassLib.Objets.StrClean(TypeMappStr, False) & "' and ""U_TABLENAME""='" & IXVINOR_ClassLib.Objets.StrClean(UserTableName, False) & "' group by ""U_MAP_NAME""")
+            rsetMapp.DoQuery("Select ""U_MAP_NAME"" from ""@IXVINOR_DVT_MAPS"" Where ""U_MAP_TYPE""='" & MG2S_ClassLib.Objets.StrClean(TypeMappStr, False) & "' and ""U_TABLENAME""='" & MG2S_ClassLib.Objets.StrClean(UserTableName, False) & "' group by ""U_MAP_NAME""")
         End If
 
         Dim clCol As New Collection
@@ -75,15 +75,15 @@ Public Class clsMapps
         TypeMapp = pTypeMapp
 
         Select Case TypeMapp
-            Case clsObjectForBaseRef.enImportObjectType.Articles
+            Case clsObjectForBaseRef.enImportObjectType.eArticles
                 TypeMappStr = "Items"
-            Case clsObjectForBaseRef.enImportObjectType.Remise_Qte_Periodes
+            Case clsObjectForBaseRef.enImportObjectType.ePriceList
                 TypeMappStr = "Remise"
-            Case clsObjectForBaseRef.enImportObjectType.Prix_Speciaux
+            Case clsObjectForBaseRef.enImportObjectType.eBusinessPartner
                 TypeMappStr = "SpPrice"
-            Case clsObjectForBaseRef.enImportObjectType.Traduction
+            Case clsObjectForBaseRef.enImportObjectType.eTradType
                 TypeMappStr = "Trad"
-            Case clsObjectForBaseRef.enImportObjectType.Tables_Utlisateur
+            Case clsObjectForBaseRef.enImportObjectType.eUserTable
                 TypeMappStr = "TU"
                 UserTableName = pTableName
         End Select
@@ -113,7 +113,7 @@ Public Class clsMapps
             ' Built once on first use and never reset, so field changes made after that are
             ' not seen by this instance.
             If _CorrespondanceTargetFields_ZU Is Nothing Then
-                Using DIStandard As New IXVINOR_SBOClass.SBOTools.DI.BusinessObjectManager(ObjForBaseRef.sbocomp)
+                Using DIStandard As New MG2S_SBOClass.SBOTools.DI.BusinessObjectManager(ObjForBaseRef.sbocomp)
 
                     Dim rst As SAPbobsCOM.Recordset = DIStandard.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
@@ -145,7 +145,7 @@ Public Class clsMapps
                         ' The table name is compared case-insensitively. Each field becomes
                         ' "U_" plus its alias on both sides.
                         rst.DoQuery("select 'U_'" & IIf(ObjForBaseRef.isB1HVersion, "||", "+") & """AliasID"" as ""Champ destination"",  'U_'" & IIf(ObjForBaseRef.isB1HVersion, "||", "+") & """AliasID"" as ""ZU_NAME"" from CUFD  " & _
-                                     "where UPPER(""TableID"") = UPPER('" & IXVINOR_ClassLib.Objets.StrClean(UserTableName, False) & "') " & _
+                                     "where UPPER(""TableID"") = UPPER('" & MG2S_ClassLib.Objets.StrClean(UserTableName, False) & "') " & _
                                      "ORDER BY ""Champ destination"" ")
 
                     End If
@@ -266,25 +266,25 @@ Public Class clsMapps
         ListOfMapps.Clear()
         MappDefByTarget.Clear()
 
-        Using DIStandard As New IXVINOR_SBOClass.SBOTools.DI.BusinessObjectManager(ObjForBaseRef.sbocomp)
+        Using DIStandard As New MG2S_SBOClass.SBOTools.DI.BusinessObjectManager(ObjForBaseRef.sbocomp)
             Dim rsetMapp As SAPbobsCOM.Recordset = DIStandard.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
 
             ' With no name, isReverseMapp keeps whatever value it had before this call.
             If pMappName <> "" Then
 
-                If TypeMapp = clsObjectForBaseRef.enImportObjectType.Remise_Qte_Periodes OrElse TypeMapp = clsObjectForBaseRef.enImportObjectType.Prix_Speciaux Then
+                If TypeMapp = clsObjectForBaseRef.enImportObjectType.ePriceList OrElse TypeMapp = clsObjectForBaseRef.enImportObjectType.eBusinessPartner Then
                     ' Only discount and special-price mappings can be reverse. The flag is
                     ' true only when the stored value is exactly "Y".
-                    isReverseMapp = IXVINOR_SBOClass.SBOTools.GetSelect("SELECT TOP 1 ""U_REVERSE_MAP"" from ""@IXVINOR_DVT_MAPS"" where ""U_MAP_TYPE""='" & IXVINOR_ClassLib.Objets.StrClean(TypeMappStr, False) & "' and ""U_MAP_NAME""='" & IXVINOR_ClassLib.Objets.StrClean(pMappName, False) & "'") = "Y"
+                    isReverseMapp = MG2S_SBOClass.SBOTools.GetSelect("SELECT TOP 1 ""U_REVERSE_MAP"" from ""@IXVINOR_DVT_MAPS"" where ""U_MAP_TYPE""='" & MG2S_ClassLib.Objets.StrClean(TypeMappStr, False) & "' and ""U_MAP_NAME""='" & MG2S_ClassLib.Objets.StrClean(pMappName, False) & "'") = "Y"
                 Else
                     isReverseMapp = False
                 End If
 
-                If TypeMapp <> clsObjectForBaseRef.enImportObjectType.Tables_Utlisateur Then
-                    rsetMapp.DoQuery("Select * from ""@IXVINOR_DVT_MAPS"" Where ""U_MAP_TYPE""='" & IXVINOR_ClassLib.Objets.StrClean(TypeMappStr, False) & "' and  ""U_MAP_NAME""='" & IXVINOR_ClassLib.Objets.StrClean(pMappName, False) & "'")
+                If TypeMapp <> clsObjectForBaseRef.enImportObjectType.eUserTable Then
+                    rsetMapp.DoQuery("Select * from ""@IXVINOR_DVT_MAPS"" Where ""U_MAP_TYPE""='" & MG2S_ClassLib.Objets.StrClean(TypeMappStr, False) & "' and  ""U_MAP_NAME""='" & MG2S_ClassLib.Objets.StrClean(pMappName, False) & "'")
                 Else
-                    rsetMapp.DoQuery("Select * from ""@IXVINOR_DVT_MAPS"" Where ""U_MAP_TYPE""='" & IXVINOR_ClassLib.Objets.StrClean(TypeMappStr, False) & "' and  ""U_MAP_NAME""='" & IXVINOR_ClassLib.Objets.StrClean(pMappName, False) & "' and ""U_TABLENAME""='" & IXVINOR_ClassLib.Objets.StrClean(UserTableName, False) & "'")
+                    rsetMapp.DoQuery("Select * from ""@IXVINOR_DVT_MAPS"" Where ""U_MAP_TYPE""='" & MG2S_ClassLib.Objets.StrClean(TypeMappStr, False) & "' and  ""U_MAP_NAME""='" & MG2S_ClassLib.Objets.StrClean(pMappName, False) & "' and ""U_TABLENAME""='" & MG2S_ClassLib.Objets.StrClean(UserTableName, False) & "'")
                 End If
 
                 While rsetMapp.EoF = False
@@ -324,7 +324,7 @@ Public Class clsMapps
 
                     ' A currency source only applies to price-list targets of items. A "Dflt :
                     ' " value names a default currency code rather than a file column.
-                    If TypeMapp = clsObjectForBaseRef.enImportObjectType.Articles AndAlso clMapps.TargetField.StartsWith("Liste px : ") Then
+                    If TypeMapp = clsObjectForBaseRef.enImportObjectType.eArticles AndAlso clMapps.TargetField.StartsWith("Liste px : ") Then
                         clMapps.SourceDeviseField = rsetMapp.Fields.Item("U_SOURCED").Value.ToString
                         If clMapps.SourceDeviseField.StartsWith("Dflt : ") Then
                             clMapps.SourceDeviseFileColNum = clMapps.SourceDeviseField
@@ -430,7 +430,7 @@ Public Class clsMapps
             End If
         End If
 
-        If TypeMapp = clsObjectForBaseRef.enImportObjectType.Articles AndAlso clMapps.TargetField.StartsWith("Liste px : ") Then
+        If TypeMapp = clsObjectForBaseRef.enImportObjectType.eArticles AndAlso clMapps.TargetField.StartsWith("Liste px : ") Then
             clMapps.SourceDeviseFileColNum = pSourceDeviseColNum
             If pSourceDeviseColNum.StartsWith("Dflt : ") Then
                 clMapps.SourceDeviseField = clMapps.SourceDeviseFileColNum
@@ -493,7 +493,7 @@ Public Class clsMapps
 
         ' Every stored line of this name and type is removed first, so saving replaces the
         ' whole mapping with the current lines rather than merging with them.
-        rsetMapp.DoQuery("delete from ""@IXVINOR_DVT_MAPS"" where ""U_MAP_TYPE""='" & IXVINOR_ClassLib.Objets.StrClean(TypeMappStr, False) & "' and ""U_MAP_NAME""='" & IXVINOR_ClassLib.Objets.StrClean(pMappName, False) & "'")
+        rsetMapp.DoQuery("delete from ""@IXVINOR_DVT_MAPS"" where ""U_MAP_TYPE""='" & MG2S_ClassLib.Objets.StrClean(TypeMappStr, False) & "' and ""U_MAP_NAME""='" & MG2S_ClassLib.Objets.StrClean(pMappName, False) & "'")
 
         For i As Integer = 0 To ListOfMapps.Count - 1
             Dim clMapps As clsMappsLines = ListOfMapps(i)
@@ -503,11 +503,11 @@ Public Class clsMapps
             ' highest numeric Code plus one, or 1 when the table is empty because Max returns
             ' null. U_SOURCED is written as '-1' here and filled in by the update below only
             ' for lines with a currency source.
-            rsetMapp.DoQuery("INSERT INTO ""@IXVINOR_DVT_MAPS""(""Code"",""Name"",""U_MAP_NAME"",""U_MAP_TYPE"",""U_TABLENAME"",""U_TARGET"",""U_SOURCE"",""U_VAL"",""U_SOURCED"",""U_REVERSE_MAP"",""U_IT_REC_SEP"",""U_IT_FLD_SEP"")select cast(coalesce(Max(Cast (""Code"" as integer))+1,1) as varchar(8)) , cast(coalesce(Max(Cast (""Code"" as integer))+1,1) as varchar(8)), '" & IXVINOR_ClassLib.Objets.StrClean(pMappName, False) & "' , '" & IXVINOR_ClassLib.Objets.StrClean(TypeMappStr, False) & "' ,'" & IXVINOR_ClassLib.Objets.StrClean(UserTableName, False) & "' ,'" & IXVINOR_ClassLib.Objets.StrClean(clMapps.TargetField, False) & "' ,'" & IXVINOR_ClassLib.Objets.StrClean(clMapps.SourceField, False) & "' ,'" & IXVINOR_ClassLib.Objets.StrClean(clMapps.DefaultValue, False) & "' ,'-1' ,'" & IXVINOR_ClassLib.Objets.StrClean(IIf(isReverseMapp, "Y", "N"), False) & "' ,'" & IXVINOR_ClassLib.Objets.StrClean(clMapps.RecordSeperator, False) & "' ,'" & IXVINOR_ClassLib.Objets.StrClean(clMapps.FieldSeperator, False) & "' from ""@IXVINOR_DVT_MAPS"" ")
+            rsetMapp.DoQuery("INSERT INTO ""@IXVINOR_DVT_MAPS""(""Code"",""Name"",""U_MAP_NAME"",""U_MAP_TYPE"",""U_TABLENAME"",""U_TARGET"",""U_SOURCE"",""U_VAL"",""U_SOURCED"",""U_REVERSE_MAP"",""U_IT_REC_SEP"",""U_IT_FLD_SEP"")select cast(coalesce(Max(Cast (""Code"" as integer))+1,1) as varchar(8)) , cast(coalesce(Max(Cast (""Code"" as integer))+1,1) as varchar(8)), '" & MG2S_ClassLib.Objets.StrClean(pMappName, False) & "' , '" & MG2S_ClassLib.Objets.StrClean(TypeMappStr, False) & "' ,'" & MG2S_ClassLib.Objets.StrClean(UserTableName, False) & "' ,'" & MG2S_ClassLib.Objets.StrClean(clMapps.TargetField, False) & "' ,'" & MG2S_ClassLib.Objets.StrClean(clMapps.SourceField, False) & "' ,'" & MG2S_ClassLib.Objets.StrClean(clMapps.DefaultValue, False) & "' ,'-1' ,'" & MG2S_ClassLib.Objets.StrClean(IIf(isReverseMapp, "Y", "N"), False) & "' ,'" & MG2S_ClassLib.Objets.StrClean(clMapps.RecordSeperator, False) & "' ,'" & MG2S_ClassLib.Objets.StrClean(clMapps.FieldSeperator, False) & "' from ""@IXVINOR_DVT_MAPS"" ")
             If clMapps.SourceDeviseFileColNum <> "-1" Then
                 ' The update finds the row just inserted by type, name and target, so it
                 ' relies on each target appearing once per saved mapping.
-                rsetMapp.DoQuery("Update ""@IXVINOR_DVT_MAPS"" Set ""U_SOURCED""='" & IXVINOR_ClassLib.Objets.StrClean(clMapps.SourceDeviseField, False) & "' where ""U_MAP_TYPE""='" & IXVINOR_ClassLib.Objets.StrClean(TypeMappStr, False) & "' and ""U_MAP_NAME""='" & IXVINOR_ClassLib.Objets.StrClean(pMappName, False) & "' and ""U_TARGET""='" & IXVINOR_ClassLib.Objets.StrClean(clMapps.TargetField, False) & "' ")
+                rsetMapp.DoQuery("Update ""@IXVINOR_DVT_MAPS"" Set ""U_SOURCED""='" & MG2S_ClassLib.Objets.StrClean(clMapps.SourceDeviseField, False) & "' where ""U_MAP_TYPE""='" & MG2S_ClassLib.Objets.StrClean(TypeMappStr, False) & "' and ""U_MAP_NAME""='" & MG2S_ClassLib.Objets.StrClean(pMappName, False) & "' and ""U_TARGET""='" & MG2S_ClassLib.Objets.StrClean(clMapps.TargetField, False) & "' ")
             End If
 
         Next

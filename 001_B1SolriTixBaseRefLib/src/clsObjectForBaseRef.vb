@@ -402,17 +402,17 @@ Public MustInherit Class clsObjectForBaseRef
 
 #Region "Lecture de la table avec Transcodage "
     Public Enum enImportObjectType
-        Articles = 0
-        Prix_Speciaux = 1
-        Remise_Qte_Periodes = 2
-        Traduction = 3
-        Tables_Utlisateur = 4
+        eArticles = 0
+        eBusinessPartner = 1
+        ePriceList = 2
+        eTradType = 3
+        eUserTable = 4
     End Enum
 
     Public Enum enImportMode
-        Add = 1
-        Update = 2
-        Add_Update = 3
+        eCreation = 1
+        eModification = 2
+        eFull = 3
     End Enum
 
     Public ImportToSAP_StopCurrentImport As Boolean = False

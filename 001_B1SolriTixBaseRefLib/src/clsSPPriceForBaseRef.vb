@@ -1220,7 +1220,7 @@ Public Class clsSPPriceForBaseRef
 
                     ' Except for article imports, the status and detail are copied to the
                     ' following rows of the same price, up to the first different Prix.
-                    If Not Me.ImportObjectType = enImportObjectType.Articles Then
+                    If Not Me.ImportObjectType = enImportObjectType.eArticles Then
                         Dim vCurentRow As String = basecnt.ContainerReadValue("Détail", I)
                         Dim vCurentRowStatus As String = basecnt.ContainerReadValue("Statut Import", I)
 

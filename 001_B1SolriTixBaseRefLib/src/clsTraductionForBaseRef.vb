@@ -1,6 +1,6 @@
-Imports IXVINOR_SBOClass
-Imports IXVINOR_SBOClass.SBOTools
-Imports IXVINOR_ClassLib
+Imports MG2S_SBOClass
+Imports MG2S_SBOClass.SBOTools
+Imports MG2S_ClassLib
 
 Public Class clsTraductionForBaseRef : Inherits clsObjectForBaseRef
 

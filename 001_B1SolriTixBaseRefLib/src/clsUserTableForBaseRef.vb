@@ -116,12 +116,12 @@ Public Class clsUserTableForBaseRef
 
             End If
 
-            If exists And ImportToSAP_ImportMode = enImportMode.Add Then
+            If exists And ImportToSAP_ImportMode = enImportMode.eCreation Then
                 mret(0) = "IGNORE"
                 mret(2) = "Cette entrée existe déja dans la table"
                 GoTo EndImport
             End If
-            If Not exists And ImportToSAP_ImportMode = enImportMode.Update Then
+            If Not exists And ImportToSAP_ImportMode = enImportMode.eModification Then
                 mret(0) = "IGNORE"
                 mret(2) = "Aucun enregistrement concordant trouvé"
                 GoTo EndImport

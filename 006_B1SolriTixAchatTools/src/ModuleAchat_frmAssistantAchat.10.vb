@@ -1,5 +1,5 @@
-Imports IXVINOR_ClassLib
-Imports IXVINOR_SBOClass
+Imports MG2S_ClassLib
+Imports MG2S_SBOClass
 
 Partial Public Class ModuleAchat_frmAssistantAchat
     Inherits clsSBOForms
@@ -76,10 +76,10 @@ Partial Public Class ModuleAchat_frmAssistantAchat
 
             Dim dahVte As String
             Dim SQLSelect As String
-            Dim ChronoProcess As IXVINOR_ClassLib.clsChrono
+            Dim ChronoProcess As MG2S_ClassLib.clsChrono
             Dim DocObjType As String
             Dim TmpStr As String
-            Dim ChronoProcessGlob As IXVINOR_ClassLib.clsChrono
+            Dim ChronoProcessGlob As MG2S_ClassLib.clsChrono
             Dim TmpId As String
             Dim TtalVal As Double
             Dim DocEntryIdAchToDel As String
@@ -139,7 +139,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                 With AchDocType
                     ' The header comment is set only on new documents, from the source document's
                     ' number and customer name.
-                    .Comments = "Basé sur " + IIf(ParentDocType = "23", "Offre client", "Commande client") + " n°" + ParentDocNum + " - " + SBOTools.GetSelect("Select ""CardName"" from ""O" & pTableSQLVte & """ where ""DocNum""='" & IXVINOR_ClassLib.Objets.StrClean(ParentDocNum, False) & "'")
+                    .Comments = "Basé sur " + IIf(ParentDocType = "23", "Offre client", "Commande client") + " n°" + ParentDocNum + " - " + SBOTools.GetSelect("Select ""CardName"" from ""O" & pTableSQLVte & """ where ""DocNum""='" & MG2S_ClassLib.Objets.StrClean(ParentDocNum, False) & "'")
                 End With
             End If
 
@@ -148,7 +148,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
             '------------------------------------------------------------------------
             pFrmWait.SetMessage(StatusAssitant & vbCrLf & "Ouverture du document de vente")
 
-            TheRecordSet.DoQuery("Select ""DocEntry"" from ""O" & pTableSQLVte & """ where ""DocNum""='" & IXVINOR_ClassLib.Objets.StrClean(ParentDocNum, False) & "'")
+            TheRecordSet.DoQuery("Select ""DocEntry"" from ""O" & pTableSQLVte & """ where ""DocNum""='" & MG2S_ClassLib.Objets.StrClean(ParentDocNum, False) & "'")
             If TheRecordSet.EoF Then
                 SBOTools.AddLog("Assitant d'achat : Ouverture doc source impossible", MsgType.Erreur)
                 Return "Impossible d'accéder au document source n°" & ParentDocNum
@@ -168,7 +168,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                 pFrmWait.SetMessage(StatusAssitant & vbCrLf & "Ouverture du document d'achat")
                 ' For an existing document, the grid's Document column holds its DocNum, not its
                 ' DocEntry.
-                TheRecordSet.DoQuery("Select ""DocEntry"" from O" & TypDocACH & " T0 where T0.""DocNum""='" & IXVINOR_ClassLib.Objets.StrClean(CStr(ZeGridAchats.DataTable.GetValue("Document", pRowId)), False) & "'")
+                TheRecordSet.DoQuery("Select ""DocEntry"" from O" & TypDocACH & " T0 where T0.""DocNum""='" & MG2S_ClassLib.Objets.StrClean(CStr(ZeGridAchats.DataTable.GetValue("Document", pRowId)), False) & "'")
                 If TheRecordSet.EoF Then
                     SBOTools.AddLog("Assitant d'achat : Ouverture doc achat impossible", MsgType.Erreur)
                     Return "Impossible d'accéder au document n°" + ZeGridAchats.DataTable.GetValue("Document", pRowId)
@@ -272,7 +272,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                 If ZeGridAchats.DataTable.GetValue("Adresse", pRowId) <> "Standard" Then
 
                     If ZeGridAchats.DataTable.GetValue("DirecteLiv", pRowId) = "Y" Then
-                        TheRecordSet.DoQuery("Select ""CardCode"", ""ShipToCode"", ""Address2"" from O" & pTableSQLVte & " where ""DocNum""='" & IXVINOR_ClassLib.Objets.StrClean(ParentDocNum, False) & "'")
+                        TheRecordSet.DoQuery("Select ""CardCode"", ""ShipToCode"", ""Address2"" from O" & pTableSQLVte & " where ""DocNum""='" & MG2S_ClassLib.Objets.StrClean(ParentDocNum, False) & "'")
                         If Not TheRecordSet.EoF Then
                             AchDocType.UserFields.Fields.Item("U_IXVINOR_ShipToCard").Value = TheRecordSet.Fields.Item("CardCode").Value
                             AchDocType.UserFields.Fields.Item("U_IXVINOR_ShipToCode").Value = TheRecordSet.Fields.Item("ShipToCode").Value
@@ -293,7 +293,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                 SBOTools.AddLog("Assitant d'achat : Vérification de l'éligibilité DEEE/SORECOP", MsgType.Info)
                 ' For a new document, eligibility comes from the country of the supplier's default
                 ' bill-to address.
-                If SBOTools.GetSelect("SELECT 1 FROM OCRD T0 INNER JOIN CRD1 T1 on T1.""CardCode"" = T0.""CardCode"" and T0.""BillToDef""=T1.""Address"" and T1.""AdresType""='B' where T0.""CardCode""='" & IXVINOR_ClassLib.Objets.StrClean(AchDocType.CardCode, False) & "' and T1.""Country""='FR'") = "" Then
+                If SBOTools.GetSelect("SELECT 1 FROM OCRD T0 INNER JOIN CRD1 T1 on T1.""CardCode"" = T0.""CardCode"" and T0.""BillToDef""=T1.""Address"" and T1.""AdresType""='B' where T0.""CardCode""='" & MG2S_ClassLib.Objets.StrClean(AchDocType.CardCode, False) & "' and T1.""Country""='FR'") = "" Then
                     GereSORECOP = False
                     GereDEEE = False
                     SBOTools.AddLog("Assitant d'achat : Vérification de l'éligibilité DEEE/SORECOP : Non éligible", MsgType.Detail)
@@ -340,13 +340,13 @@ Partial Public Class ModuleAchat_frmAssistantAchat
             ArticleSQLSelect = "Select V.""ObjType"", V.""LineNum"", V.""Article"", V.""Désignation"", V.""WhsCode"" ""Magasin"", V.""Qte"", V.""UQCode"" , V.""Unit"" ,V.""UnitQte"" ,V.""Prix"", V.""Devise"", V.""Livraison"" from (" & SQLSelect & ") V  LEFT JOIN CRD1 T2 ON V.""ShipCardCode"" = T2.""CardCode"" and V.""ShipToCode"" = T2.""Address"" and T2.""AdresType"" = 'S' "
             ' Keep only the source lines that belong to this grid row: same supplier, name, group,
             ' target document, ship-to and validation date.
-            ArticleSQLSelect = ArticleSQLSelect & " Where V.""Nom""='" & IXVINOR_ClassLib.Objets.StrClean(CStr(ZeGridAchats.DataTable.GetValue("Nom", pRowId)), False) & _
-                "' and V.""Fournisseur""='" & IXVINOR_ClassLib.Objets.StrClean(CStr(ZeGridAchats.DataTable.GetValue("Fournisseur", pRowId)), False) & _
-                "' and V.""Groupe""='" & IXVINOR_ClassLib.Objets.StrClean(CStr(ZeGridAchats.DataTable.GetValue("Groupe", pRowId)), False) & _
-                "' and V.""Document""='" & IXVINOR_ClassLib.Objets.StrClean(CStr(ZeGridAchats.DataTable.GetValue("Document", pRowId)), False) & _
-                "' and Coalesce(T2.""CardCode"",'')='" & IXVINOR_ClassLib.Objets.StrClean(CStr(ZeGridAchats.DataTable.GetValue("Livré à", pRowId)), False) & _
-                "'  and coalesce(T2.""Address"",'Standard')='" & IXVINOR_ClassLib.Objets.StrClean(CStr(ZeGridAchats.DataTable.GetValue("Adresse", pRowId)), False) & _
-                "'   and V.""Validation""='" & IXVINOR_ClassLib.Objets.Date2SQL(CDate(ZeGridAchats.DataTable.GetValue("Validation", pRowId)), False, False) & "'"
+            ArticleSQLSelect = ArticleSQLSelect & " Where V.""Nom""='" & MG2S_ClassLib.Objets.StrClean(CStr(ZeGridAchats.DataTable.GetValue("Nom", pRowId)), False) & _
+                "' and V.""Fournisseur""='" & MG2S_ClassLib.Objets.StrClean(CStr(ZeGridAchats.DataTable.GetValue("Fournisseur", pRowId)), False) & _
+                "' and V.""Groupe""='" & MG2S_ClassLib.Objets.StrClean(CStr(ZeGridAchats.DataTable.GetValue("Groupe", pRowId)), False) & _
+                "' and V.""Document""='" & MG2S_ClassLib.Objets.StrClean(CStr(ZeGridAchats.DataTable.GetValue("Document", pRowId)), False) & _
+                "' and Coalesce(T2.""CardCode"",'')='" & MG2S_ClassLib.Objets.StrClean(CStr(ZeGridAchats.DataTable.GetValue("Livré à", pRowId)), False) & _
+                "'  and coalesce(T2.""Address"",'Standard')='" & MG2S_ClassLib.Objets.StrClean(CStr(ZeGridAchats.DataTable.GetValue("Adresse", pRowId)), False) & _
+                "'   and V.""Validation""='" & MG2S_ClassLib.Objets.Date2SQL(CDate(ZeGridAchats.DataTable.GetValue("Validation", pRowId)), False, False) & "'"
 
             ' VisOrder keeps the purchase lines in the order in which the sales lines are
             ' displayed.
@@ -408,7 +408,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
             Do While Not TheRecordSet.EoF
                 ' The chronos only accumulate timings into TmpDbl and TtalVal. They do not affect
                 ' the document.
-                ChronoProcess = New IXVINOR_ClassLib.clsChrono(True, True)
+                ChronoProcess = New MG2S_ClassLib.clsChrono(True, True)
 
                 ' Récupération de l'objet utilisé
                 DocObjType = TheRecordSet.Fields.Item("ObjType").Value.ToString
@@ -430,7 +430,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                     .Currency = TheRecordSet.Fields.Item("Devise").Value.ToString
 
                     TmpQte = CDbl(TheRecordSet.Fields.Item("Qte").Value)
-                    .UoMEntry = CInt(SBOTools.GetSelect("SELECT ""UomEntry"" from OUOM where ""UomCode""='" & IXVINOR_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("UQCode").Value.ToString, False) & "'"))
+                    .UoMEntry = CInt(SBOTools.GetSelect("SELECT ""UomEntry"" from OUOM where ""UomCode""='" & MG2S_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("UQCode").Value.ToString, False) & "'"))
                     ' A UoMEntry of -1 means a manual unit, so the quantity per unit and the unit
                     ' name are set directly.
                     If .UoMEntry = -1 Then
@@ -446,7 +446,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                         .ShipDate = CDate(TheRecordSet.Fields.Item("Livraison").Value)
                         .Quantity = TmpQte
                     End If
-                    ChronoProcessGlob = New IXVINOR_ClassLib.clsChrono(True, True)
+                    ChronoProcessGlob = New MG2S_ClassLib.clsChrono(True, True)
                     ' This temporarily holds the source line ID. It is swapped for the purchase
                     ' line ID at 490.
                     .UserFields.Fields.Item("U_IXVINOR_IDLine").Value = TheRecordSet.Fields.Item("LineNum").Value.ToString
@@ -491,15 +491,15 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                 ' U_IXVINOR_IDLine. LINK_ACH rows match on U_IXVINOR_DVTC_IDLAL through the
                 ' U_BaseLineNum values in @IXVINOR_DVTC_LACHL.
                 If DocObjType <> "LINK_ACH" Then
-                    TheRecordSet2.DoQuery("Select TOP 1 * from " & pTableSQLVte & "1 where ""DocEntry"" = '" & dahVte & "' and ""U_IXVINOR_IDLine""='" & IXVINOR_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "'")
+                    TheRecordSet2.DoQuery("Select TOP 1 * from " & pTableSQLVte & "1 where ""DocEntry"" = '" & dahVte & "' and ""U_IXVINOR_IDLine""='" & MG2S_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "'")
                 Else
                     ' On an order, the @IXVINOR_DVTC_LACHL rows are looked up under the order
                     ' line's BaseEntry. On a quotation, they are looked up under the quotation
                     ' itself.
                     If pTableSQLVte = "RDR" Then
-                        TheRecordSet2.DoQuery("Select TOP 1 * from RDR1 where ""DocEntry"" = '" & dahVte & "' and ""U_IXVINOR_DVTC_IDLAL"" in (Select ""U_BaseLineNum"" from ""@IXVINOR_DVTC_LACHL"" where  ""U_DocEntry"" = RDR1.""BaseEntry"" and ""U_IXVINOR_IDLine""='" & IXVINOR_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "')")
+                        TheRecordSet2.DoQuery("Select TOP 1 * from RDR1 where ""DocEntry"" = '" & dahVte & "' and ""U_IXVINOR_DVTC_IDLAL"" in (Select ""U_BaseLineNum"" from ""@IXVINOR_DVTC_LACHL"" where  ""U_DocEntry"" = RDR1.""BaseEntry"" and ""U_IXVINOR_IDLine""='" & MG2S_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "')")
                     Else
-                        TheRecordSet2.DoQuery("Select TOP 1 * from QUT1 where ""DocEntry"" = '" & dahVte & "' and ""U_IXVINOR_DVTC_IDLAL"" in (Select ""U_BaseLineNum"" from ""@IXVINOR_DVTC_LACHL"" where  ""U_DocEntry"" = '" & dahVte & "' and ""U_IXVINOR_IDLine""='" & IXVINOR_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "')")
+                        TheRecordSet2.DoQuery("Select TOP 1 * from QUT1 where ""DocEntry"" = '" & dahVte & "' and ""U_IXVINOR_DVTC_IDLAL"" in (Select ""U_BaseLineNum"" from ""@IXVINOR_DVTC_LACHL"" where  ""U_DocEntry"" = '" & dahVte & "' and ""U_IXVINOR_IDLine""='" & MG2S_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "')")
                     End If
 
                 End If
@@ -518,7 +518,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                             If .Item("U_IXVINOR_StatutHA").Value = "NC" Then
                                 ' Status changes are only queued here. They run after the commit
                                 ' at 592, so a failed save leaves the sales lines at NC.
-                                ArticleRecordSet.Add("Update " & pTableSQLVte & "1 set ""U_IXVINOR_StatutHA""= 'AE' where ""DocEntry"" = '" & dahVte & "' and ""U_IXVINOR_IDLine""='" & IXVINOR_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "'")
+                                ArticleRecordSet.Add("Update " & pTableSQLVte & "1 set ""U_IXVINOR_StatutHA""= 'AE' where ""DocEntry"" = '" & dahVte & "' and ""U_IXVINOR_IDLine""='" & MG2S_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "'")
                             End If
 
                         End If
@@ -536,11 +536,11 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                 ' sales-line fields. On any purchase field mapped by both tables, the LACHL value
                 ' wins.
                 If DocObjType = "LINK_ACH" Then
-                    TheRecordSet2.DoQuery("Select TOP 1 * from ""@IXVINOR_DVTC_LACHL"" where ""U_DocEntry"" = '" + IIf(DocEntryIdAchToDel = "", dahVte, DocEntryIdAchToDel) + "' and ""U_IXVINOR_IDLine""='" + IXVINOR_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) + "'")
+                    TheRecordSet2.DoQuery("Select TOP 1 * from ""@IXVINOR_DVTC_LACHL"" where ""U_DocEntry"" = '" + IIf(DocEntryIdAchToDel = "", dahVte, DocEntryIdAchToDel) + "' and ""U_IXVINOR_IDLine""='" + MG2S_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) + "'")
                     If TheRecordSet2.EoF = False Then
                         With TheRecordSet2.Fields
                             If .Item("U_IXVINOR_StatutHA").Value = "NC" Then
-                                ArticleRecordSet.Add("Update ""@IXVINOR_DVTC_LACHL"" set ""U_IXVINOR_StatutHA""= 'AE' where ""U_DocEntry"" = '" & dahVte & "' and ""U_IXVINOR_IDLine""='" & IXVINOR_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "'")
+                                ArticleRecordSet.Add("Update ""@IXVINOR_DVTC_LACHL"" set ""U_IXVINOR_StatutHA""= 'AE' where ""U_DocEntry"" = '" & dahVte & "' and ""U_IXVINOR_IDLine""='" & MG2S_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "'")
                             End If
                             For Each ZuAch As String In ToVte_Ach.Keys
                                 AchDocType.Lines.UserFields.Fields.Item(ZuAch).Value = .Item(ToVte_Ach.Item(ZuAch)).Value

@@ -1,5 +1,5 @@
-Imports IXVINOR_ClassLib.Objets
-Imports IXVINOR_SBOClass
+Imports MG2S_ClassLib.Objets
+Imports MG2S_SBOClass
 
 Partial Public Class ModuleAchat_frmAssistantAchat
     Inherits clsSBOForms

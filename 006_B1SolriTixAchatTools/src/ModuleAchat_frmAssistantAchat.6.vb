@@ -4,8 +4,8 @@ Imports System.Threading
 Imports SAPbobsCOM
 Imports SAPbouiCOM
 
-Imports IXVINOR_SBOClass
-Imports IXVINOR_ClassLib
+Imports MG2S_SBOClass
+Imports MG2S_ClassLib
 Imports IXVINOR_Waiter
 Imports B1_SolriTix_BaseReflib
 

@@ -167,7 +167,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
 
         Catch ex As Exception
             ' Errors are only reported, so items updated before the failure keep their new state.
-            IXVINOR_SBOClass.SBOTools.SetStatusBarMessage("Assistant d'achat : UpdateAvailableFunction : " & ex.Message, 20, True)
+            MG2S_SBOClass.SBOTools.SetStatusBarMessage("Assistant d'achat : UpdateAvailableFunction : " & ex.Message, 20, True)
         End Try
     End Sub
 

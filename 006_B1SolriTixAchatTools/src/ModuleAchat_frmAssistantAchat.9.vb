@@ -50,8 +50,8 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                 GenDefDoc = SBOForm.DataSources.UserDataSources.Item("GenDefDoc").ValueEx = "Y"
 
                 ' sauvegarde de la dernière sélection d'éléments par option postée
-                IXVINOR_ClassLib.Objets.LocalSaveSetting(clsModules.AppName, "Config", "GenDefDoc", SBOForm.DataSources.UserDataSources.Item("GenDefDoc").ValueEx)
-                IXVINOR_ClassLib.Objets.LocalSaveSetting(clsModules.AppName, "Config", "OpeGenDoc", SBOForm.DataSources.UserDataSources.Item("OpeGenDoc").ValueEx)
+                MG2S_ClassLib.Objets.LocalSaveSetting(clsModules.AppName, "Config", "GenDefDoc", SBOForm.DataSources.UserDataSources.Item("GenDefDoc").ValueEx)
+                MG2S_ClassLib.Objets.LocalSaveSetting(clsModules.AppName, "Config", "OpeGenDoc", SBOForm.DataSources.UserDataSources.Item("OpeGenDoc").ValueEx)
 
                 ' The buttons are numbered from 1, so 2 is "Non"; any other result goes ahead.
                 If clsModules.sboapp.MessageBox("Confirmez-vous la création des documents sélectionnés?", 1, "Oui", "Non", "") <> 2 Then
@@ -92,9 +92,9 @@ Partial Public Class ModuleAchat_frmAssistantAchat
 
                     If Erreurs Then
                         If Not GenDefDoc Then
-                            IXVINOR_SBOClass.SBOTools.SetStatusBarMessage("Documents pré-enregistrés, veuillez les valider.", CType(20, SAPbouiCOM.BoMessageTime), False)
+                            MG2S_SBOClass.SBOTools.SetStatusBarMessage("Documents pré-enregistrés, veuillez les valider.", CType(20, SAPbouiCOM.BoMessageTime), False)
                         Else
-                            IXVINOR_SBOClass.SBOTools.SetStatusBarMessage("Création des documents effectuée.", CType(20, SAPbouiCOM.BoMessageTime), False)
+                            MG2S_SBOClass.SBOTools.SetStatusBarMessage("Création des documents effectuée.", CType(20, SAPbouiCOM.BoMessageTime), False)
                         End If
 
                         If OpeCreerCommandes Then
@@ -120,7 +120,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
             SBOForm.Update()
 
         Catch ex As Exception
-            IXVINOR_SBOClass.SBOTools.SetStatusBarMessage(clsModules.AppName & " DoValidation : " & ex.Message, CType(20, SAPbouiCOM.BoMessageTime), True)
+            MG2S_SBOClass.SBOTools.SetStatusBarMessage(clsModules.AppName & " DoValidation : " & ex.Message, CType(20, SAPbouiCOM.BoMessageTime), True)
         End Try
     End Sub
 

@@ -1,5 +1,5 @@
-Imports IXVINOR_ClassLib
-Imports IXVINOR_SBOClass
+Imports MG2S_ClassLib
+Imports MG2S_SBOClass
 Imports System.Threading
 Imports System.Xml
 Imports B1_SolriTix_BaseRefLib

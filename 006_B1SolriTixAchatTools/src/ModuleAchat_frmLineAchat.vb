@@ -1,7 +1,7 @@
 Imports System.Threading
 Imports IXVINOR_Waiter
-Imports IXVINOR_ClassLib
-Imports IXVINOR_SBOClass
+Imports MG2S_ClassLib
+Imports MG2S_SBOClass
 Imports B1_SolriTix_BaseRefLib
 
 ''' <summary>
@@ -88,7 +88,7 @@ Public Class ModuleAchat_frmLineAchat
 
             XmlDoc.Load(AppPath(True) & "ModuleAchat_frmLineAchat.srf")
             XmlDoc.SelectSingleNode("/Application/forms/action/form/@uid").Value = FormUID
-            SBOForm = IXVINOR_SBOClass.SBOTools.LoadFormWithSettings(AppName, XmlDoc, "")
+            SBOForm = MG2S_SBOClass.SBOTools.LoadFormWithSettings(AppName, XmlDoc, "")
             SBOForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_Ok
             SBOForm.DataSources.UserDataSources.Item("DocNum").ValueEx = Fresult
             ZeGridLines = SBOForm.Items.Item("ZeGrid").Specific
@@ -117,7 +117,7 @@ Public Class ModuleAchat_frmLineAchat
             LoadSelect()
 
         Catch ex As Exception
-            IXVINOR_SBOClass.SBOTools.SetStatusBarMessage("Erreur au chargement de la fenetre de sélection : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+            MG2S_SBOClass.SBOTools.SetStatusBarMessage("Erreur au chargement de la fenetre de sélection : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try
 
         ' The form is frozen while the grid loads. Unfreezing sits outside the Try, so it also
@@ -164,7 +164,7 @@ where ""DocEntry""='" & ParentDocKey & "' and ""Quantity""<>0 ")
                 End If
                 RStmp.DoQuery("Select 1 from QUT1 INNER JOIN OQUT On QUT1.""DocEntry""=OQUT.""DocEntry"" where OQUT.""DocNum""='" & StrClean(RSt.Fields.Item(0).Value.ToString, False) & "' and exists (Select 1 from ""@IXVINOR_DVTC_LACHL"" where ""U_DocEntry""=QUT1.""DocEntry"" and ""U_BaseLineNum""=QUT1.""U_IXVINOR_DVTC_IDLAL"" ) ")
                 If Not RStmp.EoF Then
-                    IXVINOR_SBOClass.SBOTools.SetStatusBarMessage("Le devis n°" & RSt.Fields.Item(0).Value.ToString & " contient des achats liés, il ne sera pas possible de modifier les articles lors de la mise à jour.", SAPbouiCOM.BoMessageTime.bmt_Medium, False)
+                    MG2S_SBOClass.SBOTools.SetStatusBarMessage("Le devis n°" & RSt.Fields.Item(0).Value.ToString & " contient des achats liés, il ne sera pas possible de modifier les articles lors de la mise à jour.", SAPbouiCOM.BoMessageTime.bmt_Medium, False)
                     ReplaceItems = False
                     Exit While
                 End If
@@ -253,7 +253,7 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
             End With
 
         Catch ex As Exception
-            IXVINOR_SBOClass.SBOTools.SetStatusBarMessage("ModuleAchat_frmLineAchat.loadSelect : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+            MG2S_SBOClass.SBOTools.SetStatusBarMessage("ModuleAchat_frmLineAchat.loadSelect : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try
 
     End Sub
@@ -264,7 +264,7 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
                 ' Closing is blocked while DoValidation runs on its thread. DoValidation sets
                 ' endUpdate just before closing the window itself.
                 If TrdUpdate IsNot Nothing AndAlso TrdUpdate.IsAlive AndAlso (Not endUpdate) Then
-                    IXVINOR_SBOClass.SBOTools.SetStatusBarMessage("La mise à jour des prix est toujours en cours, fermeture de l'assistant impossible.", SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                    MG2S_SBOClass.SBOTools.SetStatusBarMessage("La mise à jour des prix est toujours en cours, fermeture de l'assistant impossible.", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                     pBubbleEvent = False
                     Exit Sub
                 End If
@@ -296,7 +296,7 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
                 PriceForm.DoQuery("Select 1 from OITM where ""ItemCode"" ='" & StrClean(pItemCode, False) & "'")
                 If PriceForm.EoF Then
                     pBubbleEvent = False
-                    IXVINOR_SBOClass.SBOTools.SetStatusBarMessage("Article inexistant dans SAP. Il sera créé par l'assistant lors de la validation", SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                    MG2S_SBOClass.SBOTools.SetStatusBarMessage("Article inexistant dans SAP. Il sera créé par l'assistant lors de la validation", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                 End If
 
 
@@ -329,7 +329,7 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
         Try
             Select Case pEvent.EventType
                 Case SAPbouiCOM.BoEventTypes.et_FORM_CLOSE
-                    IXVINOR_SBOClass.SBOTools.FormSaveSettings(AppName, FormUID, True, False, "")
+                    MG2S_SBOClass.SBOTools.FormSaveSettings(AppName, FormUID, True, False, "")
                 Case SAPbouiCOM.BoEventTypes.et_FORM_UNLOAD
 
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
@@ -398,8 +398,8 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
                     End If
             End Select
         Catch ex As Exception
-            IXVINOR_SBOClass.SBOTools.SetStatusBarMessage("ModuleAchat_frmLineAchat.ItemEvent : " & ex.Message & vbNewLine & ex.StackTrace, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
-            If Not ex.InnerException Is Nothing Then IXVINOR_SBOClass.SBOTools.SetStatusBarMessage("ModuleAchat_frmLineAchat.ItemEvent : " & ex.InnerException.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+            MG2S_SBOClass.SBOTools.SetStatusBarMessage("ModuleAchat_frmLineAchat.ItemEvent : " & ex.Message & vbNewLine & ex.StackTrace, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+            If Not ex.InnerException Is Nothing Then MG2S_SBOClass.SBOTools.SetStatusBarMessage("ModuleAchat_frmLineAchat.ItemEvent : " & ex.InnerException.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try
 
     End Sub
@@ -1024,7 +1024,7 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
                     Next
                     sboapp.MessageBox(DevisUpdated)
                 Else
-                    IXVINOR_SBOClass.SBOTools.SetStatusBarMessage("Aucun devis mis à jour", SAPbouiCOM.BoMessageTime.bmt_Medium, False)
+                    MG2S_SBOClass.SBOTools.SetStatusBarMessage("Aucun devis mis à jour", SAPbouiCOM.BoMessageTime.bmt_Medium, False)
                 End If
 
 
@@ -1052,14 +1052,14 @@ cancel:
             Next
 
             FrmWait.Close()
-            IXVINOR_SBOClass.SBOTools.SetStatusBarMessage(sbocomp.GetLastErrorDescription, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+            MG2S_SBOClass.SBOTools.SetStatusBarMessage(sbocomp.GetLastErrorDescription, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
 
 bye:
 
         Catch ex As Exception
             If Not FrmWait Is Nothing Then FrmWait.Close()
-            IXVINOR_SBOClass.SBOTools.SetStatusBarMessage("ModuleAchat_frmLineAchat.dovalidation : " & ex.Message & vbNewLine & ex.StackTrace, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
-            If Not ex.InnerException Is Nothing Then IXVINOR_SBOClass.SBOTools.SetStatusBarMessage("ModuleAchat_frmLineAchat.dovalidation : " & ex.InnerException.Message & vbNewLine & ex.InnerException.StackTrace, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+            MG2S_SBOClass.SBOTools.SetStatusBarMessage("ModuleAchat_frmLineAchat.dovalidation : " & ex.Message & vbNewLine & ex.StackTrace, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+            If Not ex.InnerException Is Nothing Then MG2S_SBOClass.SBOTools.SetStatusBarMessage("ModuleAchat_frmLineAchat.dovalidation : " & ex.InnerException.Message & vbNewLine & ex.InnerException.StackTrace, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
 
         End Try
         Try
@@ -1074,7 +1074,7 @@ bye:
                 SBOForm.Update()
             End If
         Catch ex As Exception
-            IXVINOR_SBOClass.SBOTools.SetStatusBarMessage("ModuleAchat_frmLineAchat.dovalidation : " & ex.Message & vbNewLine & ex.StackTrace, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+            MG2S_SBOClass.SBOTools.SetStatusBarMessage("ModuleAchat_frmLineAchat.dovalidation : " & ex.Message & vbNewLine & ex.StackTrace, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try
 
     End Sub

@@ -1,7 +1,7 @@
 Imports System.Text
-Imports IXVINOR_SBOClass
-Imports IXVINOR_SBOClass.SBOTools
-Imports IXVINOR_ClassLib.Objets
+Imports MG2S_SBOClass
+Imports MG2S_SBOClass.SBOTools
+Imports MG2S_ClassLib.Objets
 Imports System.Reflection
 Imports SAPbobsCOM
 Imports B1_SolriTix_BaseRefLib
@@ -43,7 +43,7 @@ Public Class ModuleBaseRef_frmAssistantCreation
             TypeCount += 1
 
             ' charge le Xml de la form
-            xDoc.Load(IXVINOR_ClassLib.Objets.AppPath(True) & "ModuleBaseRef_frmAssistantCreation.srf")
+            xDoc.Load(MG2S_ClassLib.Objets.AppPath(True) & "ModuleBaseRef_frmAssistantCreation.srf")
 
             xDoc.SelectSingleNode("/Application/forms/action/form/@uid").Value = FormUID
 

@@ -1,8 +1,8 @@
 Imports System.Windows.Forms
-Imports formdll = IXVINOR_SBOClass.SBOTools
+Imports formdll = MG2S_SBOClass.SBOTools
 Imports base = B1_SolriTix_BaseRefLib.clsObjectForBaseRef
 Imports B1_SolriTix_BaseRefLib.clsObjectForBaseRef
-Imports clt = IXVINOR_ClassLib.Objets
+Imports clt = MG2S_ClassLib.Objets
 Public Class ModuleBaseRef_frmAssistantImport
     Inherits clsSBOForms
 

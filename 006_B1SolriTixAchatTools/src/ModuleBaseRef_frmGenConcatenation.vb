@@ -25,11 +25,11 @@ Partial Public Class ModuleBaseRef_frmGenConcatenation : Inherits clsSBOForms
                     End Select
             End Select
         Catch ex As Exception
-            IXVINOR_SBOClass.SBOTools.SetStatusBarMessage(clsModules.AppName & " : Assitant d'import : Form_BeforeItemEvent :" & ex.Message, CType(5, SAPbouiCOM.BoMessageTime), True)
+            MG2S_SBOClass.SBOTools.SetStatusBarMessage(clsModules.AppName & " : Assitant d'import : Form_BeforeItemEvent :" & ex.Message, CType(5, SAPbouiCOM.BoMessageTime), True)
         End Try
     End Sub
     Public Sub ReloadRecod()
-        IXVINOR_SBOClass.SBOTools.UI.ComboBox.LoadValidValuesByXML(FormUID, "cRecodName", "Select ""U_Name"" from ""@IXVINOR_DVT_RECOD_REF"" group by ""U_Name""", False)
+        MG2S_SBOClass.SBOTools.UI.ComboBox.LoadValidValuesByXML(FormUID, "cRecodName", "Select ""U_Name"" from ""@IXVINOR_DVT_RECOD_REF"" group by ""U_Name""", False)
         ' "{new}" is added after the load so it follows the loaded names. bDefRecod checks for
         ' this key and passes no name when it is selected.
         CType(SBOForm.Items.Item("cRecodName").Specific, SAPbouiCOM.ComboBox).ValidValues.Add("{new}", "Nouveau")
@@ -77,7 +77,7 @@ Partial Public Class ModuleBaseRef_frmGenConcatenation : Inherits clsSBOForms
                     End Select
             End Select
         Catch ex As Exception
-            IXVINOR_SBOClass.SBOTools.SetStatusBarMessage(clsModules.AppName & " : Assitant d'import : Form_ItemEvent :" & ex.Message, CType(5, SAPbouiCOM.BoMessageTime), True)
+            MG2S_SBOClass.SBOTools.SetStatusBarMessage(clsModules.AppName & " : Assitant d'import : Form_ItemEvent :" & ex.Message, CType(5, SAPbouiCOM.BoMessageTime), True)
         End Try
     End Sub
 End Class

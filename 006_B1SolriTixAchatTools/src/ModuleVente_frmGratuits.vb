@@ -1,4 +1,4 @@
-Imports IXVINOR_SBOClass.SBOTools
+Imports MG2S_SBOClass.SBOTools
 
 Public Class ModuleVente_frmGratuits
     Inherits clsSBOForms
@@ -24,7 +24,7 @@ Public Class ModuleVente_frmGratuits
             TypeCount += 1
 
             'Chargement du fichier SRF
-            oXml.Load(IXVINOR_ClassLib.Objets.AppPath(True) & "ModuleVente_frmGratuits.srf")
+            oXml.Load(MG2S_ClassLib.Objets.AppPath(True) & "ModuleVente_frmGratuits.srf")
             oXml.SelectSingleNode("/Application/forms/action/form/@uid").Value = FormUID
 
             SBOForm = LoadFormWithSettings(clsModules.AppName, CleanSRF(oXml), "")
@@ -230,13 +230,13 @@ Public Class ModuleVente_frmGratuits
         Dim height As Integer
 
         Try
-            height = IXVINOR_ClassLib.Objets.Max(Me.SBOForm.ClientHeight, Me.SBOForm.MaxHeight)
-            width = IXVINOR_ClassLib.Objets.Max(Me.SBOForm.ClientWidth, Me.SBOForm.MaxWidth)
+            height = MG2S_ClassLib.Objets.Max(Me.SBOForm.ClientHeight, Me.SBOForm.MaxHeight)
+            width = MG2S_ClassLib.Objets.Max(Me.SBOForm.ClientWidth, Me.SBOForm.MaxWidth)
 
             'Si le paneLevel == 4, c'est l'onglet des articles
             If SBOForm.PaneLevel = 4 Then
                 With Me.gGratuits
-                    .Specific.AutoResizeColumns()
+                    .AutoResizeColumns()
                 End With
             End If
 
@@ -312,16 +312,16 @@ Public Class ModuleVente_frmGratuits
                     ' stays unique because the table is emptied first.
                     sSQL = "INSERT INTO ""@IXVINOR_SELRETIA_GRATUITS"" (""Code"", ""Name"", ""U_DateDeb"", ""U_DateFin"", ""U_ArtRef"", ""U_QteRef"", ""U_ArtGratuit"", ""U_QteGratuit"", " + _
                                                                     """U_CardCode"", ""U_GrpCode"", ""U_SSGrpCode"", ""U_DivCode"") " + _
-                            "VALUES('" + index.ToString + "', '" + index.ToString + "', '" + IXVINOR_ClassLib.Objets.Date2SQL(gGratuits.DataTable.GetValue("Date de début", index), False, False) + "', '" + _
-                            IXVINOR_ClassLib.Objets.Date2SQL(gGratuits.DataTable.GetValue("Date de fin", index), False, False) + "', '" + _
-                            IXVINOR_ClassLib.Objets.StrClean(gGratuits.DataTable.GetValue("Article référent", index).ToString, False) + "', " + _
-                            IXVINOR_ClassLib.Objets.ValClean(gGratuits.DataTable.GetValue("Qté du référent", index), False, True) + ", '" + _
-                            IXVINOR_ClassLib.Objets.StrClean(gGratuits.DataTable.GetValue("Article gratuit", index).ToString, False) + "', " + _
-                            IXVINOR_ClassLib.Objets.ValClean(gGratuits.DataTable.GetValue("Quantité du gratuit", index).ToString, False, True) + ", '" + _
-                            IXVINOR_ClassLib.Objets.StrClean(gGratuits.DataTable.GetValue("Client", index), False) + "', '" + _
-                            IXVINOR_ClassLib.Objets.StrClean(gGratuits.DataTable.GetValue("Groupement", index).ToString, False) + "', '" + _
-                            IXVINOR_ClassLib.Objets.StrClean(gGratuits.DataTable.GetValue("Sous-Groupement", index).ToString, False) + "', '" + _
-                            IXVINOR_ClassLib.Objets.StrClean(gGratuits.DataTable.GetValue("Division", index).ToString, False) + "')"
+                            "VALUES('" + index.ToString + "', '" + index.ToString + "', '" + MG2S_ClassLib.Objets.Date2SQL(gGratuits.DataTable.GetValue("Date de début", index), False, False) + "', '" + _
+                            MG2S_ClassLib.Objets.Date2SQL(gGratuits.DataTable.GetValue("Date de fin", index), False, False) + "', '" + _
+                            MG2S_ClassLib.Objets.StrClean(gGratuits.DataTable.GetValue("Article référent", index).ToString, False) + "', " + _
+                            MG2S_ClassLib.Objets.ValClean(gGratuits.DataTable.GetValue("Qté du référent", index), False, True) + ", '" + _
+                            MG2S_ClassLib.Objets.StrClean(gGratuits.DataTable.GetValue("Article gratuit", index).ToString, False) + "', " + _
+                            MG2S_ClassLib.Objets.ValClean(gGratuits.DataTable.GetValue("Quantité du gratuit", index).ToString, False, True) + ", '" + _
+                            MG2S_ClassLib.Objets.StrClean(gGratuits.DataTable.GetValue("Client", index), False) + "', '" + _
+                            MG2S_ClassLib.Objets.StrClean(gGratuits.DataTable.GetValue("Groupement", index).ToString, False) + "', '" + _
+                            MG2S_ClassLib.Objets.StrClean(gGratuits.DataTable.GetValue("Sous-Groupement", index).ToString, False) + "', '" + _
+                            MG2S_ClassLib.Objets.StrClean(gGratuits.DataTable.GetValue("Division", index).ToString, False) + "')"
                     rs.DoQuery(sSQL)
                 End If
             Next

@@ -61,7 +61,7 @@ Partial Public Class clsModuleBaseReference
             Dim Filter As String = ""
 
             PreBuildBaseRefViews("OITM", Filter, ColBOTHREF, ColONLYREF)
-            PreBuildBaseRefViews("ITM10", , ColITM10_BOTHREF, ColITM10_ONLYREF)
+            PreBuildBaseRefViews("ITM10", "", ColITM10_BOTHREF, ColITM10_ONLYREF)
 
             ' Filter starts empty and is passed only to PreBuildBaseRefViews. If it is still empty
             ' afterwards, the lookup function and the item, price-list and translation views are

@@ -2,11 +2,11 @@ Imports SAPbobsCOM
 Imports SAPbouiCOM
 Imports System.Xml
 
-Imports IXVINOR_SBOClass
-Imports IXVINOR_SBOClass.SBOTools
+Imports MG2S_SBOClass
+Imports MG2S_SBOClass.SBOTools
 Imports B1_SolriTix_BaseRefLib.clsObjectForBaseRef
-Imports IXVINOR_ClassLib.Eventlogs
-Imports IXVINOR_ClassLib.clsStringEx
+Imports MG2S_ClassLib.Eventlogs
+Imports MG2S_ClassLib.clsStringEx
 
 Imports B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType
 Imports B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enStatusCode
@@ -78,22 +78,22 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                         ' The four import menus share one form class and differ only by
                         ' ImportObjectType. It must be set before Form_Load further down.
                         oForm = New ModuleBaseRef_frmAssistantImport
-                        DirectCast(oForm, ModuleBaseRef_frmAssistantImport).ImportObjectType = enImportObjectType.ART
+                        DirectCast(oForm, ModuleBaseRef_frmAssistantImport).ImportObjectType = enImportObjectType.eArticles
 
                         '- Formulaire Import prix special
                     Case "IXVINOR_DVT_REF_Prix"
                         oForm = New ModuleBaseRef_frmAssistantImport
-                        DirectCast(oForm, ModuleBaseRef_frmAssistantImport).ImportObjectType = enImportObjectType.OIT1
+                        DirectCast(oForm, ModuleBaseRef_frmAssistantImport).ImportObjectType = enImportObjectType.eBusinessPartner
 
                         '- Formulaire Import traduction
                     Case "IXVINOR_DVT_REF_Trad"
                         oForm = New ModuleBaseRef_frmAssistantImport
-                        DirectCast(oForm, ModuleBaseRef_frmAssistantImport).ImportObjectType = enImportObjectType.TRAD
+                        DirectCast(oForm, ModuleBaseRef_frmAssistantImport).ImportObjectType = enImportObjectType.eTradType
 
                         '- Formulaire Import Tables utilisateur
                     Case "IXVINOR_DVT_REF_TU"
                         oForm = New ModuleBaseRef_frmAssistantImport
-                        DirectCast(oForm, ModuleBaseRef_frmAssistantImport).ImportObjectType = enImportObjectType.UTABLE
+                        DirectCast(oForm, ModuleBaseRef_frmAssistantImport).ImportObjectType = enImportObjectType.eUserTable
 
                         '-> Définition des recodifications
                     Case "IXVINOR_DVT_REF_RECOD"
