@@ -68,7 +68,12 @@ Namespace IXVINOR_Mail
         _LastErrorString = ex.Message & If(ex.InnerException IsNot Nothing, " (" & ex.InnerException.Message & ")", "")
         Return False
       Finally
-        If pDispose Then _Message.Dispose()
+        If pDispose Then
+          For Each lAttachment As Attachment In _Message.Attachments
+            lAttachment.Dispose()
+          Next
+          _Message.Dispose()
+        End If
       End Try
     End Function
   End Class
