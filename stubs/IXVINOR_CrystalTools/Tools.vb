@@ -154,6 +154,7 @@ Namespace IXVINOR_CrystalTools
                                           .Dock = DockStyle.Fill, .Font = New Drawing.Font(Drawing.FontFamily.GenericMonospace, 10),
                                           .Text = Filled().Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)}
           lForm.Controls.Add(lView)
+          AddHandler lForm.Shown, Sub() lView.Select(0, 0)
           lForm.ShowDialog()
         End Using
       End Sub

@@ -23,7 +23,7 @@ Namespace IXVINOR_Mail
       _Message.Subject = pSubject
       _Message.Body = pBody
       _Message.IsBodyHtml = pIsHtml
-      _Message.BodyEncoding = System.Text.Encoding.UTF8
+      _Message.BodyEncoding = New System.Text.UTF8Encoding(False)
       _Message.SubjectEncoding = System.Text.Encoding.UTF8
       Dim lHost As String = pSMTPServer
       Dim lPort As Integer = 25
