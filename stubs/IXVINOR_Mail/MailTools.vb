@@ -23,7 +23,7 @@ Namespace IXVINOR_Mail
       _Message.Subject = pSubject
       _Message.Body = pBody
       _Message.IsBodyHtml = pIsHtml
-      _Message.BodyEncoding = System.Text.Encoding.UTF8
+      _Message.BodyEncoding = New System.Text.UTF8Encoding(False)
       _Message.SubjectEncoding = System.Text.Encoding.UTF8
       Dim lHost As String = pSMTPServer
       Dim lPort As Integer = 25
@@ -68,7 +68,12 @@ Namespace IXVINOR_Mail
         _LastErrorString = ex.Message & If(ex.InnerException IsNot Nothing, " (" & ex.InnerException.Message & ")", "")
         Return False
       Finally
-        If pDispose Then _Message.Dispose()
+        If pDispose Then
+          For Each lAttachment As Attachment In _Message.Attachments
+            lAttachment.Dispose()
+          Next
+          _Message.Dispose()
+        End If
       End Try
     End Function
   End Class
