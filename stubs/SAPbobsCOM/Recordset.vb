@@ -125,7 +125,7 @@ Namespace SAPbobsCOM
         Friend ReadOnly Setter As Action(Of Integer, Object)
 
         Friend Sub New(ByVal names As List(Of String), ByVal kinds As List(Of BoFieldTypes), ByVal getter As Func(Of Integer, Object), ByVal setter As Action(Of Integer, Object))
-            _Names = names : _Kinds = kinds : Getter = getter : Setter = setter
+            _Names = names : _Kinds = kinds : Me.Getter = getter : Me.Setter = setter
         End Sub
 
         Public ReadOnly Property Count As Integer

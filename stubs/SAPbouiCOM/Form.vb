@@ -13,7 +13,7 @@
 '                                              Type: BoFieldsType number)
 '     </datasources>
 '     <items><action type="add">
-'       <item uid="gBP" type="128" left top width height FromPane="1" ToPane="1" enabled="1" visible="1"
+'       <item uid="gBP" type="128" left top width height from_pane="1" to_pane="1" enabled="1" visible="1"
 '             description="" linkto="">     (type: BoFormItemTypes number: 4 button, 8 static, 16 edit, 128 grid...)
 '         <specific caption="Suivant" DataTable="dtBP" CollapseLevel="0" SelectionMode="2">
 '           <databind databound="1" table="" alias="DocDate"/>   (an edit bound to a user data source)
@@ -21,7 +21,7 @@
 '       </item>
 '     </action></items>
 '   </form></action></forms></Application>
-' An item is shown on pane p when FromPane = ToPane = 0 or FromPane <= p <= ToPane. Item.Specific is the object
+' An item is shown on pane p when from_pane = to_pane = 0 or from_pane <= p <= to_pane. Item.Specific is the object
 ' of its kind: a class of this assembly named after the kind (Button, EditText, Grid, ComboBox...) built with
 ' its constructor (Item); a kind without its class has Nothing.
 Namespace SAPbouiCOM
@@ -180,7 +180,7 @@ Namespace SAPbouiCOM
                 Dim it As Item = f.Items.Add(Attr(i, "uid"), IntAttr(i, "type", BoFormItemTypes.it_STATIC))
                 it.Left = IntAttr(i, "left", 0) : it.Top = IntAttr(i, "top", 0)
                 it.Width = IntAttr(i, "width", 80) : it.Height = IntAttr(i, "height", 15)
-                it.FromPane = IntAttr(i, "FromPane", 0) : it.ToPane = IntAttr(i, "ToPane", 0)
+                it.FromPane = IntAttr(i, "from_pane", 0) : it.ToPane = IntAttr(i, "to_pane", 0)
                 it.Enabled = Attr(i, "enabled", "1") <> "0"
                 it.Visible = Attr(i, "visible", "1") <> "0"
                 it.Description = Attr(i, "description")
