@@ -10,9 +10,10 @@ Public Module modMain
     Public Const MenuUID As String = "SYMETIX_ASSRECEPT"
 
     Private WithEvents oSBOapp As SAPbouiCOM.Application
-    Private ReadOnly oShutDown As New Threading.ManualResetEvent(False)
+    Private oShutDown As Threading.ManualResetEvent
 
     Public Sub Main(ByVal args As String())
+        oShutDown = New Threading.ManualResetEvent(False)
         Dim oGui As New SAPbouiCOM.SboGuiApi
         oGui.Connect(args(0))
         SBOTools.SBOapp = oGui.GetApplication()

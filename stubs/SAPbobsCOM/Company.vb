@@ -61,7 +61,8 @@ Namespace SAPbobsCOM
                 If DatabaseFile = "" Then Return SetError(-111, "No company database given")
                 _Cn = New SqliteConnection("Data Source=" & DatabaseFile & ";Default Timeout=30")
                 _Cn.Open()
-                Dim dir As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Company).Assembly.Location), "schema")
+                ' Beside this assembly where it was loaded from (CodeBase: test runners may run a shadow copy).
+                Dim dir As String = IO.Path.Combine(IO.Path.GetDirectoryName(New Uri(GetType(Company).Assembly.CodeBase).LocalPath), "schema")
                 If IO.Directory.Exists(dir) Then
                     Dim files As String() = IO.Directory.GetFiles(dir, "*.sql")
                     Array.Sort(files, StringComparer.Ordinal)
