@@ -3,22 +3,25 @@
 ''' first argument. It connects, installs and adds the menus of every module, then hands the
 ''' client's events to the modules until the client shuts down.
 ''' </summary>
-Module AddOnMain
+Public Module AddOnMain
 
     Private WithEvents SBOapp As SAPbouiCOM.Application
+    Private ShutDown As New Threading.ManualResetEvent(False)
 
-    Sub Main()
+    Public Sub Main(ByVal args As String())
+        ShutDown.Reset()
         Dim SboGuiApi As New SAPbouiCOM.SboGuiApi
-        SboGuiApi.Connect(Environment.GetCommandLineArgs(1))
+        SboGuiApi.Connect(args(0))
         SBOapp = SboGuiApi.GetApplication()
 
         clsModules.AppName = My.Application.Info.AssemblyName
+        MG2S_SBOClass.SBOTools.AppName = clsModules.AppName
         clsModules.sboapp = SBOapp
         clsModules.sboforms = SBOapp.Forms
         MG2S_SBOClass.SBOTools.SBOapp = SBOapp
         MG2S_SBOClass.SBOTools.SBOcomp = SBOapp.Company.GetDICompany()
         clsModules.sbocomp = MG2S_SBOClass.SBOTools.SBOcomp
-        clsModules.ADOcnSBO.Open(clsModules.sbocomp.CompanyDB)
+        clsModules.ADOcnSBO.Open("Data Source=" & IO.Path.Combine(clsModules.sbocomp.Server, clsModules.sbocomp.CompanyDB))
 
         clsModules.LoadModules()
         For Each oModule As clsModules In clsModules.Modules
@@ -32,7 +35,7 @@ Module AddOnMain
             oModule.InitMenu()
         Next
 
-        System.Windows.Forms.Application.Run()
+        ShutDown.WaitOne()
     End Sub
 
     Private Sub SBOapp_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean) Handles SBOapp.ItemEvent
@@ -64,7 +67,7 @@ Module AddOnMain
             For Each oModule As clsModules In clsModules.Modules
                 oModule.CloseMenu()
             Next
-            System.Windows.Forms.Application.Exit()
+            ShutDown.Set()
         End If
     End Sub
 
