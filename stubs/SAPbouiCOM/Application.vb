@@ -148,10 +148,14 @@ Namespace SAPbouiCOM
 
         ''' <summary>Raises one item event of a form (before or after action); returns BubbleEvent.</summary>
         Friend Function RaiseItemEvent(ByVal f As Form, ByVal itemUID As String, ByVal type As BoEventTypes, ByVal row As Integer, ByVal colUID As String, ByVal before As Boolean) As Boolean
+            Return RaiseItemEvent(New SAPbouiCOM.ItemEvent With {.FormUID = f.UniqueID, .FormTypeEx = f.TypeEx, .FormType = f.Type, .FormMode = f.Mode,
+                .ItemUID = itemUID, .ColUID = colUID, .Row = row, .EventType = type, .BeforeAction = before, .ActionSuccess = Not before})
+        End Function
+
+        ''' <summary>Raises a prepared item event (of a class derived from ItemEvent, where the event needs it); returns BubbleEvent.</summary>
+        Friend Function RaiseItemEvent(ByVal ev As SAPbouiCOM.ItemEvent) As Boolean
             Dim bubble As Boolean = True
-            Dim ev As New SAPbouiCOM.ItemEvent With {.FormUID = f.UniqueID, .FormTypeEx = f.TypeEx, .FormType = f.Type, .FormMode = f.Mode,
-                .ItemUID = itemUID, .ColUID = colUID, .Row = row, .EventType = type, .BeforeAction = before, .ActionSuccess = Not before}
-            RaiseEvent ItemEvent(f.UniqueID, ev, bubble)
+            RaiseEvent ItemEvent(ev.FormUID, ev, bubble)
             Return bubble
         End Function
 

@@ -277,7 +277,8 @@ Namespace SAPbouiCOM
         End Sub
 
         ''' <summary>What a person's click on the item does: nothing on an item disabled or not on the current pane;
-        ''' else et_CLICK (et_DOUBLE_CLICK for ct_Double) before and after, and for a button et_ITEM_PRESSED.</summary>
+        ''' else et_CLICK (et_DOUBLE_CLICK for ct_Double) before and after, then et_ITEM_PRESSED for a button,
+        ''' a check box, an option button or a folder.</summary>
         Public Sub Click(Optional ByVal ClickType As BoCellClickType = BoCellClickType.ct_Regular)
             If Not Enabled OrElse Not OnPane Then Return
             Dim app As Application = Form.App
@@ -286,7 +287,7 @@ Namespace SAPbouiCOM
                 Return
             End If
             If Not app.RaiseItemAction(Form, UniqueID, BoEventTypes.et_CLICK, -1, "") Then Return
-            If Type = BoFormItemTypes.it_BUTTON AndAlso app.Forms.Contains(Form) Then
+            If (Type = BoFormItemTypes.it_BUTTON OrElse Type = BoFormItemTypes.it_CHECK_BOX OrElse Type = BoFormItemTypes.it_OPTION_BUTTON OrElse Type = BoFormItemTypes.it_FOLDER) AndAlso app.Forms.Contains(Form) Then
                 app.RaiseItemAction(Form, UniqueID, BoEventTypes.et_ITEM_PRESSED, -1, "")
             End If
         End Sub
