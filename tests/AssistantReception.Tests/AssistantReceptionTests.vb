@@ -8,7 +8,7 @@ Public Class AssistantReceptionTests
 
     ''' <summary>Jobs 9 and 10: the add-on's start installs its tables and menu; the assistant, from the menu to
     ''' Terminer, writes the log rows and adds one goods receipt from the chosen order lines and quantities
-    ''' (expense and text line carried, orders received), then previews the reports of @MG2S_DVTC_ASR_PRM.</summary>
+    ''' (user fields, expense and text line carried, orders received), then previews the reports of @MG2S_DVTC_ASR_PRM.</summary>
     <Fact>
     Public Sub Reception_FromMenuToTerminer_AddsTheGoodsReceiptAndPreviewsTheReports()
         Dim rpt As String = IO.Path.GetTempFileName()
@@ -40,6 +40,8 @@ Public Class AssistantReceptionTests
                             New Object() {"A200", 5.0, 22, 1, 1},
                             New Object() {"A300", 2000.0, 22, 2, 0}},
                          host.Rows("SELECT ""ItemCode"", ""Quantity"", ""BaseType"", ""BaseEntry"", ""BaseLine"" FROM PDN1 ORDER BY ""VisOrder"""))
+            Assert.Equal("Geodis", host.Rows("SELECT ""U_Transp"" FROM OPDN").Single()(0))
+            Assert.Equal(New Object() {"", "L-77", ""}, host.Rows("SELECT ""U_Lot"" FROM PDN1 ORDER BY ""VisOrder""").Select(Function(r) r(0)).ToArray)
             Assert.Equal(New Object() {1, 25.0, 1, 0}, host.Rows("SELECT ""ExpnsCode"", ""LineTotal"", ""BaseAbsEnt"", ""BaseLnNum"" FROM PDN3").Single)
             Assert.Equal(New Object() {0, "Sur palette filmée"}, host.Rows("SELECT ""AftLineNum"", ""LineText"" FROM PDN10").Single)
             ' The orders: 10 cartons still to receive on order 1, order 2 received in full.

@@ -22,6 +22,12 @@ Friend Class ReceptionHost
         Exec("INSERT INTO OCRD (""CardCode"", ""CardName"", ""CardType"", ""GroupCode"") VALUES (@p0, @p1, @p2, @p3)", "F0001", "Vins du Sud", "S", 101)
         Exec("INSERT INTO OCRD (""CardCode"", ""CardName"", ""CardType"") VALUES (@p0, @p1, @p2)", "F0002", "Verrerie Nord", "S")
         Exec("INSERT INTO OEXD (""ExpnsCode"", ""ExpnsName"") VALUES (@p0, @p1)", 1, "Transport")
+        ' A user field on the order and receipt headers and lines, which the receipt takes from the order.
+        For Each t As String In {"OPOR", "OPDN", "POR1", "PDN1"}
+            Dim uf As SAPbobsCOM.UserFieldsMD = _Comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
+            uf.TableName = t : uf.Name = If(t.StartsWith("O"), "Transp", "Lot") : uf.Description = uf.Name : uf.EditSize = 20
+            If uf.Add() <> 0 Then Throw New Exception(_Comp.GetLastErrorDescription)
+        Next
         AddOrder("F0001", Today.AddDays(-10), {"A100", "A200"}, {40, 5}, {1.2, 38}, True)
         AddOrder("F0001", Today.AddDays(-3), {"A300"}, {2000}, {0.05}, False)
         AddOrder("F0002", Today.AddDays(-30), {"A100"}, {12}, {1.1}, False)
@@ -45,6 +51,8 @@ Friend Class ReceptionHost
             po.Lines.ItemCode = items(i) : po.Lines.Quantity = qty(i) : po.Lines.Price = price(i)
         Next
         If withExtras Then
+            po.UserFields.Fields.Item("U_Transp").Value = "Geodis"
+            po.Lines.UserFields.Fields.Item("U_Lot").Value = "L-77"
             po.Expenses.ExpenseCode = 1 : po.Expenses.LineTotal = 25
             po.SpecialLines.AfterLineNumber = 0 : po.SpecialLines.LineText = "Sur palette filmée"
         End If
