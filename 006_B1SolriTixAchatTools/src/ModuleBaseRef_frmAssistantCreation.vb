@@ -291,7 +291,7 @@ Public Class ModuleBaseRef_frmAssistantCreation
                             ' The enum type is taken from the type of Properties(1) and used
                             ' for every Property column.
                             Dim MySubType As Type = Type.GetType(MyItm.Properties(1).GetType.ToString & ",Interop.SAPbobsCOM", False, True)
-                            For Each val In [Enum].GetValues(MySubType)
+                            For Each val As Object In [Enum].GetValues(MySubType)
                                 PropValues.Add(CInt(val).ToString, [Enum].GetName(MySubType, val))
                             Next
 
@@ -315,7 +315,7 @@ Public Class ModuleBaseRef_frmAssistantCreation
 
                             ' GetValues throws for a non-enum type. The empty catch then
                             ' leaves that column as plain text without a combo.
-                            For Each val In [Enum].GetValues(MySubType)
+                            For Each val As Object In [Enum].GetValues(MySubType)
                                 PropValues.Add(CInt(val).ToString, [Enum].GetName(MySubType, val))
                             Next
                             Corresps.Add(RSPropVal, PropValues)

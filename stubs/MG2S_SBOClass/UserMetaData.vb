@@ -38,7 +38,7 @@ Namespace MG2S_SBOClass
                     _Fields.Add(pDef)
                 End Sub
 
-                Public Sub AddDef_UserKeyMD(ByVal pDef As SAPbobsCOM.UserKeysMD)
+                Public Sub AddDef_UserKeysMD(ByVal pDef As SAPbobsCOM.UserKeysMD)
                     _Keys.Add(pDef)
                 End Sub
 
@@ -97,7 +97,7 @@ Namespace MG2S_SBOClass
                                 first = False
                                 uk.Elements.ColumnAlias = A(c, "alias", "")
                             Next
-                            AddDef_UserKeyMD(uk)
+                            AddDef_UserKeysMD(uk)
                         Next
                     Next
                 End Sub

@@ -95,3 +95,40 @@ Namespace MG2S_SBOClass
         End Property
     End Class
 End Namespace
+
+Namespace MG2S_SBOClass
+
+    ''' <summary>Levels of the add-on's log lines (SBOTools.AddLog).</summary>
+    Public Enum MsgType
+        Erreur = 1
+        Important = 2
+        Info = 3
+        Detail = 4
+    End Enum
+
+    ''' <summary>Who has a document open for a change, so that it is not changed twice at once (kept by the
+    ''' add-on while it runs).</summary>
+    Public Class clsDocMonitor
+        Private Shared ReadOnly _Open As New Dictionary(Of String, String)
+
+        ''' <summary>"" when document pDocEntry of type pObjType is free, else what holds it.</summary>
+        Public Shared Function GetOpenState(ByVal pDocEntry As Long, ByVal pObjType As String, ByVal pLineNum As Long, ByVal pOtherUsersOnly As Boolean, ByVal pUser As String, ByVal pSource As String) As String
+            SyncLock _Open
+                Dim k As String = pObjType & "-" & pDocEntry
+                Return If(_Open.ContainsKey(k), _Open(k), "")
+            End SyncLock
+        End Function
+
+        Public Shared Sub WriteOpen(ByVal pReason As String, ByVal pDocEntry As Long, ByVal pObjType As Long)
+            SyncLock _Open
+                _Open(pObjType & "-" & pDocEntry) = "ouvert par " & SBOcomp.UserName & " (" & pReason & ")"
+            End SyncLock
+        End Sub
+
+        Public Shared Sub WriteClose(ByVal pDocEntry As Long, ByVal pObjType As Long, ByVal pUser As String)
+            SyncLock _Open
+                _Open.Remove(pObjType & "-" & pDocEntry)
+            End SyncLock
+        End Sub
+    End Class
+End Namespace

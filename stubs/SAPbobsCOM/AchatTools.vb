@@ -928,4 +928,352 @@ Namespace SAPbobsCOM
 
 #End Region
 
+#Region "Documents"
+
+    Partial Public Class Documents
+        Private ReadOnly _Browser As New DocumentsBrowser(Me)
+
+        Private Function HdrV(ByVal col As String, ByVal kind As BoFieldTypes) As Object
+            Return Company.FromDb(If(Hdr.Values.ContainsKey(col), Hdr.Values(col), Nothing), kind)
+        End Function
+
+        ''' <summary>The object type as text ("22", "540000006"...).</summary>
+        Public ReadOnly Property DocObjectCodeEx As String
+            Get
+                Return CInt(DocObjectCode).ToString
+            End Get
+        End Property
+
+        Public Property GroupSeries As Integer
+            Get
+                Return CInt(HdrV("GroupNum", BoFieldTypes.db_Numeric))
+            End Get
+            Set(ByVal value As Integer)
+                Hdr.Values("GroupNum") = value
+            End Set
+        End Property
+
+        Public Property GroupNumber As Integer
+            Get
+                Return CInt(HdrV("GroupNum", BoFieldTypes.db_Numeric))
+            End Get
+            Set(ByVal value As Integer)
+                Hdr.Values("GroupNum") = value
+            End Set
+        End Property
+
+        Public Property DocCurrency As String
+            Get
+                Return CStr(HdrV("DocCur", BoFieldTypes.db_Alpha))
+            End Get
+            Set(ByVal value As String)
+                Hdr.Values("DocCur") = value
+            End Set
+        End Property
+
+        Public Property DocRate As Double
+            Get
+                Dim r As Double = CDbl(HdrV("DocRate", BoFieldTypes.db_Float))
+                Return If(r = 0, 1, r)
+            End Get
+            Set(ByVal value As Double)
+                Hdr.Values("DocRate") = value
+            End Set
+        End Property
+
+        Public Property Address2 As String
+            Get
+                Return CStr(HdrV("Address2", BoFieldTypes.db_Alpha))
+            End Get
+            Set(ByVal value As String)
+                Hdr.Values("Address2") = value
+            End Set
+        End Property
+
+        Public Property SalesPersonCode As Integer
+            Get
+                Return CInt(HdrV("SlpCode", BoFieldTypes.db_Numeric))
+            End Get
+            Set(ByVal value As Integer)
+                Hdr.Values("SlpCode") = value
+            End Set
+        End Property
+
+        Public Property DocumentsOwner As Integer
+            Get
+                Return CInt(HdrV("OwnerCode", BoFieldTypes.db_Numeric))
+            End Get
+            Set(ByVal value As Integer)
+                Hdr.Values("OwnerCode") = value
+            End Set
+        End Property
+
+        Public Property RequriedDate As Date
+            Get
+                Return CDate(HdrV("ReqDate", BoFieldTypes.db_Date))
+            End Get
+            Set(ByVal value As Date)
+                Hdr.Values("ReqDate") = value
+            End Set
+        End Property
+
+        Public ReadOnly Property Browser As DocumentsBrowser
+            Get
+                Return _Browser
+            End Get
+        End Property
+
+        ''' <summary>Writes the changed document back: its header, lines, expenses and text lines replace the stored
+        ''' ones. 0 on success, else the error code (GetLastErrorDescription).</summary>
+        Public Function Update() As Integer
+            Dim own As Boolean = Not _Comp.InTransaction
+            If own Then _Comp.StartTransaction()
+            Try
+                Dim entry As Object = Hdr.Values("DocEntry")
+                If _Comp.Scalar("SELECT 1 FROM """ & _Head & """ WHERE ""DocEntry""=@p0", entry) Is DBNull.Value Then Throw New DIException(-2028, "No matching records found")
+                For Each t As String In New String() {_Head, _Pref & "1", _Pref & "2", _Pref & "3", _Pref & "10"}
+                    _Comp.Execute("DELETE FROM """ & t & """ WHERE ""DocEntry""=@p0", entry)
+                Next
+                Dim lines As List(Of DocRow) = _Lines.Rows.Where(Function(r) r.Values.Count > 0).ToList
+                Dim nextLine As Integer = 0
+                For Each l As DocRow In lines
+                    If l.Values.ContainsKey("LineNum") AndAlso l.Values("LineNum") IsNot Nothing Then nextLine = Math.Max(nextLine, CInt(l.Values("LineNum")) + 1)
+                Next
+                For idx As Integer = 0 To lines.Count - 1
+                    Dim l As DocRow = lines(idx)
+                    l.Values("DocEntry") = entry
+                    If Not l.Values.ContainsKey("LineNum") OrElse l.Values("LineNum") Is Nothing Then l.Values("LineNum") = nextLine : nextLine += 1
+                    l.Values("VisOrder") = idx
+                    l.Values("ObjType") = CStr(CInt(_Type))
+                    If Not l.Values.ContainsKey("LineStatus") Then l.Values("LineStatus") = "O"
+                    If Not l.Values.ContainsKey("Quantity") Then l.Values("Quantity") = 1
+                    If Not l.Values.ContainsKey("OpenQty") Then l.Values("OpenQty") = l.Values("Quantity")
+                    Insert(_Pref & "1", l)
+                    If l.Expenses IsNot Nothing Then
+                        For Each e As DocRow In l.Expenses.Rows.Where(Function(r) r.Values.Count > 0)
+                            e.Values("DocEntry") = entry
+                            e.Values("LineNum") = l.Values("LineNum")
+                            Insert(_Pref & "2", e)
+                        Next
+                    End If
+                Next
+                Dim n As Integer = 0
+                For Each e As DocRow In _Expenses.Rows.Where(Function(r) r.Values.Count > 0)
+                    e.Values("DocEntry") = entry
+                    e.Values("LineNum") = n : n += 1
+                    Insert(_Pref & "3", e)
+                Next
+                For Each t As DocRow In _Special.Rows.Where(Function(r) r.Values.Count > 0)
+                    t.Values("DocEntry") = entry
+                    Insert(_Pref & "10", t)
+                Next
+                Insert(_Head, Hdr)
+                If own Then _Comp.EndTransaction(BoWfTransOpt.wf_Commit)
+                Return _Comp.SetError(0, "")
+            Catch ex As Exception
+                If own AndAlso _Comp.InTransaction Then _Comp.EndTransaction(BoWfTransOpt.wf_RollBack)
+                Return _Comp.SetError(If(TypeOf ex Is DIException, CType(ex, DIException).Code, -1), ex.Message)
+            End Try
+        End Function
+
+        ''' <summary>The document as DI XML: BOM/BO with AdmInfo/Object, then one element per table (header, lines)
+        ''' holding a row per record, a field per column.</summary>
+        Public Function GetAsXML() As String
+            Dim x As New Xml.XmlDocument
+            Dim bo As Xml.XmlElement = x.AppendChild(x.CreateElement("BOM")).AppendChild(x.CreateElement("BO"))
+            bo.AppendChild(x.CreateElement("AdmInfo")).AppendChild(x.CreateElement("Object")).InnerText = CStr(CInt(_Type))
+            AppendRows(bo.AppendChild(x.CreateElement("Documents")), New List(Of DocRow) From {Hdr})
+            AppendRows(bo.AppendChild(x.CreateElement("Document_Lines")), _Lines.Rows)
+            Return x.OuterXml
+        End Function
+
+        Private Shared Sub AppendRows(ByVal pTable As Xml.XmlNode, ByVal pRows As List(Of DocRow))
+            For Each r As DocRow In pRows
+                Dim row As Xml.XmlNode = pTable.AppendChild(pTable.OwnerDocument.CreateElement("row"))
+                For Each kv As KeyValuePair(Of String, Object) In r.Values
+                    If kv.Value Is Nothing OrElse TypeOf kv.Value Is DBNull Then Continue For
+                    row.AppendChild(pTable.OwnerDocument.CreateElement(kv.Key)).InnerText = If(TypeOf kv.Value Is Date, CDate(kv.Value).ToString("yyyyMMdd"), Convert.ToString(kv.Value, Globalization.CultureInfo.InvariantCulture))
+                Next
+            Next
+        End Sub
+
+        ''' <summary>Loads the document from DI XML written by GetAsXML.</summary>
+        Friend Sub ReadXml(ByVal pXml As String)
+            Dim x As New Xml.XmlDocument
+            x.LoadXml(pXml)
+            Hdr = New DocRow
+            For Each f As Xml.XmlNode In x.SelectNodes("/BOM/BO/Documents/row/*")
+                Hdr.Values(f.Name) = f.InnerText
+            Next
+            _Lines = New Document_Lines(Me, False)
+            For Each row As Xml.XmlNode In x.SelectNodes("/BOM/BO/Document_Lines/row")
+                Dim l As DocRow = _Lines.NewRow
+                For Each f As Xml.XmlNode In row.ChildNodes
+                    l.Values(f.Name) = f.InnerText
+                Next
+                _Lines.Rows.Add(l)
+            Next
+            If _Lines.Rows.Count = 0 Then _Lines.Rows.Add(_Lines.NewRow)
+        End Sub
+    End Class
+
+    Partial Public Class DocumentsBrowser
+        Private ReadOnly _Doc As Documents
+
+        Friend Sub New(ByVal pDoc As Documents)
+            _Doc = pDoc
+        End Sub
+
+        Public Sub ReadXml(ByVal XmlString As String, ByVal Index As Integer)
+            _Doc.ReadXml(XmlString)
+        End Sub
+    End Class
+
+    Partial Public Class Document_Lines
+        Private Function LineV(ByVal col As String, ByVal kind As BoFieldTypes) As Object
+            Return GetV(col, kind)
+        End Function
+
+        Public Sub Delete()
+            Rows.RemoveAt(Cur)
+            If Cur >= Rows.Count Then Cur = Math.Max(Rows.Count - 1, 0)
+        End Sub
+
+        Public Property UnitPrice As Double
+            Get
+                Return CDbl(LineV("PriceBefDi", BoFieldTypes.db_Float))
+            End Get
+            Set(ByVal value As Double)
+                SetV("PriceBefDi", value)
+                SetV("Price", value)
+            End Set
+        End Property
+
+        Public Property GrossBuyPrice As Double
+            Get
+                Return CDbl(LineV("GrossBuyPr", BoFieldTypes.db_Float))
+            End Get
+            Set(ByVal value As Double)
+                SetV("GrossBuyPr", value)
+            End Set
+        End Property
+
+        Public Property Currency As String
+            Get
+                Return CStr(LineV("Currency", BoFieldTypes.db_Alpha))
+            End Get
+            Set(ByVal value As String)
+                SetV("Currency", value)
+            End Set
+        End Property
+
+        Public Property UnitsOfMeasurment As Double
+            Get
+                Dim v As Double = CDbl(LineV("NumPerMsr", BoFieldTypes.db_Float))
+                Return If(v = 0, 1, v)
+            End Get
+            Set(ByVal value As Double)
+                SetV("NumPerMsr", value)
+            End Set
+        End Property
+
+        Public Property UoMEntry As Integer
+            Get
+                Return CInt(LineV("UomEntry", BoFieldTypes.db_Numeric))
+            End Get
+            Set(ByVal value As Integer)
+                SetV("UomEntry", value)
+            End Set
+        End Property
+
+        Public Property MeasureUnit As String
+            Get
+                Return CStr(LineV("unitMsr", BoFieldTypes.db_Alpha))
+            End Get
+            Set(ByVal value As String)
+                SetV("unitMsr", value)
+            End Set
+        End Property
+
+        Public Property UseBaseUnits As BoYesNoEnum
+            Get
+                Return If(CStr(LineV("UseBaseUn", BoFieldTypes.db_Alpha)) = "Y", BoYesNoEnum.tYES, BoYesNoEnum.tNO)
+            End Get
+            Set(ByVal value As BoYesNoEnum)
+                SetV("UseBaseUn", If(value = BoYesNoEnum.tYES, "Y", "N"))
+            End Set
+        End Property
+
+        Public Property RequiredQuantity As Double
+            Get
+                Return CDbl(LineV("PQTReqQty", BoFieldTypes.db_Float))
+            End Get
+            Set(ByVal value As Double)
+                SetV("PQTReqQty", value)
+            End Set
+        End Property
+
+        Public Property InventoryQuantity As Double
+            Get
+                Return CDbl(LineV("InvQty", BoFieldTypes.db_Float))
+            End Get
+            Set(ByVal value As Double)
+                SetV("InvQty", value)
+            End Set
+        End Property
+
+        Public Property ShipDate As Date
+            Get
+                Return CDate(LineV("ShipDate", BoFieldTypes.db_Date))
+            End Get
+            Set(ByVal value As Date)
+                SetV("ShipDate", value)
+            End Set
+        End Property
+
+        Public ReadOnly Property LineType As BoDocLineType
+            Get
+                Return If(CStr(LineV("LineType", BoFieldTypes.db_Alpha)) = "A", BoDocLineType.dlt_Alternative, BoDocLineType.dlt_Regular)
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class Company
+        Public Property XmlExportType As BoXmlExportTypes
+        Public Property XMLAsString As Boolean = True
+
+        ''' <summary>The connected user's internal number (OUSR.USERID).</summary>
+        Public ReadOnly Property UserSignature As Integer
+            Get
+                Dim v As Object = Scalar("SELECT ""USERID"" FROM OUSR WHERE ""USER_CODE""=@p0", UserName)
+                Return If(TypeOf v Is DBNull, 0, CInt(v))
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class SBObob
+        ''' <summary>A date as the user's date text, in a one-row recordset.</summary>
+        Public Function Format_DateToString(ByVal [Date] As Date) As Recordset
+            Dim rs As New Recordset(Comp)
+            rs.DoQuery("SELECT @p0 AS ""Date""", [Date].ToString(Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern))
+            Return rs
+        End Function
+
+        ''' <summary>The system currency, in a one-row recordset.</summary>
+        Public Function GetSystemCurrency() As Recordset
+            Dim rs As New Recordset(Comp)
+            rs.DoQuery("SELECT ""SysCurrncy"" FROM OADM")
+            Return rs
+        End Function
+
+        ''' <summary>The columns of a table: one row per column (name, declared type).</summary>
+        Public Function GetTableFieldList(ByVal TableName As String) As Recordset
+            Dim rs As New Recordset(Comp)
+            rs.DoQuery("SELECT name AS ""Name"", type AS ""Type"" FROM pragma_table_info(@p0)", TableName)
+            Return rs
+        End Function
+    End Class
+
+#End Region
+
 End Namespace

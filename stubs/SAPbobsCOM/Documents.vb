@@ -127,10 +127,16 @@ Namespace SAPbobsCOM
             End Set
         End Property
 
-        Public ReadOnly Property DocObjectCode As BoObjectTypes
+        Private _DraftObjectCode As BoObjectTypes = 0
+
+        ''' <summary>The document's type; set on a draft: the type of document it will become.</summary>
+        Public Property DocObjectCode As BoObjectTypes
             Get
-                Return _Type
+                Return If(_DraftObjectCode <> 0, _DraftObjectCode, _Type)
             End Get
+            Set(ByVal value As BoObjectTypes)
+                _DraftObjectCode = value
+            End Set
         End Property
 
         Public Property CardCode As String

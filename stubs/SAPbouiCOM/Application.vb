@@ -245,7 +245,7 @@ Namespace SAPbouiCOM
             Return _App.MenuIndex.ContainsKey(UniqueID)
         End Function
 
-        Public Function Add(ByVal UniqueID As String, ByVal [String] As String, ByVal Type As BoMenuType, ByVal Position As Integer) As MenuItem
+        Public Function Add(ByVal UniqueID As String, ByVal [String] As String, ByVal Type As BoMenuType, Optional ByVal Position As Integer = Integer.MaxValue) As MenuItem
             If _App.MenuIndex.ContainsKey(UniqueID) Then Throw New Runtime.InteropServices.COMException("Menu - Already exists [" & UniqueID & "]", -1)
             Dim m As New MenuItem(_App) With {.UID = UniqueID, .String = [String], .Type = Type}
             _Items.Insert(Math.Max(0, Math.Min(Position, _Items.Count)), m)

@@ -7,7 +7,7 @@
 ' Grid.ClickCell is what a person's click on a cell or a column header (row -1) does.
 Namespace SAPbouiCOM
     Partial Public Class Grid
-        Friend ReadOnly Item As Item
+        Public ReadOnly Item As Item
         Private _DataTable As DataTable
         Private _Version As Integer = -1
         Private ReadOnly _Columns As GridColumns
