@@ -40,6 +40,9 @@ Namespace SAPbouiCOM
         Public ReadOnly Messages As New List(Of String)
 
         Friend ReadOnly MenuIndex As New Dictionary(Of String, MenuItem)
+        ''' <summary>How many event handlers are running: a value typed in (DataTable.SetValue, EditText.Value)
+        ''' outside of them is a person's, and raises the client's events; inside, it is the add-on's code.</summary>
+        Friend InHandlers As Integer = 0
         Private _LastBatchResults As String = ""
 
         ''' <summary>Stand-in only: starts the client on a company database file, or returns the client already running on it.</summary>
@@ -115,10 +118,20 @@ Namespace SAPbouiCOM
         Public Sub ActivateMenuItem(ByVal MenuUID As String)
             Dim bubble As Boolean = True
             Dim ev As New SAPbouiCOM.MenuEvent With {.MenuUID = MenuUID, .BeforeAction = True}
-            RaiseEvent MenuEvent(ev, bubble)
+            InHandlers += 1
+            Try
+                RaiseEvent MenuEvent(ev, bubble)
+            Finally
+                InHandlers -= 1
+            End Try
             If Not bubble Then Return
             ev = New SAPbouiCOM.MenuEvent With {.MenuUID = MenuUID, .BeforeAction = False}
-            RaiseEvent MenuEvent(ev, bubble)
+            InHandlers += 1
+            Try
+                RaiseEvent MenuEvent(ev, bubble)
+            Finally
+                InHandlers -= 1
+            End Try
         End Sub
 
         ''' <summary>Stand-in only: the client's form data event (load, add, update...), before then after action.
@@ -126,11 +139,21 @@ Namespace SAPbouiCOM
         Public Function RaiseFormDataEvent(ByVal info As SAPbouiCOM.BusinessObjectInfo) As Boolean
             Dim bubble As Boolean = True
             info.BeforeAction = True
-            RaiseEvent FormDataEvent(info, bubble)
+            InHandlers += 1
+            Try
+                RaiseEvent FormDataEvent(info, bubble)
+            Finally
+                InHandlers -= 1
+            End Try
             If Not bubble Then Return False
             info.BeforeAction = False
             info.ActionSuccess = True
-            RaiseEvent FormDataEvent(info, bubble)
+            InHandlers += 1
+            Try
+                RaiseEvent FormDataEvent(info, bubble)
+            Finally
+                InHandlers -= 1
+            End Try
             Return True
         End Function
 
@@ -138,11 +161,21 @@ Namespace SAPbouiCOM
         Public Function RaiseRightClickEvent(ByVal info As SAPbouiCOM.ContextMenuInfo) As Boolean
             Dim bubble As Boolean = True
             info.BeforeAction = True
-            RaiseEvent RightClickEvent(info, bubble)
+            InHandlers += 1
+            Try
+                RaiseEvent RightClickEvent(info, bubble)
+            Finally
+                InHandlers -= 1
+            End Try
             If Not bubble Then Return False
             info.BeforeAction = False
             info.ActionSuccess = True
-            RaiseEvent RightClickEvent(info, bubble)
+            InHandlers += 1
+            Try
+                RaiseEvent RightClickEvent(info, bubble)
+            Finally
+                InHandlers -= 1
+            End Try
             Return True
         End Function
 
@@ -155,7 +188,12 @@ Namespace SAPbouiCOM
         ''' <summary>Raises a prepared item event (of a class derived from ItemEvent, where the event needs it); returns BubbleEvent.</summary>
         Friend Function RaiseItemEvent(ByVal ev As SAPbouiCOM.ItemEvent) As Boolean
             Dim bubble As Boolean = True
-            RaiseEvent ItemEvent(ev.FormUID, ev, bubble)
+            InHandlers += 1
+            Try
+                RaiseEvent ItemEvent(ev.FormUID, ev, bubble)
+            Finally
+                InHandlers -= 1
+            End Try
             Return bubble
         End Function
 

@@ -319,7 +319,9 @@ Namespace SAPbouiCOM
         End Sub
     End Class
 
-    ''' <summary>An edit field; bound to a user data source, its value is the data source's.</summary>
+    ''' <summary>An edit field; bound to a user data source, its value is the data source's. Its value set outside of
+    ''' the add-ons' event handlers is a person typing into it: et_VALIDATE before (refused: undone) and after,
+    ''' et_LOST_FOCUS.</summary>
     Partial Public Class EditText
         Friend ReadOnly Item As Item
         Private _Value As String = ""
@@ -340,9 +342,29 @@ Namespace SAPbouiCOM
                 Return _Value
             End Get
             Set(ByVal v As String)
-                If _Alias <> "" Then Item.Form.DataSources.UserDataSources.Item(_Alias).Value = v Else _Value = v
+                Dim app As Application = Item.Form.App
+                If app.InHandlers > 0 Then
+                    SetValue(v)
+                    Return
+                End If
+                ' Outside of the add-ons' event handlers: a person types the value and leaves the field.
+                If Not Item.Enabled OrElse Not Item.OnPane Then Throw New Runtime.InteropServices.COMException("Item - Can't set value on item because the item can't get focus [" & Item.UniqueID & "]", -1)
+                Dim old As String = Value
+                SetValue(v)
+                Dim ev = Function(t As BoEventTypes, before As Boolean) New ItemEvent With {.FormUID = Item.Form.UniqueID, .FormTypeEx = Item.Form.TypeEx, .FormType = Item.Form.Type,
+                    .FormMode = Item.Form.Mode, .ItemUID = Item.UniqueID, .EventType = t, .BeforeAction = before, .ActionSuccess = Not before, .ItemChanged = old <> v}
+                If Not app.RaiseItemEvent(ev(BoEventTypes.et_VALIDATE, True)) Then
+                    SetValue(old)
+                    Return
+                End If
+                app.RaiseItemEvent(ev(BoEventTypes.et_VALIDATE, False))
+                app.RaiseItemEvent(ev(BoEventTypes.et_LOST_FOCUS, False))
             End Set
         End Property
+
+        Private Sub SetValue(ByVal v As String)
+            If _Alias <> "" Then Item.Form.DataSources.UserDataSources.Item(_Alias).Value = v Else _Value = v
+        End Sub
 
         Public Property [String] As String
             Get

@@ -4,7 +4,8 @@
 ' the DI API gives them). A grid shows its DataTable: its columns follow the DataTable's (UID = column name,
 ' rebuilt with default settings and the selection cleared when the DataTable is reloaded); with CollapseLevel n,
 ' a group row stands before each run of data rows that share their first n values.
-' Grid.ClickCell is what a person's click on a cell or a column header (row -1) does.
+' Grid.ClickCell is what a person's click on a cell or a column header (row -1) does; DataTable.SetValue outside
+' of the add-ons' event handlers is a person typing into a cell (Grid.TypeIn).
 Namespace SAPbouiCOM
     Partial Public Class Grid
         Friend ReadOnly Item As Item
@@ -84,6 +85,35 @@ Namespace SAPbouiCOM
             If RowIndex < 0 OrElse RowIndex >= m.Count Then Throw New Runtime.InteropServices.COMException("Grid - Invalid row [" & RowIndex & "]", -1)
             Return m(RowIndex)
         End Function
+
+        ''' <summary>A person types a value into a cell and leaves it: refused (COMException) where the cell is not
+        ''' editable; else, for a combo box column et_COMBO_SELECT before, the value, et_COMBO_SELECT after; for
+        ''' another column the value, et_VALIDATE before (refused: the value is undone) and after; then
+        ''' et_LOST_FOCUS.</summary>
+        Friend Sub TypeIn(ByVal dtRow As Integer, ByVal c As Integer, ByVal value As Object)
+            Dim dc As DataColumn = _DataTable.Columns.List(c)
+            Dim col As GridColumn = Columns.Item(dc.Name)
+            If Not Item.Enabled OrElse Not Item.OnPane OrElse Not col.Editable OrElse Not col.Visible Then Throw New Runtime.InteropServices.COMException("Grid - Cell not editable [" & dc.Name & "]", -1)
+            Dim row As Integer = RowMap().IndexOf(dtRow)
+            Dim old As Object = _DataTable.Data(dtRow)(c)
+            Dim nv As Object = dc.Convert(value)
+            Dim app As Application = Item.Form.App
+            Dim ev = Function(t As BoEventTypes, before As Boolean) New ItemEvent With {.FormUID = Item.Form.UniqueID, .FormTypeEx = Item.Form.TypeEx, .FormType = Item.Form.Type,
+                .FormMode = Item.Form.Mode, .ItemUID = Item.UniqueID, .ColUID = dc.Name, .Row = row, .EventType = t, .BeforeAction = before, .ActionSuccess = Not before, .ItemChanged = Not Equals(old, nv)}
+            If col.Type = BoGridColumnType.gct_ComboBox Then
+                If Not app.RaiseItemEvent(ev(BoEventTypes.et_COMBO_SELECT, True)) Then Return
+                _DataTable.Data(dtRow)(c) = nv
+                app.RaiseItemEvent(ev(BoEventTypes.et_COMBO_SELECT, False))
+            Else
+                _DataTable.Data(dtRow)(c) = nv
+                If Not app.RaiseItemEvent(ev(BoEventTypes.et_VALIDATE, True)) Then
+                    _DataTable.Data(dtRow)(c) = old
+                    Return
+                End If
+                app.RaiseItemEvent(ev(BoEventTypes.et_VALIDATE, False))
+            End If
+            app.RaiseItemEvent(ev(BoEventTypes.et_LOST_FOCUS, False))
+        End Sub
 
         Public Sub AutoResizeColumns()
         End Sub
@@ -330,11 +360,23 @@ Namespace SAPbouiCOM
             Return Data(rowIndex)(c)
         End Function
 
-        ''' <summary>Sets a cell; the value takes the column's type (a number, a date or a text).</summary>
+        ''' <summary>Sets a cell; the value takes the column's type (a number, a date or a text). Set outside of
+        ''' the add-ons' event handlers in a table that a grid shows, it is a person typing into the grid's cell
+        ''' (see Grid.TypeIn).</summary>
         Public Sub SetValue(ByVal Column As Object, ByVal rowIndex As Integer, ByVal Value As Object)
             Dim c As Integer = ColIndex(Column)
             CheckRow(rowIndex)
-            Data(rowIndex)(c) = Columns.List(c).Convert(Value)
+            Dim g As Grid = Nothing
+            If Form.App.InHandlers = 0 Then
+                For i As Integer = 0 To Form.Items.Count - 1
+                    If TypeOf Form.Items.Item(i).Specific Is Grid AndAlso CType(Form.Items.Item(i).Specific, Grid).DataTable Is Me Then g = Form.Items.Item(i).Specific
+                Next
+            End If
+            If g Is Nothing Then
+                Data(rowIndex)(c) = Columns.List(c).Convert(Value)
+            Else
+                g.TypeIn(rowIndex, c, Value)
+            End If
         End Sub
     End Class
 
