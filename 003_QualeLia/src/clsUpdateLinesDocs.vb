@@ -37,7 +37,7 @@ Partial Public Class clsUpdateLinesDocs
                     CheckInstall = False
                     Exit Function
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UDTe)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UDTe) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UDTe)
                 Modif = True
             End If
 
@@ -84,7 +84,7 @@ Partial Public Class clsUpdateLinesDocs
                     CheckInstall = False
                     Exit Function
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UDFe)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UDFe) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UDFe)
                 Modif = True
             End If
 
@@ -105,7 +105,7 @@ Partial Public Class clsUpdateLinesDocs
                     CheckInstall = False
                     Exit Function
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UDFe)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UDFe) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UDFe)
                 Modif = True
             End If
 
@@ -127,7 +127,7 @@ Partial Public Class clsUpdateLinesDocs
                     CheckInstall = False
                     Exit Function
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UDFe)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UDFe) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UDFe)
                 Modif = True
             End If
 
@@ -149,7 +149,7 @@ Partial Public Class clsUpdateLinesDocs
                     CheckInstall = False
                     Exit Function
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UDFe)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UDFe) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UDFe)
                 Modif = True
             End If
 
@@ -169,7 +169,7 @@ Partial Public Class clsUpdateLinesDocs
                     CheckInstall = False
                     Exit Function
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UDFe)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UDFe) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UDFe)
                 Modif = True
             End If
 
@@ -195,7 +195,7 @@ Partial Public Class clsUpdateLinesDocs
                     CheckInstall = False
                     Exit Function
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UDFe)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UDFe) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UDFe)
                 Modif = True
             End If
 

@@ -1,6 +1,7 @@
 ' Stand-in for ADODB (Microsoft ActiveX Data Objects, a Windows COM library): Connection.Open/Execute
 ' and the Recordset that Execute returns, run on the SQLite file of the SAP Business One stand-in's
-' company database. Only the members that the project's files call.
+' company database (the SQL made fit for SQLite by the DI stand-in's SAPbobsCOM.Company.TranslateSql).
+' Only the members that the project's files call.
 Imports Microsoft.Data.Sqlite
 
 Namespace ADODB
@@ -43,7 +44,7 @@ Namespace ADODB
     Public Function Execute(ByVal CommandText As String, Optional ByRef RecordsAffected As Object = Nothing, Optional ByVal Options As Integer = -1) As Recordset
       If State <> ObjectStateEnum.adStateOpen Then Throw New InvalidOperationException("ADODB stand-in: the connection is closed")
       Using cmd As SqliteCommand = _cn.CreateCommand()
-        cmd.CommandText = CommandText
+        cmd.CommandText = SAPbobsCOM.Company.TranslateSql(CommandText)
         cmd.CommandTimeout = CommandTimeout
         Using rd As SqliteDataReader = cmd.ExecuteReader()
           Dim rs As New Recordset(rd)

@@ -100,6 +100,7 @@ Namespace SAPbobsCOM
         ''' <summary>CUFD's TableID: a user table as "@NAME" (given with or without "@"), a system table as is.</summary>
         Private Function TableID() As String
             If TableName.StartsWith("@") Then Return TableName
+            If DocLineTables.Contains(TableName.ToUpperInvariant) Then Return "INV1"
             If CInt(_Comp.Scalar("SELECT COUNT(*) FROM OUTB WHERE ""TableName""=@p0", TableName)) > 0 Then Return "@" & TableName
             Return TableName
         End Function
@@ -139,7 +140,9 @@ Namespace SAPbobsCOM
                 If CInt(_Comp.Scalar("SELECT COUNT(*) FROM CUFD WHERE ""TableID""=@p0 AND ""AliasID""=@p1", tid, Name)) > 0 Then Return _Comp.SetError(-2035, "Field 'U_" & Name & "' already exists in " & tid)
                 Dim id As Integer = CInt(_Comp.Scalar("SELECT COALESCE(MAX(""FieldID""),-1)+1 FROM CUFD WHERE ""TableID""=@p0", tid))
                 Dim dflt As String = If(DefaultValue <> "", " DEFAULT '" & DefaultValue.Replace("'", "''") & "'", "")
-                _Comp.Execute("ALTER TABLE """ & tid & """ ADD COLUMN ""U_" & Name & """ " & SqlType() & dflt)
+                For Each t As String In ColumnTables(tid)
+                    _Comp.Execute("ALTER TABLE """ & t & """ ADD COLUMN ""U_" & Name & """ " & SqlType() & dflt)
+                Next
                 _Comp.Execute("INSERT INTO CUFD (""TableID"", ""FieldID"", ""AliasID"", ""Descr"", ""TypeID"", ""EditType"", ""EditSize"", ""Dflt"", ""NotNull"", ""RTable"") VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9)",
                               tid, id, Name, Description, "AMNDB".Substring(Type, 1), If(SubType = BoFldSubTypes.st_None, "", ChrW(SubType).ToString), EditSize, DefaultValue, If(Mandatory = BoYesNoEnum.tYES, "Y", "N"), LinkedTable)
                 SaveValidValues(tid, id)

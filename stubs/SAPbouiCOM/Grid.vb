@@ -335,6 +335,7 @@ Namespace SAPbouiCOM
             Dim c As Integer = ColIndex(Column)
             CheckRow(rowIndex)
             Data(rowIndex)(c) = Columns.List(c).Convert(Value)
+            If Form.Mode = BoFormMode.fm_OK_MODE AndAlso ShownInGrid() Then Form.Mode = BoFormMode.fm_UPDATE_MODE
         End Sub
     End Class
 
