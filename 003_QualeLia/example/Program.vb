@@ -2,6 +2,8 @@
 ' stand-in, then what a person does: opens a sales order, right-clicks it, chooses "Outil de mise à jour des
 ' lignes", changes a line's value in grid 5 and presses 1. The order's lines are printed before and after.
 '   mono QualeLiaExample.exe [company file]    (default: QualeLia-example.db in the current folder, created if missing)
+<Assembly: Reflection.AssemblyProduct("QualeLiaExample")>
+
 Module Program
     Sub Main(ByVal args As String())
         Dim file As String = IO.Path.GetFullPath(If(args.Length > 0, args(0), "QualeLia-example.db"))
@@ -28,14 +30,14 @@ Module Program
         ' The company's data: a line user field of the marketing documents, one rule for the sales order form (139)
         ' and one sales order, the first time only.
         Dim rs As SAPbobsCOM.Recordset = comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-        If Not MG2S_SBOClass.SBOTools.UDFExists("RDR1", "Remarque") Then
+        If Not MG2S_SBOClass.SBOTools.UDFExists("INV1", "Remarque") Then
             Dim fld As SAPbobsCOM.UserFieldsMD = comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             fld.TableName = "RDR1" : fld.Name = "Remarque" : fld.Description = "Remarque" : fld.Size = 100
             If fld.Add() <> 0 Then Throw New Exception(comp.GetLastErrorDescription)
         End If
         rs.DoQuery("SELECT 1 FROM ""@SYMETIX_DIMAJ_DOCL"" WHERE ""Code""=@p0", "REM")
         If rs.EoF Then rs.DoQuery("INSERT INTO ""@SYMETIX_DIMAJ_DOCL"" (""Code"", ""Name"", ""U_FormType"", ""U_SQL_FieldName"", ""U_FieldDescr"") VALUES (@p0, @p0, @p1, @p2, @p3)", "REM", "139", "Remarque", "Remarque de ligne")
-        rs.DoQuery("SELECT MAX(""DocEntry"") FROM ORDR")
+        rs.DoQuery("SELECT COALESCE(MAX(""DocEntry""), 0) FROM ORDR")
         Dim docEntry As Integer = CInt(rs.Fields.Item(0).Value)
         If docEntry = 0 Then
             rs.DoQuery("INSERT INTO OCRD (""CardCode"", ""CardName"", ""CardType"") VALUES (@p0, @p1, 'C')", "C0001", "Client exemple")
