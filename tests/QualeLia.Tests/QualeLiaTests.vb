@@ -134,13 +134,16 @@ Public Class QualeLiaTests
     End Sub
 
     <Fact>
-    Public Sub Entry_IsDisabledWhenNoRuleApplies()
+    Public Sub Entry_IsEnabledOnlyWhenARuleOfTheFormTypeHasAnExistingLineColumn()
         Using h As New QualeLiaHost()
             h.AddRule("R1", "139", "Remarque")
             h.AddRule("R2", "149", "Inconnu")
-            Dim qut As Integer = h.AddDoc(SAPbobsCOM.BoObjectTypes.oQuotations, {"A1"})
-            Assert.Null(h.OpenTool(SAPbouiCOM.BoFormObjectEnum.fo_Quotation, qut))
+            h.AddRule("D1", "133", "Inconnu", diProp:="ItemDescription")
+            h.AddRule("D2", "140", "Dscription", diProp:="ItemDescription")
+            Assert.Null(h.OpenTool(SAPbouiCOM.BoFormObjectEnum.fo_Quotation, h.AddDoc(SAPbobsCOM.BoObjectTypes.oQuotations, {"A1"})))
+            Assert.Null(h.OpenTool(SAPbouiCOM.BoFormObjectEnum.fo_Invoice, h.AddDoc(SAPbobsCOM.BoObjectTypes.oInvoices, {"A1"})))
             Assert.DoesNotContain(Enumerable.Range(0, h.App.Forms.Count).Select(Function(i) h.App.Forms.Item(i).TypeEx), Function(t) t = Tool)
+            Assert.Equal(Tool, h.OpenTool(SAPbouiCOM.BoFormObjectEnum.fo_DeliveryNotes, h.AddDoc(SAPbobsCOM.BoObjectTypes.oDeliveryNotes, {"A1"})).TypeEx)
         End Using
     End Sub
 End Class

@@ -1,7 +1,7 @@
 -- Stand-in SAP Business One company database: what 003_QualeLia's document-line update tool reads besides the
 -- core schema. The users (OUSR: Company.UserSignature); the sales and purchase documents whose lines it updates
--- and follows to their base and target documents (header O<X>, lines <X>1, same shape as the purchase documents;
--- the DI objects read <X>2, <X>3, <X>10 too).
+-- and follows to their base and target documents (header O<X>, lines <X>1, line and header expenses <X>2, <X>3,
+-- text lines <X>10: the same shape as the purchase documents, as the DI objects read them).
 CREATE TABLE IF NOT EXISTS OUSR ("USERID" INTEGER PRIMARY KEY, "USER_CODE" NVARCHAR(25), "U_NAME" NVARCHAR(155));
 INSERT INTO OUSR SELECT 1, 'manager', 'manager' WHERE NOT EXISTS (SELECT 1 FROM OUSR);
 
@@ -51,6 +51,13 @@ CREATE TABLE IF NOT EXISTS DLN1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER 
   "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "WhsCode" NVARCHAR(8), "SlpCode" INTEGER,
   "BaseType" INTEGER DEFAULT -1, "BaseEntry" INTEGER, "BaseLine" INTEGER, "TargetType" INTEGER DEFAULT -1, "TrgetEntry" INTEGER,
   PRIMARY KEY ("DocEntry", "LineNum"));
+CREATE TABLE IF NOT EXISTS DLN2 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "GroupNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20),
+  "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
+CREATE TABLE IF NOT EXISTS DLN3 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "ExpnsCode" INTEGER,
+  "LineTotal" NUMERIC(19,6), "Status" NVARCHAR(1) DEFAULT 'O', "BaseType" INTEGER DEFAULT -1, "BaseAbsEnt" INTEGER, "BaseLnNum" INTEGER,
+  PRIMARY KEY ("DocEntry", "LineNum"));
+CREATE TABLE IF NOT EXISTS DLN10 ("DocEntry" INTEGER NOT NULL, "LineSeq" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "AftLineNum" INTEGER,
+  "OrderNum" INTEGER, "LineType" NVARCHAR(1), "LineText" NCLOB, PRIMARY KEY ("DocEntry", "LineSeq"));
 
 -- returns (16)
 CREATE TABLE IF NOT EXISTS ORDN ("DocEntry" INTEGER PRIMARY KEY, "DocNum" INTEGER, "ObjType" NVARCHAR(20), "DocType" NVARCHAR(1) DEFAULT 'I',
@@ -62,6 +69,13 @@ CREATE TABLE IF NOT EXISTS RDN1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER 
   "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "WhsCode" NVARCHAR(8), "SlpCode" INTEGER,
   "BaseType" INTEGER DEFAULT -1, "BaseEntry" INTEGER, "BaseLine" INTEGER, "TargetType" INTEGER DEFAULT -1, "TrgetEntry" INTEGER,
   PRIMARY KEY ("DocEntry", "LineNum"));
+CREATE TABLE IF NOT EXISTS RDN2 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "GroupNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20),
+  "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
+CREATE TABLE IF NOT EXISTS RDN3 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "ExpnsCode" INTEGER,
+  "LineTotal" NUMERIC(19,6), "Status" NVARCHAR(1) DEFAULT 'O', "BaseType" INTEGER DEFAULT -1, "BaseAbsEnt" INTEGER, "BaseLnNum" INTEGER,
+  PRIMARY KEY ("DocEntry", "LineNum"));
+CREATE TABLE IF NOT EXISTS RDN10 ("DocEntry" INTEGER NOT NULL, "LineSeq" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "AftLineNum" INTEGER,
+  "OrderNum" INTEGER, "LineType" NVARCHAR(1), "LineText" NCLOB, PRIMARY KEY ("DocEntry", "LineSeq"));
 
 -- A/R invoices (13)
 CREATE TABLE IF NOT EXISTS OINV ("DocEntry" INTEGER PRIMARY KEY, "DocNum" INTEGER, "ObjType" NVARCHAR(20), "DocType" NVARCHAR(1) DEFAULT 'I',
@@ -73,6 +87,13 @@ CREATE TABLE IF NOT EXISTS INV1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER 
   "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "WhsCode" NVARCHAR(8), "SlpCode" INTEGER,
   "BaseType" INTEGER DEFAULT -1, "BaseEntry" INTEGER, "BaseLine" INTEGER, "TargetType" INTEGER DEFAULT -1, "TrgetEntry" INTEGER,
   PRIMARY KEY ("DocEntry", "LineNum"));
+CREATE TABLE IF NOT EXISTS INV2 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "GroupNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20),
+  "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
+CREATE TABLE IF NOT EXISTS INV3 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "ExpnsCode" INTEGER,
+  "LineTotal" NUMERIC(19,6), "Status" NVARCHAR(1) DEFAULT 'O', "BaseType" INTEGER DEFAULT -1, "BaseAbsEnt" INTEGER, "BaseLnNum" INTEGER,
+  PRIMARY KEY ("DocEntry", "LineNum"));
+CREATE TABLE IF NOT EXISTS INV10 ("DocEntry" INTEGER NOT NULL, "LineSeq" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "AftLineNum" INTEGER,
+  "OrderNum" INTEGER, "LineType" NVARCHAR(1), "LineText" NCLOB, PRIMARY KEY ("DocEntry", "LineSeq"));
 
 -- A/R credit notes (14)
 CREATE TABLE IF NOT EXISTS ORIN ("DocEntry" INTEGER PRIMARY KEY, "DocNum" INTEGER, "ObjType" NVARCHAR(20), "DocType" NVARCHAR(1) DEFAULT 'I',
@@ -84,6 +105,13 @@ CREATE TABLE IF NOT EXISTS RIN1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER 
   "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "WhsCode" NVARCHAR(8), "SlpCode" INTEGER,
   "BaseType" INTEGER DEFAULT -1, "BaseEntry" INTEGER, "BaseLine" INTEGER, "TargetType" INTEGER DEFAULT -1, "TrgetEntry" INTEGER,
   PRIMARY KEY ("DocEntry", "LineNum"));
+CREATE TABLE IF NOT EXISTS RIN2 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "GroupNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20),
+  "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
+CREATE TABLE IF NOT EXISTS RIN3 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "ExpnsCode" INTEGER,
+  "LineTotal" NUMERIC(19,6), "Status" NVARCHAR(1) DEFAULT 'O', "BaseType" INTEGER DEFAULT -1, "BaseAbsEnt" INTEGER, "BaseLnNum" INTEGER,
+  PRIMARY KEY ("DocEntry", "LineNum"));
+CREATE TABLE IF NOT EXISTS RIN10 ("DocEntry" INTEGER NOT NULL, "LineSeq" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "AftLineNum" INTEGER,
+  "OrderNum" INTEGER, "LineType" NVARCHAR(1), "LineText" NCLOB, PRIMARY KEY ("DocEntry", "LineSeq"));
 
 -- purchase quotations (540000006)
 CREATE TABLE IF NOT EXISTS OPQT ("DocEntry" INTEGER PRIMARY KEY, "DocNum" INTEGER, "ObjType" NVARCHAR(20), "DocType" NVARCHAR(1) DEFAULT 'I',
@@ -95,6 +123,13 @@ CREATE TABLE IF NOT EXISTS PQT1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER 
   "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "WhsCode" NVARCHAR(8), "SlpCode" INTEGER,
   "BaseType" INTEGER DEFAULT -1, "BaseEntry" INTEGER, "BaseLine" INTEGER, "TargetType" INTEGER DEFAULT -1, "TrgetEntry" INTEGER,
   PRIMARY KEY ("DocEntry", "LineNum"));
+CREATE TABLE IF NOT EXISTS PQT2 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "GroupNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20),
+  "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
+CREATE TABLE IF NOT EXISTS PQT3 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "ExpnsCode" INTEGER,
+  "LineTotal" NUMERIC(19,6), "Status" NVARCHAR(1) DEFAULT 'O', "BaseType" INTEGER DEFAULT -1, "BaseAbsEnt" INTEGER, "BaseLnNum" INTEGER,
+  PRIMARY KEY ("DocEntry", "LineNum"));
+CREATE TABLE IF NOT EXISTS PQT10 ("DocEntry" INTEGER NOT NULL, "LineSeq" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "AftLineNum" INTEGER,
+  "OrderNum" INTEGER, "LineType" NVARCHAR(1), "LineText" NCLOB, PRIMARY KEY ("DocEntry", "LineSeq"));
 
 -- goods returns (21)
 CREATE TABLE IF NOT EXISTS ORPD ("DocEntry" INTEGER PRIMARY KEY, "DocNum" INTEGER, "ObjType" NVARCHAR(20), "DocType" NVARCHAR(1) DEFAULT 'I',
@@ -106,6 +141,13 @@ CREATE TABLE IF NOT EXISTS RPD1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER 
   "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "WhsCode" NVARCHAR(8), "SlpCode" INTEGER,
   "BaseType" INTEGER DEFAULT -1, "BaseEntry" INTEGER, "BaseLine" INTEGER, "TargetType" INTEGER DEFAULT -1, "TrgetEntry" INTEGER,
   PRIMARY KEY ("DocEntry", "LineNum"));
+CREATE TABLE IF NOT EXISTS RPD2 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "GroupNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20),
+  "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
+CREATE TABLE IF NOT EXISTS RPD3 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "ExpnsCode" INTEGER,
+  "LineTotal" NUMERIC(19,6), "Status" NVARCHAR(1) DEFAULT 'O', "BaseType" INTEGER DEFAULT -1, "BaseAbsEnt" INTEGER, "BaseLnNum" INTEGER,
+  PRIMARY KEY ("DocEntry", "LineNum"));
+CREATE TABLE IF NOT EXISTS RPD10 ("DocEntry" INTEGER NOT NULL, "LineSeq" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "AftLineNum" INTEGER,
+  "OrderNum" INTEGER, "LineType" NVARCHAR(1), "LineText" NCLOB, PRIMARY KEY ("DocEntry", "LineSeq"));
 
 -- A/P invoices (18)
 CREATE TABLE IF NOT EXISTS OPCH ("DocEntry" INTEGER PRIMARY KEY, "DocNum" INTEGER, "ObjType" NVARCHAR(20), "DocType" NVARCHAR(1) DEFAULT 'I',
@@ -117,6 +159,13 @@ CREATE TABLE IF NOT EXISTS PCH1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER 
   "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "WhsCode" NVARCHAR(8), "SlpCode" INTEGER,
   "BaseType" INTEGER DEFAULT -1, "BaseEntry" INTEGER, "BaseLine" INTEGER, "TargetType" INTEGER DEFAULT -1, "TrgetEntry" INTEGER,
   PRIMARY KEY ("DocEntry", "LineNum"));
+CREATE TABLE IF NOT EXISTS PCH2 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "GroupNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20),
+  "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
+CREATE TABLE IF NOT EXISTS PCH3 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "ExpnsCode" INTEGER,
+  "LineTotal" NUMERIC(19,6), "Status" NVARCHAR(1) DEFAULT 'O', "BaseType" INTEGER DEFAULT -1, "BaseAbsEnt" INTEGER, "BaseLnNum" INTEGER,
+  PRIMARY KEY ("DocEntry", "LineNum"));
+CREATE TABLE IF NOT EXISTS PCH10 ("DocEntry" INTEGER NOT NULL, "LineSeq" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "AftLineNum" INTEGER,
+  "OrderNum" INTEGER, "LineType" NVARCHAR(1), "LineText" NCLOB, PRIMARY KEY ("DocEntry", "LineSeq"));
 
 -- A/P credit notes (19)
 CREATE TABLE IF NOT EXISTS ORPC ("DocEntry" INTEGER PRIMARY KEY, "DocNum" INTEGER, "ObjType" NVARCHAR(20), "DocType" NVARCHAR(1) DEFAULT 'I',
@@ -128,3 +177,10 @@ CREATE TABLE IF NOT EXISTS RPC1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER 
   "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "WhsCode" NVARCHAR(8), "SlpCode" INTEGER,
   "BaseType" INTEGER DEFAULT -1, "BaseEntry" INTEGER, "BaseLine" INTEGER, "TargetType" INTEGER DEFAULT -1, "TrgetEntry" INTEGER,
   PRIMARY KEY ("DocEntry", "LineNum"));
+CREATE TABLE IF NOT EXISTS RPC2 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "GroupNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20),
+  "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
+CREATE TABLE IF NOT EXISTS RPC3 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "ExpnsCode" INTEGER,
+  "LineTotal" NUMERIC(19,6), "Status" NVARCHAR(1) DEFAULT 'O', "BaseType" INTEGER DEFAULT -1, "BaseAbsEnt" INTEGER, "BaseLnNum" INTEGER,
+  PRIMARY KEY ("DocEntry", "LineNum"));
+CREATE TABLE IF NOT EXISTS RPC10 ("DocEntry" INTEGER NOT NULL, "LineSeq" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "AftLineNum" INTEGER,
+  "OrderNum" INTEGER, "LineType" NVARCHAR(1), "LineText" NCLOB, PRIMARY KEY ("DocEntry", "LineSeq"));
