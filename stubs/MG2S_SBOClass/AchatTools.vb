@@ -63,18 +63,8 @@ Namespace MG2S_SBOClass
             Return False
         End Function
 
-        ''' <summary>Whether the user table pName (without "@") is installed.</summary>
-        Public Function UDTExists(ByVal pName As String) As Boolean
-            Return Select1("SELECT 1 FROM OUTB WHERE ""TableName""=@p0", pName.TrimStart("@"c))
-        End Function
-
         Private Function CufdTable(ByVal pTable As String) As String
             Return If(pTable.StartsWith("@") OrElse Select1("SELECT 1 FROM OUTB WHERE ""TableName""=@p0", pTable), "@" & pTable.TrimStart("@"c), pTable)
-        End Function
-
-        ''' <summary>Whether user field U_pField of table pTable is installed.</summary>
-        Public Function UDFExists(ByVal pTable As String, ByVal pField As String) As Boolean
-            Return Select1("SELECT 1 FROM CUFD WHERE ""TableID""=@p0 AND ""AliasID""=@p1", CufdTable(pTable), pField)
         End Function
 
         Public Function GetUDFDescription(ByVal pTable As String, ByVal pField As String) As String
@@ -113,12 +103,8 @@ Namespace MG2S_SBOClass
             End Try
         End Function
 
-        Public Sub StartTransaction()
-            SBOcomp.StartTransaction()
-        End Sub
-
         ''' <summary>Ends the company's transaction; on a rollback with pShowMessage, pMessage goes to the status bar.</summary>
-        Public Sub EndTransaction(ByVal pEndType As SAPbobsCOM.BoWfTransOpt, Optional ByVal pShowMessage As Boolean = False, Optional ByVal pTime As SAPbouiCOM.BoMessageTime = SAPbouiCOM.BoMessageTime.bmt_Short, Optional ByVal pIsError As Boolean = True, Optional ByVal pMessage As String = "")
+        Public Sub EndTransaction(ByVal pEndType As SAPbobsCOM.BoWfTransOpt, ByVal pShowMessage As Boolean, ByVal pTime As SAPbouiCOM.BoMessageTime, ByVal pIsError As Boolean, ByVal pMessage As String)
             SBOcomp.EndTransaction(pEndType)
             If pShowMessage AndAlso pEndType = SAPbobsCOM.BoWfTransOpt.wf_RollBack AndAlso pMessage <> "" Then SetStatusBarMessage(pMessage, pTime, pIsError)
         End Sub
@@ -128,22 +114,9 @@ Namespace MG2S_SBOClass
             Return xVal(pText)
         End Function
 
-        Public ReadOnly Property InTransaction As Boolean
-            Get
-                Return SBOcomp.InTransaction
-            End Get
-        End Property
-
         ''' <summary>Whether the connected user is a superuser.</summary>
         Public Function IsSuperUser() As Boolean
             Return Select1("SELECT 1 FROM OUSR WHERE ""USER_CODE""=@p0 AND ""SUPERUSER""='Y'", SBOcomp.UserName)
-        End Function
-
-        Public Function FormExists(ByVal pFormUID As String) As Boolean
-            For i As Integer = 0 To SBOapp.Forms.Count - 1
-                If SBOapp.Forms.Item(i).UniqueID = pFormUID Then Return True
-            Next
-            Return False
         End Function
 
         ''' <summary>Puts an open form at the place and size saved for its form type (see FormSaveSettings).</summary>

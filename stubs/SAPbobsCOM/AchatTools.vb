@@ -1023,59 +1023,6 @@ Namespace SAPbobsCOM
             End Get
         End Property
 
-        ''' <summary>Writes the changed document back: its header, lines, expenses and text lines replace the stored
-        ''' ones. 0 on success, else the error code (GetLastErrorDescription).</summary>
-        Public Function Update() As Integer
-            Dim own As Boolean = Not _Comp.InTransaction
-            If own Then _Comp.StartTransaction()
-            Try
-                Dim entry As Object = Hdr.Values("DocEntry")
-                If _Comp.Scalar("SELECT 1 FROM """ & _Head & """ WHERE ""DocEntry""=@p0", entry) Is DBNull.Value Then Throw New DIException(-2028, "No matching records found")
-                For Each t As String In New String() {_Head, _Pref & "1", _Pref & "2", _Pref & "3", _Pref & "10"}
-                    _Comp.Execute("DELETE FROM """ & t & """ WHERE ""DocEntry""=@p0", entry)
-                Next
-                Dim lines As List(Of DocRow) = _Lines.Rows.Where(Function(r) r.Values.Count > 0).ToList
-                Dim nextLine As Integer = 0
-                For Each l As DocRow In lines
-                    If l.Values.ContainsKey("LineNum") AndAlso l.Values("LineNum") IsNot Nothing Then nextLine = Math.Max(nextLine, CInt(l.Values("LineNum")) + 1)
-                Next
-                For idx As Integer = 0 To lines.Count - 1
-                    Dim l As DocRow = lines(idx)
-                    l.Values("DocEntry") = entry
-                    If Not l.Values.ContainsKey("LineNum") OrElse l.Values("LineNum") Is Nothing Then l.Values("LineNum") = nextLine : nextLine += 1
-                    l.Values("VisOrder") = idx
-                    l.Values("ObjType") = CStr(CInt(_Type))
-                    If Not l.Values.ContainsKey("LineStatus") Then l.Values("LineStatus") = "O"
-                    If Not l.Values.ContainsKey("Quantity") Then l.Values("Quantity") = 1
-                    If Not l.Values.ContainsKey("OpenQty") Then l.Values("OpenQty") = l.Values("Quantity")
-                    Insert(_Pref & "1", l)
-                    If l.Expenses IsNot Nothing Then
-                        For Each e As DocRow In l.Expenses.Rows.Where(Function(r) r.Values.Count > 0)
-                            e.Values("DocEntry") = entry
-                            e.Values("LineNum") = l.Values("LineNum")
-                            Insert(_Pref & "2", e)
-                        Next
-                    End If
-                Next
-                Dim n As Integer = 0
-                For Each e As DocRow In _Expenses.Rows.Where(Function(r) r.Values.Count > 0)
-                    e.Values("DocEntry") = entry
-                    e.Values("LineNum") = n : n += 1
-                    Insert(_Pref & "3", e)
-                Next
-                For Each t As DocRow In _Special.Rows.Where(Function(r) r.Values.Count > 0)
-                    t.Values("DocEntry") = entry
-                    Insert(_Pref & "10", t)
-                Next
-                Insert(_Head, Hdr)
-                If own Then _Comp.EndTransaction(BoWfTransOpt.wf_Commit)
-                Return _Comp.SetError(0, "")
-            Catch ex As Exception
-                If own AndAlso _Comp.InTransaction Then _Comp.EndTransaction(BoWfTransOpt.wf_RollBack)
-                Return _Comp.SetError(If(TypeOf ex Is DIException, CType(ex, DIException).Code, -1), ex.Message)
-            End Try
-        End Function
-
         ''' <summary>The document as DI XML: BOM/BO with AdmInfo/Object, then one element per table (header, lines)
         ''' holding a row per record, a field per column.</summary>
         Public Function GetAsXML() As String
@@ -1242,13 +1189,6 @@ Namespace SAPbobsCOM
         Public Property XmlExportType As BoXmlExportTypes
         Public Property XMLAsString As Boolean = True
 
-        ''' <summary>The connected user's internal number (OUSR.USERID).</summary>
-        Public ReadOnly Property UserSignature As Integer
-            Get
-                Dim v As Object = Scalar("SELECT ""USERID"" FROM OUSR WHERE ""USER_CODE""=@p0", UserName)
-                Return If(TypeOf v Is DBNull, 0, CInt(v))
-            End Get
-        End Property
     End Class
 
     Partial Public Class SBObob

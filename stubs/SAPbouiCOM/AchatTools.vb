@@ -113,32 +113,14 @@ Namespace SAPbouiCOM
         End Sub
     End Class
 
-    Public Enum BoFormObjectEnum
-        fo_BusinessPartner = 2
-        fo_Items = 4
-        fo_Order = 17
-        fo_PurchaseOrder = 22
-        fo_Quotation = 23
-        fo_Drafts = 112
-        fo_PurchaseQuotations = 540000006
-    End Enum
 
     Partial Public Class Form
-        Private _Menu As Menus
         Private _ChooseFromLists As ChooseFromListCollection
         Private ReadOnly _DisabledMenus As New List(Of String)
         Public Property ActiveItem As String = ""
         Public Property MaxWidth As Integer = 0
         Public Property MaxHeight As Integer = 0
         Public ReadOnly Property Settings As New FormSettings
-
-        ''' <summary>The form's own right-click menu entries.</summary>
-        Public ReadOnly Property Menu As Menus
-            Get
-                If _Menu Is Nothing Then _Menu = New Menus(App, Nothing)
-                Return _Menu
-            End Get
-        End Property
 
         Public ReadOnly Property ChooseFromLists As ChooseFromListCollection
             Get
@@ -284,7 +266,6 @@ Namespace SAPbouiCOM
 
     Partial Public Class Grid
         Private _Focus As CellPosition
-        Public ReadOnly Property CommonSetting As New CommonSetting
 
         ''' <summary>The cell that has the focus (the last cell clicked or focused), or Nothing.</summary>
         Public ReadOnly Property GetCellFocus As CellPosition
@@ -301,19 +282,6 @@ Namespace SAPbouiCOM
     Partial Public Class CellPosition
         Public Property rowIndex As Integer
         Public Property ColumnIndex As Integer
-    End Class
-
-    ''' <summary>Per-cell settings of a grid (rows and columns from 1).</summary>
-    Partial Public Class CommonSetting
-        Private ReadOnly _ReadOnlyCells As New HashSet(Of String)
-
-        Public Sub SetCellEditable(ByVal Row As Integer, ByVal Column As Integer, ByVal Editable As Boolean)
-            If Editable Then _ReadOnlyCells.Remove(Row & "," & Column) Else _ReadOnlyCells.Add(Row & "," & Column)
-        End Sub
-
-        Public Function GetCellEditable(ByVal Row As Integer, ByVal Column As Integer) As Boolean
-            Return Not _ReadOnlyCells.Contains(Row & "," & Column)
-        End Function
     End Class
 
     Partial Public Class GridColumns
@@ -410,17 +378,7 @@ Namespace SAPbouiCOM
             Throw New NotSupportedException("UI object type not in the stand-in: " & ObjectType.ToString)
         End Function
 
-        ''' <summary>Opens the client's form of a business object on a record: a form of type FormType (the object
-        ''' type) whose data source holds the key.</summary>
-        Public Sub OpenForm(ByVal FormType As BoFormObjectEnum, ByVal ObjectId As String, ByVal ObjectKey As String)
-            Dim uid As String = "F_" & CInt(FormType).ToString & "_" & (Forms.Count + 1).ToString
-            LoadBatchActions("<Application><forms><action type=""add""><form uid=""" & uid & """ FormType=""" & CInt(FormType).ToString & """ title=""""/></action></forms></Application>")
-            Forms.Item(uid).DataSources.DBDataSources.Item("O" & CInt(FormType).ToString).SetValue("DocEntry", 0, ObjectKey)
-        End Sub
 
-        ''' <summary>Keys typed by a person in the active form (the stand-in has no keyboard focus to move).</summary>
-        Public Sub SendKeys(ByVal Keys As String)
-        End Sub
     End Class
 
     Partial Public Class Conditions
