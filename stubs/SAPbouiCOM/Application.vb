@@ -63,6 +63,7 @@ Namespace SAPbouiCOM
             _Menus.Add("43520", "Modules", BoMenuType.mt_POPUP, 0)
             _Menus.Item("43520").SubMenus.Add("2304", "Achats", BoMenuType.mt_POPUP, 0)
             _Menus.Item("43520").SubMenus.Add("2048", "Ventes", BoMenuType.mt_POPUP, 1)
+            _Menus.Item("43520").SubMenus.Add("3072", "Stocks", BoMenuType.mt_POPUP, 2)
         End Sub
 
         ''' <summary>Stand-in only: a person closes the client. Add-ons get aet_ShutDown.</summary>
@@ -104,6 +105,7 @@ Namespace SAPbouiCOM
                 _Forms.Register(f)
                 added.Add(f)
             Next
+            AddMenusFromXml(doc)
             _LastBatchResults = "<?xml version=""1.0"" encoding=""UTF-16""?><result><errors/></result>"
             For Each f As Form In added
                 RaiseItemEvent(f, "", BoEventTypes.et_FORM_LOAD, -1, "", False)

@@ -1,0 +1,38 @@
+Imports B1_SolriTix_Achat_Tools
+Imports Xunit
+
+''' <summary>Job 14: 006 started as the client starts it, on a fresh company file.</summary>
+Public Class StartTests
+
+    <Fact>
+    Public Sub Start_LoadsModules_AddsMenus_RoutesEvents_EndsOnShutDown()
+        Dim h As New AchatToolsHost
+        Try
+            Dim names As New List(Of String)
+            For Each m As clsModules In clsModules.Modules
+                names.Add(m.ModuleName)
+            Next
+            Assert.Equal(New String() {"Ventes (module)", "Achats", "Base Référence Articles"}, names.ToArray)
+            Assert.Equal("B1SolriTixAchatTools", clsModules.AppName)
+            Assert.Same(h.App, clsModules.sboapp)
+
+            ' The base reference's menus (the manager is a superuser: the SQL reinstall entry too).
+            For Each uid As String In New String() {"IXVINOR_DVT_REF_MainMenu", "IXVINOR_DVT_REF_Imp", "IXVINOR_DVT_REF_Article", "IXVINOR_DVT_REF_Prix",
+                                                    "IXVINOR_DVT_REF_Trad", "IXVINOR_DVT_REF_TU", "IXVINOR_DVT_REF_MAINT", "IXVINOR_DVT_REF_RECOD", "IXVINOR_DVT_REF_INSTSQL"}
+                Assert.True(h.App.Menus.Exists(uid), uid)
+            Next
+
+            ' A menu event reaches the module: it asks, then reinstalls the SQL objects and reports how it went.
+            Dim before As Integer = h.App.Messages.Count
+            h.App.ActivateMenuItem("IXVINOR_DVT_REF_INSTSQL")
+            Dim said As List(Of String) = h.App.Messages.Skip(before).ToList
+            Assert.Contains("Confirmez vous la réinstallation des procédures SQL ?", said)
+            Assert.Contains(said, Function(s) s = "Procedures SQL ré-installées" OrElse s.StartsWith("Echec de la réinstallation des procédures SQL : "))
+        Finally
+            h.Dispose()
+        End Try
+        Assert.False(h.AddOn.IsAlive)
+        Assert.Null(h.AddOnError)
+    End Sub
+
+End Class
