@@ -176,9 +176,9 @@ Public Class ModuleVente_frmGratuits
             ' columns.
             oColumns = Nothing
             gGrid.AutoResizeColumns()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            If System.Runtime.InteropServices.Marshal.IsComObject(rs) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            If System.Runtime.InteropServices.Marshal.IsComObject(rs) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
             SetStatusBarMessage(clsModules.AppName & " : frmGratuits : initGridColonne : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try
     End Sub
@@ -328,7 +328,7 @@ Public Class ModuleVente_frmGratuits
 
             ' The recordset is released before the commit and in the error path, so it is never
             ' held after the transaction ends.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            If System.Runtime.InteropServices.Marshal.IsComObject(rs) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
             clsModules.sbocomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
             clswait.Close()
 
@@ -336,7 +336,7 @@ Public Class ModuleVente_frmGratuits
         Catch ex As Exception
             clsModules.sbocomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
             clswait.Close()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            If System.Runtime.InteropServices.Marshal.IsComObject(rs) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
             SetStatusBarMessage("frmGratuits.saveGratuite : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
             Return False
         End Try

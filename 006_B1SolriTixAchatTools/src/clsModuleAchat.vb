@@ -33,7 +33,7 @@ Public Class clsModuleAchat
             ' 20 characters hold the 10-digit identifiers written by CheckIdLines.
             ouserfields.Size = 20
             If ouserfields.Add <> 0 Then Throw New Exception("Echec à la création de UDF MG2S_IDLine  pour " & pTableName & " : " & pComp.GetLastErrorDescription & " (" & pComp.GetLastErrorCode.ToString & ")")
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(ouserfields)
+            If System.Runtime.InteropServices.Marshal.IsComObject(ouserfields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ouserfields)
             CheckInstall_ZUAssAchats = True
         ElseIf MG2S_SBOClass.SBOTools.GetUDFDescription(pTableName, "MG2S_IDLine") <> "B1SolriTix : Clé ligne" Then
             'Mise à jour de la zone MG2S_IDLine
@@ -61,7 +61,7 @@ Public Class clsModuleAchat
                 ouserfields1.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
                 ouserfields1.Size = 20
                 If ouserfields1.Add <> 0 Then Throw New Exception("Echec à la création de UDF MG2S_Four" & IIf(i = 0, "", i.ToString) & "  pour " & pTableName & " : " & pComp.GetLastErrorDescription & " (" & pComp.GetLastErrorCode.ToString + ")")
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(ouserfields1)
+                If System.Runtime.InteropServices.Marshal.IsComObject(ouserfields1) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ouserfields1)
                 CheckInstall_ZUAssAchats = True
             ElseIf MG2S_SBOClass.SBOTools.GetUDFDescription(pTableName, "MG2S_Four" & IIf(i = 0, "", i.ToString)) <> "B1SolriTix : Fournisseur" & IIf(i = 0, "", " " & i.ToString) Then
                 'Mise à jour de la zone MG2S_Four
@@ -81,7 +81,7 @@ Public Class clsModuleAchat
                 ouserfields1.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
                 ouserfields1.Size = 100
                 If ouserfields1.Add <> 0 Then Throw New Exception("Echec à la création de UDF MG2S_FourName" & IIf(i = 0, "", i.ToString) & " pour " & pTableName & " : " & pComp.GetLastErrorDescription & " (" & pComp.GetLastErrorCode.ToString & ")")
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(ouserfields1)
+                If System.Runtime.InteropServices.Marshal.IsComObject(ouserfields1) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ouserfields1)
                 CheckInstall_ZUAssAchats = True
             ElseIf MG2S_SBOClass.SBOTools.GetUDFDescription(pTableName, "MG2S_FourName" & IIf(i = 0, "", i.ToString)) <> "B1SolriTix : Nom fournisseur" & IIf(i = 0, "", " " & i.ToString) Then
                 'Mise à jour de la zone MG2S_FourName
@@ -100,7 +100,7 @@ Public Class clsModuleAchat
             ouserfields.Type = SAPbobsCOM.BoFieldTypes.db_Float
             ouserfields.SubType = SAPbobsCOM.BoFldSubTypes.st_Price
             If ouserfields.Add <> 0 Then Throw New Exception("Echec à la création de UDF MG2S_PrixHA pour " & pTableName & " : " & pComp.GetLastErrorDescription & " (" & pComp.GetLastErrorCode.ToString & ")")
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(ouserfields)
+            If System.Runtime.InteropServices.Marshal.IsComObject(ouserfields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ouserfields)
             CheckInstall_ZUAssAchats = True
         ElseIf MG2S_SBOClass.SBOTools.GetUDFDescription(pTableName, "MG2S_PrixHA") <> "B1SolriTix : Prix d'achat" Then
             'Mise à jour de la zone MG2S_PrixHA
@@ -118,7 +118,7 @@ Public Class clsModuleAchat
             ouserfields.Type = SAPbobsCOM.BoFieldTypes.db_Float
             ouserfields.SubType = SAPbobsCOM.BoFldSubTypes.st_Price
             If ouserfields.Add <> 0 Then Throw New Exception("Echec à la création de UDF MG2S_FraisHA pour " & pTableName & " : " & pComp.GetLastErrorDescription & " (" & pComp.GetLastErrorCode.ToString & ")")
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(ouserfields)
+            If System.Runtime.InteropServices.Marshal.IsComObject(ouserfields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ouserfields)
             CheckInstall_ZUAssAchats = True
         ElseIf MG2S_SBOClass.SBOTools.GetUDFDescription(pTableName, "MG2S_FraisHA") <> "B1SolriTix : Frais d'achat" Then
             'Mise à jour de la zone MG2S_FraisHA
@@ -137,7 +137,7 @@ Public Class clsModuleAchat
             ouserfields.Size = 10
 
             If ouserfields.Add <> 0 Then Throw New Exception("Echec à la création de UDF MG2S_DeviseHA pour " & pTableName & " : " & pComp.GetLastErrorDescription & " (" & pComp.GetLastErrorCode.ToString & ")")
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(ouserfields)
+            If System.Runtime.InteropServices.Marshal.IsComObject(ouserfields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ouserfields)
             CheckInstall_ZUAssAchats = True
         ElseIf MG2S_SBOClass.SBOTools.GetUDFDescription(pTableName, "MG2S_DeviseHA") <> "B1SolriTix : Devise d'achat" Then
             'Mise à jour de la zone MG2S_DeviseHA
@@ -157,7 +157,7 @@ Public Class clsModuleAchat
             ' the daily rate table.
             ouserfields.SubType = SAPbobsCOM.BoFldSubTypes.st_Rate
             If ouserfields.Add <> 0 Then Throw New Exception("Echec à la création de UDF MG2S_Rate pour " & pTableName & " : " & pComp.GetLastErrorDescription & " (" & pComp.GetLastErrorCode.ToString & ")")
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(ouserfields)
+            If System.Runtime.InteropServices.Marshal.IsComObject(ouserfields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ouserfields)
             CheckInstall_ZUAssAchats = True
         ElseIf MG2S_SBOClass.SBOTools.GetUDFDescription(pTableName, "MG2S_Rate") <> "B1SolriTix : Crs. devise achat" Then
             'Mise à jour de la zone MG2S_Rate
@@ -178,7 +178,7 @@ Public Class clsModuleAchat
                 ouserfields.Type = SAPbobsCOM.BoFieldTypes.db_Float
                 ouserfields.SubType = SAPbobsCOM.BoFldSubTypes.st_Price
                 If ouserfields.Add <> 0 Then Throw New Exception("Echec à la création de UDF MG2S_Frais1 pour " & pTableName & " : " & pComp.GetLastErrorDescription & " (" & pComp.GetLastErrorCode.ToString & ")")
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(ouserfields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(ouserfields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ouserfields)
                 CheckInstall_ZUAssAchats = True
             ElseIf MG2S_SBOClass.SBOTools.GetUDFDescription(pTableName, "MG2S_Frais1") <> "B1SolriTix : Frais 1 (DI)" Then
                 'Mise à jour de la zone MG2S_Frais1
@@ -196,7 +196,7 @@ Public Class clsModuleAchat
                 ouserfields.Type = SAPbobsCOM.BoFieldTypes.db_Float
                 ouserfields.SubType = SAPbobsCOM.BoFldSubTypes.st_Price
                 If ouserfields.Add <> 0 Then Throw New Exception("Echec à la création de UDF MG2S_Frais2 pour " & pTableName & " : " & pComp.GetLastErrorDescription & " (" & pComp.GetLastErrorCode.ToString & ")")
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(ouserfields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(ouserfields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ouserfields)
                 CheckInstall_ZUAssAchats = True
             ElseIf MG2S_SBOClass.SBOTools.GetUDFDescription(pTableName, "MG2S_Frais2") <> "B1SolriTix : Frais 2 (DI)" Then
                 'Mise à jour de la zone MG2S_Frais2
@@ -233,7 +233,7 @@ Public Class clsModuleAchat
             ouserfields.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
             ouserfields.DefaultValue = "NC"
             If ouserfields.Add <> 0 Then Throw New Exception("Echec à la création de UDF MG2S_StatutHA pour " & pTableName & " : " & pComp.GetLastErrorDescription & " (" & pComp.GetLastErrorCode.ToString & ")")
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(ouserfields)
+            If System.Runtime.InteropServices.Marshal.IsComObject(ouserfields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ouserfields)
             CheckInstall_ZUAssAchats = True
         ElseIf MG2S_SBOClass.SBOTools.GetUDFDescription(pTableName, "MG2S_StatutHA") <> "B1SolriTix : Statut achat" Then
             'Mise à jour de la zone MG2S_StatutHA

@@ -64,7 +64,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
             For Each Fld In oItems.UserFields.Fields
                 oOWTQFields.Add(Fld.Name, Fld.Type.ToString)
             Next 'User Champs à joins
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oItems)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oItems) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oItems)
             oItems = Nothing
 
             ' User tables are created before any of their fields, because a field Add needs its
@@ -82,7 +82,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDT IXVINOR_DVT_OITM_P"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDT)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDT) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDT)
                 Modif = True
             End If
             If Not SBOTools.UDTExists("IXVINOR_DVT_MAPS") Then
@@ -95,7 +95,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDT IXVINOR_DVT_MAPS"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDT)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDT) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDT)
                 Modif = True
             End If
             ' IXVINOR_DVT_OITM must exist before ParentKey is added, because ParentKey links to
@@ -110,7 +110,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDT IXVINOR_DVT_OITM"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDT)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDT) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDT)
                 Modif = True
             End If
             If Not SBOTools.UDTExists("IXVINOR_DVT_ITM1") Then
@@ -123,7 +123,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDT IXVINOR_DVT_ITM1"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDT)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDT) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDT)
                 Modif = True
             End If
 
@@ -142,7 +142,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDF ParentKey pour IXVINOR_DVT_ITM1"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                 Modif = True
             End If
             If Not SBOTools.UDFExists("IXVINOR_DVT_ITM1", "PriceList") Then
@@ -157,7 +157,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDF PriceList pour IXVINOR_DVT_ITM1"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                 Modif = True
             End If
             If Not SBOTools.UDFExists("IXVINOR_DVT_ITM1", "Price") Then
@@ -173,7 +173,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDF Price pour IXVINOR_DVT_ITM1"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                 Modif = True
             End If
             If Not SBOTools.UDFExists("IXVINOR_DVT_ITM1", "Currency") Then
@@ -188,7 +188,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDF ParentKey pour IXVINOR_DVT_ITM1"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                 Modif = True
             End If
             ' IXVINOR_DVT_OITM_P maps a property name (UDT_Prop) to a number (UDT_ZU); number 12
@@ -205,7 +205,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDF UDT_ZU pour IXVINOR_DVT_OITM_P"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                 Modif = True
             End If
             If Not SBOTools.UDFExists("IXVINOR_DVT_OITM_P", "UDT_Prop") Then
@@ -220,7 +220,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDF UDT_Prop pour IXVINOR_DVT_OITM_P"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                 Modif = True
             End If
             ' Aff is mandatory, so it gets the default "N" for rows that give no value.
@@ -243,7 +243,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDF Aff pour IXVINOR_DVT_OITM_P"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                 Modif = True
             End If
             If Not SBOTools.UDFExists("IXVINOR_DVT_OITM_P", "AffName") Then
@@ -258,7 +258,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDF Aff pour IXVINOR_DVT_OITM_P"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                 Modif = True
             End If
             If Not SBOTools.UDFExists("IXVINOR_DVT_OITM_P", "OrdreAff") Then
@@ -273,7 +273,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDF OrdreAff pour IXVINOR_DVT_OITM_P"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                 Modif = True
             End If
             If Not SBOTools.UDFExists("IXVINOR_DVT_OITM_P", "OITMNAME") Then
@@ -288,7 +288,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDF OITMNAME pour IXVINOR_DVT_OITM_P"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                 Modif = True
             End If
             If Not SBOTools.UDFExists("IXVINOR_DVT_MAPS", "MAP_NAME") Then
@@ -303,7 +303,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDF MAP_NAME pour IXVINOR_DVT_MAPS"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                 Modif = True
             End If
             ' Only "Items", "SpPrice" and "Remise" are accepted, and "Items" is used when no value
@@ -330,7 +330,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDF MAP_TYPE pour IXVINOR_DVT_MAPS"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                 Modif = True
             End If
             If Not SBOTools.UDFExists("IXVINOR_DVT_MAPS", "TARGET") Then
@@ -345,7 +345,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDF UDT_ZU pour IXVINOR_DVT_MAPS"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                 Modif = True
             End If
             If Not SBOTools.UDFExists("IXVINOR_DVT_MAPS", "SOURCE") Then
@@ -360,7 +360,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDF SOURCE pour IXVINOR_DVT_MAPS"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                 Modif = True
             End If
             If Not SBOTools.UDFExists("IXVINOR_DVT_MAPS", "VAL") Then
@@ -375,7 +375,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDF VAL pour IXVINOR_DVT_MAPS"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                 Modif = True
             End If
             If Not SBOTools.UDFExists("IXVINOR_DVT_MAPS", "SOURCED") Then
@@ -390,7 +390,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDF VAL pour IXVINOR_DVT_MAPS"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                 Modif = True
             End If
             If Not SBOTools.UDFExists("IXVINOR_DVT_MAPS", "REVERSE_MAP") Then
@@ -412,7 +412,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDF REVERSE_MAP pour IXVINOR_DVT_MAPS"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                 Modif = True
             End If
             ' Both import separators hold a single character.
@@ -428,7 +428,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDF IT_REC_SEP pour IXVINOR_DVT_MAPS"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                 Modif = True
             End If
             If Not SBOTools.UDFExists("IXVINOR_DVT_MAPS", "IT_FLD_SEP") Then
@@ -443,7 +443,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     LastErrorSource = "Création UDF IT_FLD_SEP pour IXVINOR_DVT_MAPS"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                 Modif = True
             End If
             ' Each item property gets a stable column number. The number already stored for that
@@ -481,7 +481,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                                 sUDFFld.PadLeft(8, "0"c) & "'," & sUDFFld & ",'" & sUDTFld.Replace("'", "''") & "')")
                     ' The recordset is released before the field is added, because the metadata
                     ' Add can fail while a recordset is still open.
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+                    If System.Runtime.InteropServices.Marshal.IsComObject(oRs) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
                     If Not SBOTools.UDFExists("IXVINOR_DVT_OITM", "Field" & sUDFFld) Then
                         oUDF = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
                         oUDF.TableName = "IXVINOR_DVT_OITM"
@@ -529,11 +529,11 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                             LastErrorSource = "Création UDF " & sUDTFld & " pour IXVINOR_DVT_OITM"
                             Return False
                         End If
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                         Modif = True
                     End If
                 Else
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+                    If System.Runtime.InteropServices.Marshal.IsComObject(oRs) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
                 End If
                 ' The index is checked on every pass that reaches ItemCode, whether or not its
                 ' column was just created, so a missing index is added on a later run. sUDFFld
@@ -569,7 +569,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                     oRs.DoQuery("Delete from ""@IXVINOR_DVT_OITM_P"" where U_UDT_ZU=" & sUDFFld)
                     oRs.DoQuery("Insert into ""@IXVINOR_DVT_OITM_P"" (Code, Name, U_UDT_ZU, U_UDT_Prop) Values ('" & sUDFFld & "','" &
                                 sUDFFld & "'," & sUDFFld & ",'" & sUDTFld.Replace("'", "''") & "')")
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+                    If System.Runtime.InteropServices.Marshal.IsComObject(oRs) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
                     If Not SBOTools.UDFExists("IXVINOR_DVT_OITM", "Field" & sUDFFld) Then
                         oUDF = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
                         oUDF.TableName = "IXVINOR_DVT_OITM"
@@ -598,11 +598,11 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                             LastErrorSource = "Création UDF " & sUDTFld & " pour IXVINOR_DVT_OITM"
                             Return False
                         End If
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(oUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
                         Modif = True
                     End If
                 Else
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+                    If System.Runtime.InteropServices.Marshal.IsComObject(oRs) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
                 End If
             Next
 

@@ -44,7 +44,7 @@ Partial Public Class clsModuleBaseReference
                 ' The DI API expects a metadata object to be released before another one is
                 ' created. Without this release the next UserTables or UserFields Add can fail.
                 ' The same release follows every successful Add below.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserTable)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserTable) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserTable)
                 ' Modif tells the caller that the database structure was changed during this run.
                 Modif = True
             End If
@@ -58,7 +58,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDT MG2S_DVT_SPP1"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserTable)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserTable) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserTable)
                 Modif = True
             End If
             If SBOTools.UDTExists("MG2S_DVT_SPP2") = False Then
@@ -71,7 +71,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDT MG2S_DVT_SPP2"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserTable)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserTable) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserTable)
                 Modif = True
             End If
 
@@ -90,7 +90,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF ID pour MG2S_DVT_OSPP"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
             If SBOTools.UDFExists("MG2S_DVT_SPP1", "ID") = False Then
@@ -105,7 +105,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF ID pour MG2S_DVT_SPP1"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
             If SBOTools.UDFExists("MG2S_DVT_SPP2", "ID") = False Then
@@ -120,7 +120,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF ID pour MG2S_DVT_SPP2"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
 
@@ -164,7 +164,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF ItemCode pour MG2S_DVT_OSPP"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
             If SBOTools.UDFExists("MG2S_DVT_OSPP", "CardCode") = False Then
@@ -179,7 +179,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF CardCode pour MG2S_DVT_OSPP"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
 
@@ -208,7 +208,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF ListNum pour MG2S_DVT_OSPP"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
 
@@ -227,7 +227,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF Price pour MG2S_DVT_OSPP"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
 
@@ -244,7 +244,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF Currency pour MG2S_DVT_OSPP"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
 
@@ -263,7 +263,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF Discount pour MG2S_DVT_OSPP"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
 
@@ -282,7 +282,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF AutoUpdate pour MG2S_DVT_OSPP"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
 
@@ -303,7 +303,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF OSPP_ID pour MG2S_DVT_SPP1"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
 
@@ -320,7 +320,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF ListNum pour MG2S_DVT_SPP1"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
 
@@ -337,7 +337,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF Price pour MG2S_DVT_SPP1"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
 
@@ -354,7 +354,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF Currency pour MG2S_DVT_SPP1"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
 
@@ -371,7 +371,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF Discount pour MG2S_DVT_SPP1"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
 
@@ -389,7 +389,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF FromDate pour MG2S_DVT_SPP1"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
 
@@ -415,7 +415,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF ToDate pour MG2S_DVT_SPP1"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
 
@@ -432,7 +432,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF AutoUpdate pour MG2S_DVT_SPP1"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
 
@@ -453,7 +453,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF SPP1_ID pour MG2S_DVT_SPP2"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
 
@@ -472,7 +472,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF Price pour MG2S_DVT_SPP2"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
 
@@ -499,7 +499,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF Price pour MG2S_DVT_SPP2"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
 
@@ -516,7 +516,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF Currency pour MG2S_DVT_SPP2"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
 
@@ -533,7 +533,7 @@ Partial Public Class clsModuleBaseReference
                     LastErrorSource = "Création UDF Discount pour MG2S_DVT_SPP2"
                     Return False
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserFields) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFields)
                 Modif = True
             End If
 
