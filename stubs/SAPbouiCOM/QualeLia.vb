@@ -2,7 +2,7 @@
 ' stand-in's core: event filters (Application.GetFilter/SetFilter, EventFilters, EventFilter, FormType), a
 ' person's right click with the choice of a context menu entry, Application.SendKeys, Application.OpenForm (a
 ' standard document form with its items "8", the document number, and "1"), a form's context menu (Form.Menu),
-' a grid's per-cell settings (Grid.CommonSetting), and the update mode that a value entered in a grid gives.
+' a grid's per-cell settings (Grid.CommonSetting: a cell set not editable refuses a person's typing).
 Namespace SAPbouiCOM
     Public Enum BoFormObjectEnum
         fo_Invoice = 13
@@ -33,13 +33,23 @@ Namespace SAPbouiCOM
         Public Function RaiseRightClickEvent(ByVal info As ContextMenuInfo, ByVal MenuUID As String) As Boolean
             Dim bubble As Boolean = True
             info.BeforeAction = True
-            RaiseEvent RightClickEvent(info, bubble)
+            InHandlers += 1
+            Try
+                RaiseEvent RightClickEvent(info, bubble)
+            Finally
+                InHandlers -= 1
+            End Try
             If Not bubble Then Return False
             Dim chosen As Boolean = MenuIndex.ContainsKey(MenuUID) AndAlso MenuIndex(MenuUID).Enabled
             If chosen Then ActivateMenuItem(MenuUID)
             info.BeforeAction = False
             info.ActionSuccess = True
-            RaiseEvent RightClickEvent(info, bubble)
+            InHandlers += 1
+            Try
+                RaiseEvent RightClickEvent(info, bubble)
+            Finally
+                InHandlers -= 1
+            End Try
             Return chosen
         End Function
 
@@ -141,19 +151,5 @@ Namespace SAPbouiCOM
         Public Sub SetCellEditable(ByVal Row As Integer, ByVal Col As Integer, ByVal Editable As Boolean)
             If Editable Then NotEditable.Remove(Row & "," & Col) Else NotEditable.Add(Row & "," & Col)
         End Sub
-    End Class
-End Namespace
-
-Namespace SAPbouiCOM
-    Partial Public Class DataTable
-        ''' <summary>Shown by a grid of its form whose item affects the form mode: a value entered there puts a form
-        ''' in OK mode in update mode (DataTable.SetValue), as the client does.</summary>
-        Friend Function ShownInGrid() As Boolean
-            For i As Integer = 0 To Form.Items.Count - 1
-                Dim g As Grid = TryCast(Form.Items.Item(i).Specific, Grid)
-                If g IsNot Nothing AndAlso g.DataTable Is Me AndAlso Form.Items.Item(i).AffectsFormMode Then Return True
-            Next
-            Return False
-        End Function
     End Class
 End Namespace
