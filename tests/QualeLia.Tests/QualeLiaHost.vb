@@ -29,8 +29,8 @@ Friend Class QualeLiaHost
     End Sub
 
     ''' <summary>A rule of @SYMETIX_DIMAJ_DOCL.</summary>
-    Public Sub AddRule(ByVal code As String, ByVal formType As String, ByVal field As String, Optional ByVal diProp As String = "", Optional ByVal check As String = "", Optional ByVal descr As String = "")
-        Exec("INSERT INTO ""@SYMETIX_DIMAJ_DOCL"" (""Code"", ""Name"", ""U_FormType"", ""U_SQL_FieldName"", ""U_DI_PropName"", ""U_SQL_CHECK"", ""U_FieldDescr"") VALUES (@p0, @p0, @p1, @p2, @p3, @p4, @p5)", code, formType, field, diProp, check, descr)
+    Public Sub AddRule(ByVal code As String, ByVal formType As String, ByVal field As String, Optional ByVal diProp As String = "", Optional ByVal check As String = "", Optional ByVal descr As String = "", Optional ByVal closedLine As String = "Y")
+        Exec("INSERT INTO ""@SYMETIX_DIMAJ_DOCL"" (""Code"", ""Name"", ""U_FormType"", ""U_SQL_FieldName"", ""U_DI_PropName"", ""U_SQL_CHECK"", ""U_FieldDescr"", ""U_UPDZU_CLOSEDLINE"") VALUES (@p0, @p0, @p1, @p2, @p3, @p4, @p5, @p6)", code, formType, field, diProp, check, descr, closedLine)
     End Sub
 
     ''' <summary>A document of the customer with one line per item (quantity 2), each based on the same line of

@@ -102,6 +102,21 @@ Public Class QualeLiaTests
     End Sub
 
     <Fact>
+    Public Sub Tool_KeepsClosedLinesReadOnlyForTheRulesThatDoNotAllowThem()
+        Using h As New QualeLiaHost()
+            h.AddRule("R1", "149", "Remarque", closedLine:="N")
+            h.AddRule("D1", "149", "Dscription", diProp:="ItemDescription")
+            Dim qut As Integer = h.AddDoc(SAPbobsCOM.BoObjectTypes.oQuotations, {"A1", "A2"})
+            h.AddDoc(SAPbobsCOM.BoObjectTypes.oOrders, {"A1"}, 23, qut)
+            Dim dt As SAPbouiCOM.DataTable = QualeLiaHost.Grid(h.OpenTool(SAPbouiCOM.BoFormObjectEnum.fo_Quotation, qut)).DataTable
+            Assert.Equal("C", dt.GetValue("LineStatus", 0))
+            Assert.Throws(Of Runtime.InteropServices.COMException)(Sub() dt.SetValue("R1", 0, "Trop tard"))
+            dt.SetValue("R1", 1, "Encore ouverte")
+            dt.SetValue("D1", 0, "Article A1 bis")
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Tool_CarriesAChangedValueToTheTargetDocument()
         Using h As New QualeLiaHost()
             h.AddRule("R1", "149", "Remarque")
