@@ -32,7 +32,7 @@ Module Program
         Dim rs As SAPbobsCOM.Recordset = comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         If Not MG2S_SBOClass.SBOTools.UDFExists("INV1", "Remarque") Then
             Dim fld As SAPbobsCOM.UserFieldsMD = comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            fld.TableName = "RDR1" : fld.Name = "Remarque" : fld.Description = "Remarque" : fld.Size = 100
+            fld.TableName = "INV1" : fld.Name = "Remarque" : fld.Description = "Remarque" : fld.Size = 100
             If fld.Add() <> 0 Then Throw New Exception(comp.GetLastErrorDescription)
         End If
         rs.DoQuery("SELECT 1 FROM ""@SYMETIX_DIMAJ_DOCL"" WHERE ""Code""=@p0", "REM")

@@ -1,6 +1,6 @@
 ' Stand-in members of SAP Business One's DI API (SAPbobsCOM) that 003_QualeLia calls beyond the stand-in's core:
-' SBObob.GetFieldValidValues, Documents.Update, and the user fields of marketing document lines, which the client
-' keeps once for all the line tables (recorded in CUFD under INV1, a column in each line table).
+' SBObob.GetFieldValidValues, Documents.Update, Company.UserSignature, and a user field of the marketing documents'
+' rows added on INV1, which gets its column in every document line table.
 Namespace SAPbobsCOM
     Partial Public Class SBObob
         ''' <summary>The valid values of a user field (FieldName with its "U_"): value, description.</summary>
@@ -56,11 +56,11 @@ Namespace SAPbobsCOM
     Partial Public Class UserFieldsMD
         Private Shared ReadOnly DocLineTables As String() = {"QUT1", "RDR1", "DLN1", "RDN1", "INV1", "RIN1", "DPI1", "PQT1", "POR1", "PDN1", "RPD1", "PCH1", "RPC1", "DPO1", "DRF1"}
 
-        ''' <summary>The tables that get the column of a field of table tid: every marketing document line table of the
-        ''' company file for INV1, else tid.</summary>
+        ''' <summary>The tables that get the column of a field of table tid: for INV1 (the rows of the marketing documents),
+        ''' every document line table of the company file that lacks it; else tid.</summary>
         Private Function ColumnTables(ByVal tid As String) As List(Of String)
             If tid <> "INV1" Then Return New List(Of String) From {tid}
-            Return DocLineTables.Where(Function(t) _Comp.TableColumns(t).Count > 0).ToList
+            Return DocLineTables.Where(Function(t) _Comp.TableColumns(t).Count > 0 AndAlso Not _Comp.TableColumns(t).Exists(Function(c) c.Key = "U_" & Name)).ToList
         End Function
     End Class
 End Namespace

@@ -100,7 +100,6 @@ Namespace SAPbobsCOM
         ''' <summary>CUFD's TableID: a user table as "@NAME" (given with or without "@"), a system table as is.</summary>
         Private Function TableID() As String
             If TableName.StartsWith("@") Then Return TableName
-            If DocLineTables.Contains(TableName.ToUpperInvariant) Then Return "INV1"
             If CInt(_Comp.Scalar("SELECT COUNT(*) FROM OUTB WHERE ""TableName""=@p0", TableName)) > 0 Then Return "@" & TableName
             Return TableName
         End Function

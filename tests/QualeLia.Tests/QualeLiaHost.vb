@@ -23,7 +23,7 @@ Friend Class QualeLiaHost
         Ext.sboapp = App : Ext.sbocomp = Comp : Ext.sboforms = App.Forms : Ext.adocnSBO = Cn
         Exec("INSERT INTO OCRD (""CardCode"", ""CardName"", ""CardType"") VALUES (@p0, @p1, 'C')", "C0001", "Client")
         Dim uf As SAPbobsCOM.UserFieldsMD = Comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-        uf.TableName = "RDR1" : uf.Name = "Remarque" : uf.Description = "Remarque" : uf.Size = 100
+        uf.TableName = "INV1" : uf.Name = "Remarque" : uf.Description = "Remarque" : uf.Size = 100
         If uf.Add() <> 0 Then Throw New Exception(Comp.GetLastErrorDescription)
         If pInstall AndAlso Not (Ext.CheckInstall(False) AndAlso Ext.LoadFilter()) Then Throw New Exception(Ext.LastErrorDesc)
     End Sub
