@@ -1671,7 +1671,7 @@ OitmEnumConvert:
             rs.DoQuery("Delete from ""@MG2S_DVT_SPP1"" where ""U_OSPP_ID"" not in (Select ""Code"" from ""@MG2S_DVT_OSPP"")")
             rs.DoQuery("Delete from ""@MG2S_DVT_SPP2"" where ""U_SPP1_ID"" not in (Select ""Code"" from ""@MG2S_DVT_SPP1"")")
 
-            rs.DoQuery("Delete from ""@MG2S_DVT_MLT1"" where  UPPER(""U_ItemCode"") not in (Select UPPER(""" & ItemField & """) from ""@MG2S_DVT_OITM"" ) ")
+            rs.DoQuery("Delete from ""@IXVINOR_DVT_MLT1"" where  UPPER(""U_ItemCode"") not in (Select UPPER(""" & ItemField & """) from ""@MG2S_DVT_OITM"" ) ")
             Return 0
 
         Catch ex As Exception

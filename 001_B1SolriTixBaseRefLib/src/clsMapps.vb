@@ -123,22 +123,22 @@ Public Class clsMapps
                         ' so U_UDT_ZU 5 joins AliasID 'Field5'. Rows from ITM10 get a "10."
                         ' prefix on both sides. Price list 3 named Base becomes "Liste px :
                         ' Base" with target "PriceList3".
-                        rst.DoQuery("Select T1.""U_UDT_Prop"" as ""Champ destination"", T2.""AliasID"" as ""ZU_NAME"" from ""@IXVINOR_DVT_OITM_P"" T1 inner join  CUFD T2 on T2.""TableID"" = '@IXVINOR_DVT_OITM' and T2.""AliasID""='Field'" & _
+                        rst.DoQuery("Select T1.""U_UDT_Prop"" as ""Champ destination"", T2.""AliasID"" as ""ZU_NAME"" from ""@MG2S_DVT_OITM_P"" T1 inner join  CUFD T2 on T2.""TableID"" = '@MG2S_DVT_OITM' and T2.""AliasID""='Field'" & _
                                                     IIf(ObjForBaseRef.isB1HVersion, "||", "+") & "cast(T1.""U_UDT_ZU"" as varchar(10)) " & _
                                                     "union all " & _
-                                                    "Select '10.'" & IIf(ObjForBaseRef.isB1HVersion, "||", "+") & "T1.""U_UDT_Prop"" as ""Champ destination"", '10.'" & IIf(ObjForBaseRef.isB1HVersion, "||", "+") & "T2.""AliasID"" as ""ZU_NAME"" from ""@IXVINOR_DVT_ITM10_P"" T1 inner join  CUFD T2 on T2.""TableID"" = '@IXVINOR_DVT_ITM10' and T2.""AliasID""='Field'" & _
+                                                    "Select '10.'" & IIf(ObjForBaseRef.isB1HVersion, "||", "+") & "T1.""U_UDT_Prop"" as ""Champ destination"", '10.'" & IIf(ObjForBaseRef.isB1HVersion, "||", "+") & "T2.""AliasID"" as ""ZU_NAME"" from ""@MG2S_DVT_ITM10_P"" T1 inner join  CUFD T2 on T2.""TableID"" = '@MG2S_DVT_ITM10' and T2.""AliasID""='Field'" & _
                                                     IIf(ObjForBaseRef.isB1HVersion, "||", "+") & "cast(T1.""U_UDT_ZU"" as varchar(10)) " & _
                                                     "union all " & _
                                                     "Select 'Liste px : '" & IIf(ObjForBaseRef.isB1HVersion, "||", "+") & "T1.""ListName"" , 'PriceList'" & IIf(ObjForBaseRef.isB1HVersion, "||", "+") & "cast(T1.""ListNum""   as varchar(10)) from OPLN T1 ORDER BY  ""Champ destination"" ")
                     ElseIf TypeOf ObjForBaseRef Is clsSPPriceForBaseRef Then
                         ' The table prefix is stripped and the alias appended, so alias X of
-                        ' '@IXVINOR_DVT_SPP1' becomes "SPP1.X" on both sides. Linked fields
+                        ' '@MG2S_DVT_SPP1' becomes "SPP1.X" on both sides. Linked fields
                         ' (RTable set) and the ID field are excluded.
-                        rst.DoQuery("select replace(""TableID"" ,'@IXVINOR_DVT_','')" & IIf(ObjForBaseRef.isB1HVersion, "||", "+") & "'.'" & IIf(ObjForBaseRef.isB1HVersion, "||", "+") & """AliasID"" as ""Champ destination"",  replace(""TableID"" ,'@IXVINOR_DVT_','')" & IIf(ObjForBaseRef.isB1HVersion, "||", "+") & "'.'" & IIf(ObjForBaseRef.isB1HVersion, "||", "+") & """AliasID"" as ""ZU_NAME"" from CUFD  " & _
-                                     "where ""TableID"" in ('@IXVINOR_DVT_OSPP','@IXVINOR_DVT_SPP1', '@IXVINOR_DVT_SPP2') " & _
+                        rst.DoQuery("select replace(""TableID"" ,'@MG2S_DVT_','')" & IIf(ObjForBaseRef.isB1HVersion, "||", "+") & "'.'" & IIf(ObjForBaseRef.isB1HVersion, "||", "+") & """AliasID"" as ""Champ destination"",  replace(""TableID"" ,'@MG2S_DVT_','')" & IIf(ObjForBaseRef.isB1HVersion, "||", "+") & "'.'" & IIf(ObjForBaseRef.isB1HVersion, "||", "+") & """AliasID"" as ""ZU_NAME"" from CUFD  " & _
+                                     "where ""TableID"" in ('@MG2S_DVT_OSPP','@MG2S_DVT_SPP1', '@MG2S_DVT_SPP2') " & _
                                      "and coalesce(""RTable"",'') ='' and ""AliasID""<>'ID' ORDER BY ""Champ destination"" ")
                     ElseIf TypeOf ObjForBaseRef Is clsTraductionForBaseRef Then
-                        rst.DoQuery("Select T1.""U_UDT_Prop"" as ""Champ destination"", T2.""AliasID"" as ""ZU_NAME"" from ""@IXVINOR_DVT_OITM_P"" T1 inner join  CUFD T2 on T2.""TableID"" = '@IXVINOR_DVT_OITM' and T2.""AliasID""='Field'" & _
+                        rst.DoQuery("Select T1.""U_UDT_Prop"" as ""Champ destination"", T2.""AliasID"" as ""ZU_NAME"" from ""@MG2S_DVT_OITM_P"" T1 inner join  CUFD T2 on T2.""TableID"" = '@MG2S_DVT_OITM' and T2.""AliasID""='Field'" & _
                                                     IIf(ObjForBaseRef.isB1HVersion, "||", "+") & "cast(T1.""U_UDT_ZU"" as varchar(10)) " & _
                                                     "where T1.""U_UDT_Prop""<> 'ItemCode' and T1.""U_TradEnabled""='Y' ORDER BY  ""Champ destination"" ")
                     ElseIf TypeOf ObjForBaseRef Is clsUserTableForBaseRef Then

@@ -95,7 +95,7 @@ Public Class clsTraductionForBaseRef : Inherits clsObjectForBaseRef
             If _OITMFieldName Is Nothing Then
                 _OITMFieldName = New Hashtable
                 Dim SBORecordSet As SAPbobsCOM.Recordset = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-                SBORecordSet.DoQuery("SELECT ""U_UDT_ZU"", ""U_OITMNAME"" from ""@IXVINOR_DVT_OITM_P"" where COALESCE(""U_OITMNAME"",'')<>'' and ""U_TradEnabled""='Y' ")
+                SBORecordSet.DoQuery("SELECT ""U_UDT_ZU"", ""U_OITMNAME"" from ""@MG2S_DVT_OITM_P"" where COALESCE(""U_OITMNAME"",'')<>'' and ""U_TradEnabled""='Y' ")
                 Do While SBORecordSet.EoF = False
                     _OITMFieldName.Add("Field" & SBORecordSet.Fields.Item(0).Value.ToString.ToUpper, SBORecordSet.Fields.Item(1).Value.ToString)
                     SBORecordSet.MoveNext()
@@ -155,7 +155,7 @@ Public Class clsTraductionForBaseRef : Inherits clsObjectForBaseRef
             If StaticPropCodes Is Nothing Then
                 ' The string concatenation operator is || when isB1HVersion is set and +
                 ' otherwise, as the two database dialects differ.
-                SBORecordSet.DoQuery("Select T2.""AliasID"" as ""ZU_NAME"" from ""@IXVINOR_DVT_OITM_P"" T1 inner join  CUFD T2 on T2.""TableID"" = '@IXVINOR_DVT_OITM' and T2.""AliasID""='Field'" & IIf(isB1HVersion, "||", "+") & "cast(T1.""U_UDT_ZU"" as varchar(10)) where Upper(T1.""U_UDT_Prop"") ='ITEMCODE'")
+                SBORecordSet.DoQuery("Select T2.""AliasID"" as ""ZU_NAME"" from ""@MG2S_DVT_OITM_P"" T1 inner join  CUFD T2 on T2.""TableID"" = '@MG2S_DVT_OITM' and T2.""AliasID""='Field'" & IIf(isB1HVersion, "||", "+") & "cast(T1.""U_UDT_ZU"" as varchar(10)) where Upper(T1.""U_UDT_Prop"") ='ITEMCODE'")
                 If Not SBORecordSet.EoF Then StaticPropCodes = SBORecordSet.Fields.Item(0).Value.ToString
             End If
 
@@ -163,7 +163,7 @@ Public Class clsTraductionForBaseRef : Inherits clsObjectForBaseRef
             ' Replaces the input with the code as stored in the reference table, matched
             ' case-insensitively. An empty result means the item is unknown there, which gives
             ' IGNORE, not ERREUR.
-            ItemCodeTarget = SBOTools.GetSelect("SELECT ""U_" & StaticPropCodes & """ from ""@IXVINOR_DVT_OITM"" where UPPER(""U_" & StaticPropCodes & """)='" & StrClean(ItemCodeTarget.ToUpper, False) & "' ")
+            ItemCodeTarget = SBOTools.GetSelect("SELECT ""U_" & StaticPropCodes & """ from ""@MG2S_DVT_OITM"" where UPPER(""U_" & StaticPropCodes & """)='" & StrClean(ItemCodeTarget.ToUpper, False) & "' ")
 
             If ItemCodeTarget Is Nothing OrElse ItemCodeTarget = "" Then
                 pReturn.SetValue("IGNORE", 0)

@@ -76,7 +76,7 @@ Public Class ModuleBaseRef_frmAssistantCreation
             ' Each property row points to the catalogue field "Field" plus its U_UDT_ZU
             ' number. For example, 12 gives AliasID Field12, read as column U_Field12.
             ' isB1HVersion picks || or + as the string-concatenation syntax.
-            rsetList.DoQuery("Select T1.""U_UDT_Prop"" ""Prop"", T2.""AliasID"" as ""ZU_NAME"" from ""@IXVINOR_OBVODEX_OITM_P"" T1 inner join  CUFD T2 on T2.""TableID"" = '@IXVINOR_OBVODEX_OITM' and T2.""AliasID""='Field'" + IIf(isB1HVersion, "||", "+") + "cast(T1.""U_UDT_ZU"" as varchar(10)) order by 1")
+            rsetList.DoQuery("Select T1.""U_UDT_Prop"" ""Prop"", T2.""AliasID"" as ""ZU_NAME"" from ""@MG2S_DVT_OITM_P"" T1 inner join  CUFD T2 on T2.""TableID"" = '@MG2S_DVT_OITM' and T2.""AliasID""='Field'" + IIf(isB1HVersion, "||", "+") + "cast(T1.""U_UDT_ZU"" as varchar(10)) order by 1")
 
             Dim Props(7) As String
             For i As Integer = 1 To 8
@@ -136,21 +136,21 @@ Public Class ModuleBaseRef_frmAssistantCreation
             WSet = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             ' Every column is hidden first, so a column dropped from the grid stays hidden.
             ' The trailing blank grid row matches no Code and changes nothing.
-            rsetList.DoQuery("Update  ""@IXVINOR_OBVODEX_OITM_P"" set ""U_Aff""='N'")
+            rsetList.DoQuery("Update  ""@MG2S_DVT_OITM_P"" set ""U_Aff""='N'")
             For Line As Integer = 0 To Params.DataTable.Rows.Count - 1
-                rsetList.DoQuery("Update  ""@IXVINOR_OBVODEX_OITM_P""" & _
+                rsetList.DoQuery("Update  ""@MG2S_DVT_OITM_P""" & _
                  "  Set ""U_Aff""='Y' , ""U_OrdreAff""='" & StrClean(Params.DataTable.GetValue("Ordre", Line).ToString, False) & _
                  "', ""U_AffName""='" & StrClean(Params.DataTable.GetValue("Affichage", Line), False) & _
                  "' where ""Code""='" & StrClean(Params.DataTable.GetValue("Colonne", Line), False) & "'")
             Next
-            rsetList.DoQuery("Select ""Code"" from ""@IXVINOR_OBVODEX_OITM_P"" where ""U_Aff"" ='Y' order by ""U_OrdreAff""")
+            rsetList.DoQuery("Select ""Code"" from ""@MG2S_DVT_OITM_P"" where ""U_Aff"" ='Y' order by ""U_OrdreAff""")
             ' Shown columns are renumbered 1..n in their saved order, which closes the gaps
             ' left by removed rows.
             Order = 1
             While Not (rsetList.EoF)
                 ' Updates go through WSet because running another query on rsetList would
                 ' replace the result set being iterated.
-                WSet.DoQuery("Update  ""@IXVINOR_OBVODEX_OITM_P""" & _
+                WSet.DoQuery("Update  ""@MG2S_DVT_OITM_P""" & _
                  "  Set ""U_OrdreAff""='" & Order.ToString & _
                  "' where ""Code""='" & StrClean(rsetList.Fields.Item("Code").Value.ToString, False) & "'")
                 Order += 1
@@ -159,9 +159,9 @@ Public Class ModuleBaseRef_frmAssistantCreation
             ' The create and delete buttons read the item code from the grid column
             ' CorrespOFProps("ItemCode"). ItemCode is therefore forced visible, at order 0 so
             ' it comes first, even when the user left it out.
-            rsetList.DoQuery("Update ""@IXVINOR_OBVODEX_OITM_P"" Set ""U_Aff""='Y' , ""U_OrdreAff""=0, ""U_AffName""='Code Article'  where Upper(""U_UDT_Prop"")='ITEMCODE' and ""U_Aff""<>'Y' ")
+            rsetList.DoQuery("Update ""@MG2S_DVT_OITM_P"" Set ""U_Aff""='Y' , ""U_OrdreAff""=0, ""U_AffName""='Code Article'  where Upper(""U_UDT_Prop"")='ITEMCODE' and ""U_Aff""<>'Y' ")
             ' A blank display name falls back to the property name.
-            rsetList.DoQuery("Update ""@IXVINOR_OBVODEX_OITM_P"" Set  ""U_AffName""=""U_UDT_Prop"" where ""U_Aff""='Y' and coalesce(""U_AffName"",'')=''")
+            rsetList.DoQuery("Update ""@MG2S_DVT_OITM_P"" Set  ""U_AffName""=""U_UDT_Prop"" where ""U_Aff""='Y' and coalesce(""U_AffName"",'')=''")
         Catch ex As Exception
             SetStatusBarMessage("SaveDisplayParams : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
             Return False
@@ -174,22 +174,22 @@ Public Class ModuleBaseRef_frmAssistantCreation
         Try
             Dim rsetList As SAPbobsCOM.Recordset
             rsetList = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            rsetList.DoQuery("Select 1 from ""@IXVINOR_OBVODEX_OITM_P"" T1 Where T1.""U_Aff""='Y' ")
+            rsetList.DoQuery("Select 1 from ""@MG2S_DVT_OITM_P"" T1 Where T1.""U_Aff""='Y' ")
             ' When no column is marked as shown, code, name and group become the defaults with
             ' orders 1 to 3.
             If rsetList.EoF Then
-                rsetList.DoQuery("Update ""@IXVINOR_OBVODEX_OITM_P"" Set ""U_Aff""='Y' , ""U_OrdreAff""=1, ""U_AffName""='Code Article'  where Upper(""U_UDT_Prop"")='ITEMCODE' ")
-                rsetList.DoQuery("Update ""@IXVINOR_OBVODEX_OITM_P"" Set ""U_Aff""='Y' , ""U_OrdreAff""=2, ""U_AffName""='Désignation' where Upper(""U_UDT_Prop"")='ITEMNAME' ")
-                rsetList.DoQuery("Update ""@IXVINOR_OBVODEX_OITM_P"" Set ""U_Aff""='Y' , ""U_OrdreAff""=3, ""U_AffName""='Groupe Article' where Upper(""U_UDT_Prop"")='ITEMSGROUPCODE' ")
+                rsetList.DoQuery("Update ""@MG2S_DVT_OITM_P"" Set ""U_Aff""='Y' , ""U_OrdreAff""=1, ""U_AffName""='Code Article'  where Upper(""U_UDT_Prop"")='ITEMCODE' ")
+                rsetList.DoQuery("Update ""@MG2S_DVT_OITM_P"" Set ""U_Aff""='Y' , ""U_OrdreAff""=2, ""U_AffName""='Désignation' where Upper(""U_UDT_Prop"")='ITEMNAME' ")
+                rsetList.DoQuery("Update ""@MG2S_DVT_OITM_P"" Set ""U_Aff""='Y' , ""U_OrdreAff""=3, ""U_AffName""='Groupe Article' where Upper(""U_UDT_Prop"")='ITEMSGROUPCODE' ")
             End If
 
-            Params.DataTable.ExecuteQuery("Select T1.""Code"" ""Colonne"", ""U_AffName"" ""Affichage"", T1.""U_OrdreAff"" ""Ordre"" from ""@IXVINOR_OBVODEX_OITM_P"" T1 inner join  CUFD T2 on T2.""TableID"" = '@IXVINOR_OBVODEX_OITM' and T2.""AliasID""='Field'" + IIf(isB1HVersion, "||", "+") + "cast(T1.""U_UDT_ZU"" as varchar(10)) Where T1.""U_Aff""='Y' order by T1.""U_OrdreAff"" ")
+            Params.DataTable.ExecuteQuery("Select T1.""Code"" ""Colonne"", ""U_AffName"" ""Affichage"", T1.""U_OrdreAff"" ""Ordre"" from ""@MG2S_DVT_OITM_P"" T1 inner join  CUFD T2 on T2.""TableID"" = '@MG2S_DVT_OITM' and T2.""AliasID""='Field'" + IIf(isB1HVersion, "||", "+") + "cast(T1.""U_UDT_ZU"" as varchar(10)) Where T1.""U_Aff""='Y' order by T1.""U_OrdreAff"" ")
 
             Params.Columns.Item("Colonne").Type = SAPbouiCOM.BoGridColumnType.gct_ComboBox
             Dim Combo As SAPbouiCOM.ComboBoxColumn
             Combo = Params.Columns.Item("Colonne")
             Combo.DisplayType = SAPbouiCOM.BoComboDisplayType.cdt_Description
-            rsetList.DoQuery("Select ""Code"", ""U_UDT_Prop"" from ""@IXVINOR_OBVODEX_OITM_P""  order by 2 ")
+            rsetList.DoQuery("Select ""Code"", ""U_UDT_Prop"" from ""@MG2S_DVT_OITM_P""  order by 2 ")
             ' The empty entry lets a row be cleared, which hides that column when saving.
             Combo.ValidValues.Add("", "")
             While Not (rsetList.EoF)
@@ -275,7 +275,7 @@ Public Class ModuleBaseRef_frmAssistantCreation
             Dim rset As SAPbobsCOM.Recordset
             rset = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
-            rset.DoQuery("Select T1.""Code"" ""Colonne"", ""U_AffName"" ""Affichage"", T2.""AliasID"", T1.""U_UDT_Prop"" from ""@IXVINOR_OBVODEX_OITM_P"" T1 inner join  CUFD T2 on T2.""TableID"" = '@IXVINOR_OBVODEX_OITM' and T2.""AliasID""='Field'" + IIf(isB1HVersion, "||", "+") + "cast(T1.""U_UDT_ZU"" as varchar(10)) Where T1.""U_Aff""='Y' order by T1.""U_OrdreAff"" ")
+            rset.DoQuery("Select T1.""Code"" ""Colonne"", ""U_AffName"" ""Affichage"", T2.""AliasID"", T1.""U_UDT_Prop"" from ""@MG2S_DVT_OITM_P"" T1 inner join  CUFD T2 on T2.""TableID"" = '@MG2S_DVT_OITM' and T2.""AliasID""='Field'" + IIf(isB1HVersion, "||", "+") + "cast(T1.""U_UDT_ZU"" as varchar(10)) Where T1.""U_Aff""='Y' order by T1.""U_OrdreAff"" ")
             While Not (rset.EoF)
                 ' Displayed properties that have no catalogue field in CorrespOFProps are left
                 ' out of the query.
@@ -334,10 +334,10 @@ Public Class ModuleBaseRef_frmAssistantCreation
 
             ' Both left joins must find nothing. The list therefore holds only catalogue items
             ' not yet in OITM, either under the same ItemCode or linked through
-            ' U_SYMETIX_OBVODEX_ItemCode. Items created here drop out of the list on the next
+            ' U_SYMETIX_DVT_ItemCode. Items created here drop out of the list on the next
             ' reload.
-            ReqQuery.Append(" From ""@IXVINOR_OBVODEX_OITM"" T1 Left Join OITM T2 on T2.""ItemCode""=T1.""" + CorrespOFProps("ItemCode") + """  " + _
-                            "LEFT JOIN OITM T3 on T3.""U_SYMETIX_OBVODEX_ItemCode""=T1.""" + CorrespOFProps("ItemCode") + """  " + _
+            ReqQuery.Append(" From ""@MG2S_DVT_OITM"" T1 Left Join OITM T2 on T2.""ItemCode""=T1.""" + CorrespOFProps("ItemCode") + """  " + _
+                            "LEFT JOIN OITM T3 on T3.""U_SYMETIX_DVT_ItemCode""=T1.""" + CorrespOFProps("ItemCode") + """  " + _
                             "Where T3.""ItemCode"" is null and T2.""ItemCode"" is null")
 
             Dim MyDate As SAPbobsCOM.SBObob = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)

@@ -446,7 +446,7 @@ Public Class ModuleBaseRef_frmAssistantImport
                                             ' and the source "3". It is split only when that name
                                             ' exists in the recoding table.
                                             If vVal <> "" AndAlso vVal.Contains("{") Then
-                                                If formdll.GetSelect("SELECT 1 from ""@IXVINOR_OBVODEX_RECOD_REF"" where ""U_Name""='" & clt.StrClean(vVal.Substring(0, vVal.IndexOf("{")), False) & "'") = "1" Then
+                                                If formdll.GetSelect("SELECT 1 from ""@MG2S_DVT_RECOD_REF"" where ""U_Name""='" & clt.StrClean(vVal.Substring(0, vVal.IndexOf("{")), False) & "'") = "1" Then
                                                     iForm.RecodName.Value = vVal.Substring(0, vVal.IndexOf("{"))
                                                     Dim vval2 As String = vVal.Substring(vVal.IndexOf("{") + 1)
                                                     ' Left with Length - 1 drops the closing brace.

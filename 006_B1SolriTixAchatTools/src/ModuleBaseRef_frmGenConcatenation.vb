@@ -29,7 +29,7 @@ Partial Public Class ModuleBaseRef_frmGenConcatenation : Inherits clsSBOForms
         End Try
     End Sub
     Public Sub ReloadRecod()
-        IXVINOR_SBOClass.SBOTools.UI.ComboBox.LoadValidValuesByXML(FormUID, "cRecodName", "Select ""U_Name"" from ""@IXVINOR_DVT_RECOD_REF"" group by ""U_Name""", False)
+        IXVINOR_SBOClass.SBOTools.UI.ComboBox.LoadValidValuesByXML(FormUID, "cRecodName", "Select ""U_Name"" from ""@MG2S_DVT_RECOD_REF"" group by ""U_Name""", False)
         ' "{new}" is added after the load so it follows the loaded names. bDefRecod checks for
         ' this key and passes no name when it is selected.
         CType(SBOForm.Items.Item("cRecodName").Specific, SAPbouiCOM.ComboBox).ValidValues.Add("{new}", "Nouveau")

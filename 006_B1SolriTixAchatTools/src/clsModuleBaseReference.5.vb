@@ -158,7 +158,7 @@ Partial Public Class clsModuleBaseReference
                                                 "WHERE T0.""TableName""='OITM' and COALESCE(T3.""U_SYMETIX_DVT_ItemCode"",'')<>'' and COALESCE(T3.""U_SYMETIX_DVT_ItemCode"",'')<>T3.""ItemCode"" " & vbCrLf, "") &
                                 "UNION ALL  " & vbCrLf &
                                 "SELECT 'REF' as ""SOURCE"", T0.""U_ItemCode"" as ""ItemCode"", T0.""U_FieldName"" ""FieldAlias"", T0.""U_LangCode"" as ""LangCode"", T0.""U_FieldValue"" " & vbCrLf &
-                                "from ""@MG2S_DVT_MLT1"" T0  " & vbCrLf &
+                                "from ""@IXVINOR_DVT_MLT1"" T0  " & vbCrLf &
                                 "LEFT JOIN OITM T1 ON T1.""ItemCode""=T0.""U_ItemCode"" " & vbCrLf &
                                 "LEFT JOIN OITM T2 ON T2.""U_SYMETIX_DVT_ItemCode""=T0.""U_ItemCode"" " & vbCrLf &
                                 "WHERE T2.""ItemCode"" is null and  T1.""ItemCode"" is null ")
