@@ -36,7 +36,7 @@ Public Class clsUserTableForBaseRef
     End Property
 
     Public Overrides Sub GenereErrorFile(ByVal pFileName As String, ByVal pPreviewContainer As Object)
-        GenereErrorFile(pFileName, pPreviewContainer, "#RowNum", TableName)
+        GenereErrorFile(pFileName, pPreviewContainer, "#RowNum", TableName.Substring(1))
     End Sub
     Public Overrides Function ImportToSAP(ByRef pContainer As Object, Optional ByVal NotifyAvancement As dlg_ImportToSAP_NotifyAvancement = Nothing) As Boolean
         If ImportToSAP_SpecificKeyField = "" Then
