@@ -1206,10 +1206,10 @@ Namespace SAPbobsCOM
             Return rs
         End Function
 
-        ''' <summary>The columns of a table: one row per column (name, declared type).</summary>
+        ''' <summary>The columns of a table: one row per column (FieldName, FieldDesc, FieldType as BoFieldTypes).</summary>
         Public Function GetTableFieldList(ByVal TableName As String) As Recordset
             Dim rs As New Recordset(Comp)
-            rs.DoQuery("SELECT name AS ""Name"", type AS ""Type"" FROM pragma_table_info(@p0)", TableName)
+            rs.DoQuery("SELECT name AS ""FieldName"", name AS ""FieldDesc"", CASE WHEN UPPER(type) LIKE '%INT%' THEN 2 WHEN UPPER(type) LIKE 'NUM%' OR UPPER(type) LIKE '%REAL%' OR UPPER(type) LIKE '%FLOA%' OR UPPER(type) LIKE '%DOUB%' THEN 4 WHEN UPPER(type) LIKE '%DATE%' THEN 3 WHEN UPPER(type) LIKE '%CLOB%' THEN 1 ELSE 0 END AS ""FieldType"" FROM pragma_table_info(@p0) ORDER BY cid", TableName)
             Return rs
         End Function
     End Class
