@@ -155,6 +155,27 @@ Public Class clsModuleVente
 
     End Sub
 
+    '*****************************************************************************************
+    '*
+    '* clsModuleVente.InitMenu()
+    '*
+    '*****************************************************************************************
+    Public Overrides Sub InitMenu()
+        '-> Suppression de l'entrée
+        If SBOapp.Menus.Exists("MG2S_SolriTix_Grt") = True Then
+            SBOapp.Menus.RemoveEx("MG2S_SolriTix_Grt")
+        End If
+
+        '-> Chargement du menu (module Ventes - Clients : 2048)
+        Dim MenuXML As String = ""
+        MenuXML &= "<Application>"
+        MenuXML &= "<Menus><action type=""add"">"
+        MenuXML &= "  <Menu Checked=""0"" Enabled=""1"" FatherUID=""2048"" String=""SolriTix : Gratuits"" Type=""1"" UniqueID=""MG2S_SolriTix_Grt""></Menu>"
+        MenuXML &= "</action></Menus>"
+        MenuXML &= "</Application>"
+        SBOapp.LoadBatchActions(MenuXML)
+    End Sub
+
 
     '*****************************************************************************************
     ' clsModuleVente ... c'est le constructeur !
