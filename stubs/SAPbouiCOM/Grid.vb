@@ -8,7 +8,7 @@
 ' of the add-ons' event handlers is a person typing into a cell (Grid.TypeIn).
 Namespace SAPbouiCOM
     Partial Public Class Grid
-        Friend ReadOnly Item As Item
+        Public ReadOnly Item As Item
         Private _DataTable As DataTable
         Private _Version As Integer = -1
         Private ReadOnly _Columns As GridColumns
@@ -377,6 +377,7 @@ Namespace SAPbouiCOM
             Else
                 g.TypeIn(rowIndex, c, Value)
             End If
+            If Form.Mode = BoFormMode.fm_OK_MODE AndAlso ShownInGrid() Then Form.Mode = BoFormMode.fm_UPDATE_MODE
         End Sub
     End Class
 
