@@ -24,7 +24,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
 
             ' If the parameter table is empty, both taxes stay unmanaged and none of the checks
             ' below run.
-            TheRecordSet.DoQuery("Select ""U_GERE_DEEE"", ""U_GERE_SORECOP"" from ""@IXVINOR_DVTC_PARAMS_HA""")
+            TheRecordSet.DoQuery("Select ""U_GERE_DEEE"", ""U_GERE_SORECOP"" from ""@MG2S_DVTC_PARAMS_HA""")
             If Not TheRecordSet.EoF Then
                 GereDEEE = (TheRecordSet.Fields.Item(0).Value = "Y")
                 GereSORECOP = (TheRecordSet.Fields.Item(1).Value = "Y")
@@ -218,7 +218,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                 ' keeps only TEMP followed by a number, so the cast cannot fail. For example, with
                 ' TEMP7 and TEMP12 present, the new key is TEMP13. HANA concatenates with "||" and
                 ' SQL Server with "+".
-                TheRecordSet.DoQuery("Select MAX(cast('0'" + IIf(clsModules.isB1HVersion, "||", "+") + "REPLACE(""U_DocEntry"", 'TEMP','') as integer)) from ""@IXVINOR_LINEID_HA"" where UPPER(""U_DocEntry"") Like('TEMP%') and " + IIf(clsModules.isB1HVersion, "length(ltrim(REPLACE(""U_DocEntry"", 'TEMP',''),' +-.0123456789')) = 0", " isnumeric(REPLACE(""U_DocEntry"", 'TEMP',''))=1"))
+                TheRecordSet.DoQuery("Select MAX(cast('0'" + IIf(clsModules.isB1HVersion, "||", "+") + "REPLACE(""U_DocEntry"", 'TEMP','') as integer)) from ""@MG2S_LINEID_HA"" where UPPER(""U_DocEntry"") Like('TEMP%') and " + IIf(clsModules.isB1HVersion, "length(ltrim(REPLACE(""U_DocEntry"", 'TEMP',''),' +-.0123456789')) = 0", " isnumeric(REPLACE(""U_DocEntry"", 'TEMP',''))=1"))
                 If TheRecordSet.EoF = False Then
                     DocEntryId = "TEMP" & (TheRecordSet.Fields.Item(0).Value + 1).ToString
                 Else
@@ -372,13 +372,13 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                 TheRecordSet2.MoveNext()
             Loop
 
-            ' Same mapping as above, but the source fields come from @IXVINOR_DVTC_LACHL. It is
+            ' Same mapping as above, but the source fields come from @MG2S_DVTC_LACHL. It is
             ' used only for LINK_ACH rows.
             ToVte_Ach = New Hashtable
             TheRecordSet2.DoQuery("Select  'U_'" + IIf(clsModules.isB1HVersion, "||", "+") + "T2.""AliasID"",  'U_'" + IIf(clsModules.isB1HVersion, "||", "+") + "T1.""AliasID"" " + _
                 "from ""@IXVINOR_DT_ZU"" T0 " + _
                 "Inner Join CUFD T1 on T0.""U_ZU_Ach"" = 'U_'" + IIf(clsModules.isB1HVersion, "||", "+") + "T1.""AliasID"" and T1.""TableID"" ='RDR1' " + _
-                "Inner Join CUFD T2 on T0.""U_ZU_Vte_Ach"" = 'U_'" + IIf(clsModules.isB1HVersion, "||", "+") + "T2.""AliasID"" and T2.""TableID"" ='@IXVINOR_DVTC_LACHL' " + _
+                "Inner Join CUFD T2 on T0.""U_ZU_Vte_Ach"" = 'U_'" + IIf(clsModules.isB1HVersion, "||", "+") + "T2.""AliasID"" and T2.""TableID"" ='@MG2S_DVTC_LACHL' " + _
                 "where ""U_Actif""='Y'")
             Do While Not TheRecordSet2.EoF
                 If ToVte_Ach.ContainsKey(TheRecordSet2.Fields.Item(1).Value.ToString) = False Then
@@ -449,7 +449,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                     ChronoProcessGlob = New MG2S_ClassLib.clsChrono(True, True)
                     ' This temporarily holds the source line ID. It is swapped for the purchase
                     ' line ID at 490.
-                    .UserFields.Fields.Item("U_IXVINOR_IDLine").Value = TheRecordSet.Fields.Item("LineNum").Value.ToString
+                    .UserFields.Fields.Item("U_MG2S_IDLine").Value = TheRecordSet.Fields.Item("LineNum").Value.ToString
 
 
 
@@ -488,18 +488,18 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                 End With
 
                 ' Locate the sales line that supplies the custom fields. Ordinary rows match on
-                ' U_IXVINOR_IDLine. LINK_ACH rows match on U_IXVINOR_DVTC_IDLAL through the
-                ' U_BaseLineNum values in @IXVINOR_DVTC_LACHL.
+                ' U_MG2S_IDLine. LINK_ACH rows match on U_MG2S_DVTC_IDLAL through the
+                ' U_BaseLineNum values in @MG2S_DVTC_LACHL.
                 If DocObjType <> "LINK_ACH" Then
-                    TheRecordSet2.DoQuery("Select TOP 1 * from " & pTableSQLVte & "1 where ""DocEntry"" = '" & dahVte & "' and ""U_IXVINOR_IDLine""='" & MG2S_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "'")
+                    TheRecordSet2.DoQuery("Select TOP 1 * from " & pTableSQLVte & "1 where ""DocEntry"" = '" & dahVte & "' and ""U_MG2S_IDLine""='" & MG2S_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "'")
                 Else
-                    ' On an order, the @IXVINOR_DVTC_LACHL rows are looked up under the order
+                    ' On an order, the @MG2S_DVTC_LACHL rows are looked up under the order
                     ' line's BaseEntry. On a quotation, they are looked up under the quotation
                     ' itself.
                     If pTableSQLVte = "RDR" Then
-                        TheRecordSet2.DoQuery("Select TOP 1 * from RDR1 where ""DocEntry"" = '" & dahVte & "' and ""U_IXVINOR_DVTC_IDLAL"" in (Select ""U_BaseLineNum"" from ""@IXVINOR_DVTC_LACHL"" where  ""U_DocEntry"" = RDR1.""BaseEntry"" and ""U_IXVINOR_IDLine""='" & MG2S_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "')")
+                        TheRecordSet2.DoQuery("Select TOP 1 * from RDR1 where ""DocEntry"" = '" & dahVte & "' and ""U_MG2S_DVTC_IDLAL"" in (Select ""U_BaseLineNum"" from ""@MG2S_DVTC_LACHL"" where  ""U_DocEntry"" = RDR1.""BaseEntry"" and ""U_MG2S_IDLine""='" & MG2S_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "')")
                     Else
-                        TheRecordSet2.DoQuery("Select TOP 1 * from QUT1 where ""DocEntry"" = '" & dahVte & "' and ""U_IXVINOR_DVTC_IDLAL"" in (Select ""U_BaseLineNum"" from ""@IXVINOR_DVTC_LACHL"" where  ""U_DocEntry"" = '" & dahVte & "' and ""U_IXVINOR_IDLine""='" & MG2S_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "')")
+                        TheRecordSet2.DoQuery("Select TOP 1 * from QUT1 where ""DocEntry"" = '" & dahVte & "' and ""U_MG2S_DVTC_IDLAL"" in (Select ""U_BaseLineNum"" from ""@MG2S_DVTC_LACHL"" where  ""U_DocEntry"" = '" & dahVte & "' and ""U_MG2S_IDLine""='" & MG2S_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "')")
                     End If
 
                 End If
@@ -509,16 +509,16 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                     If DocObjType = "LINK_ACH" Then
                         If pTableSQLVte = "RDR" Then
                             ' For orders, the base document's DocEntry replaces dahVte when
-                            ' reading @IXVINOR_DVTC_LACHL at 455.
+                            ' reading @MG2S_DVTC_LACHL at 455.
                             DocEntryIdAchToDel = TheRecordSet2.Fields.Item("BaseEntry").Value.ToString
                         End If
                     End If
                     With TheRecordSet2.Fields
                         If DocObjType <> "LINK_ACH" Then
-                            If .Item("U_IXVINOR_StatutHA").Value = "NC" Then
+                            If .Item("U_MG2S_StatutHA").Value = "NC" Then
                                 ' Status changes are only queued here. They run after the commit
                                 ' at 592, so a failed save leaves the sales lines at NC.
-                                ArticleRecordSet.Add("Update " & pTableSQLVte & "1 set ""U_IXVINOR_StatutHA""= 'AE' where ""DocEntry"" = '" & dahVte & "' and ""U_IXVINOR_IDLine""='" & MG2S_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "'")
+                                ArticleRecordSet.Add("Update " & pTableSQLVte & "1 set ""U_MG2S_StatutHA""= 'AE' where ""DocEntry"" = '" & dahVte & "' and ""U_MG2S_IDLine""='" & MG2S_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "'")
                             End If
 
                         End If
@@ -532,15 +532,15 @@ Partial Public Class ModuleAchat_frmAssistantAchat
 
                 End If
 
-                ' For LINK_ACH rows, fields from @IXVINOR_DVTC_LACHL are written after the
+                ' For LINK_ACH rows, fields from @MG2S_DVTC_LACHL are written after the
                 ' sales-line fields. On any purchase field mapped by both tables, the LACHL value
                 ' wins.
                 If DocObjType = "LINK_ACH" Then
-                    TheRecordSet2.DoQuery("Select TOP 1 * from ""@IXVINOR_DVTC_LACHL"" where ""U_DocEntry"" = '" + IIf(DocEntryIdAchToDel = "", dahVte, DocEntryIdAchToDel) + "' and ""U_IXVINOR_IDLine""='" + MG2S_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) + "'")
+                    TheRecordSet2.DoQuery("Select TOP 1 * from ""@MG2S_DVTC_LACHL"" where ""U_DocEntry"" = '" + IIf(DocEntryIdAchToDel = "", dahVte, DocEntryIdAchToDel) + "' and ""U_MG2S_IDLine""='" + MG2S_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) + "'")
                     If TheRecordSet2.EoF = False Then
                         With TheRecordSet2.Fields
-                            If .Item("U_IXVINOR_StatutHA").Value = "NC" Then
-                                ArticleRecordSet.Add("Update ""@IXVINOR_DVTC_LACHL"" set ""U_IXVINOR_StatutHA""= 'AE' where ""U_DocEntry"" = '" & dahVte & "' and ""U_IXVINOR_IDLine""='" & MG2S_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "'")
+                            If .Item("U_MG2S_StatutHA").Value = "NC" Then
+                                ArticleRecordSet.Add("Update ""@MG2S_DVTC_LACHL"" set ""U_MG2S_StatutHA""= 'AE' where ""U_DocEntry"" = '" & dahVte & "' and ""U_MG2S_IDLine""='" & MG2S_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "'")
                             End If
                             For Each ZuAch As String In ToVte_Ach.Keys
                                 AchDocType.Lines.UserFields.Fields.Item(ZuAch).Value = .Item(ToVte_Ach.Item(ZuAch)).Value
@@ -561,7 +561,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
             ' This transaction stays open until the commit at 592 or a rollback. The line IDs
             ' reserved here, the document save and the links are therefore kept or undone
             ' together. The numeric filter skips non-numeric IDs so the cast cannot fail.
-            TheRecordSet.DoQuery("Select max(Cast(""U_IXVINOR_LineID"" as integer)), coalesce(max(Cast(""Code"" as integer)) ,0)+1 from  ""@IXVINOR_LINEID_HA"" where " + IIf(clsModules.isB1HVersion, "length(ltrim(""U_IXVINOR_LineID"",' +-.0123456789')) = 0", " ISNUMERIC(U_IXVINOR_LineID)=1"))
+            TheRecordSet.DoQuery("Select max(Cast(""U_MG2S_LineID"" as integer)), coalesce(max(Cast(""Code"" as integer)) ,0)+1 from  ""@MG2S_LINEID_HA"" where " + IIf(clsModules.isB1HVersion, "length(ltrim(""U_MG2S_LineID"",' +-.0123456789')) = 0", " ISNUMERIC(U_MG2S_LineID)=1"))
             LnToLnId = 0
             LnId = 0
             If TheRecordSet.EoF = False Then
@@ -579,12 +579,12 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                     pFrmWait.SetMessage(StatusAssitant & vbCrLf & "Creation Lien Ligne " & (Tmpi + 1).ToString & "/" & .Count.ToString)
                     .SetCurrentLine(Tmpi)
 
-                    ' U_IXVINOR_IDLine still holds the source line ID written at 387. It is read
+                    ' U_MG2S_IDLine still holds the source line ID written at 387. It is read
                     ' here before being replaced by the new purchase line ID, so the link source
                     ' is not lost.
-                    TmpStr = CStr(.UserFields.Fields.Item("U_IXVINOR_IDLine").Value)
+                    TmpStr = CStr(.UserFields.Fields.Item("U_MG2S_IDLine").Value)
                     TmpId = clsModuleAchat.SetNewLineID(AchDocType.DocObjectCodeEx, DocEntryId, .ItemCode, LnId, LnToLnId)
-                    .UserFields.Fields.Item("U_IXVINOR_IDLine").Value = TmpId
+                    .UserFields.Fields.Item("U_MG2S_IDLine").Value = TmpId
 
                     CollectionSql = New Microsoft.VisualBasic.Collection
                     ' Several purchase lines can come from the same source line ID. Their new IDs
@@ -635,7 +635,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                     SBOTools.AddLog("Assitant d'achat : Enregistrement du document d'achat : Post Ajout", MsgType.Info)
 
                     SBOTools.AddLog("Assitant d'achat : Enregistrement du document d'achat : Suppression ID Temporaire", MsgType.Detail)
-                    TheRecordSet.DoQuery("Delete from ""@IXVINOR_LINEID_HA"" Where ""U_IXVINOR_LineID""='" & IDLine & "'")
+                    TheRecordSet.DoQuery("Delete from ""@MG2S_LINEID_HA"" Where ""U_MG2S_LineID""='" & IDLine & "'")
 
                     SBOTools.AddLog("Assitant d'achat : Enregistrement du document d'achat : Mise à jour des ID", MsgType.Detail)
 
@@ -643,10 +643,10 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                         ' Rebind the line ID rows from the TEMPn key to the key of the new
                         ' document. Draft keys get a "draft-" prefix so they stay apart from the
                         ' keys of final documents.
-                        TheRecordSet.DoQuery("Update ""@IXVINOR_LINEID_HA"" set ""U_DocEntry""='" & clsModules.sbocomp.GetNewObjectKey & "' where ""U_DocEntry""='" & DocEntryId & "'")
+                        TheRecordSet.DoQuery("Update ""@MG2S_LINEID_HA"" set ""U_DocEntry""='" & clsModules.sbocomp.GetNewObjectKey & "' where ""U_DocEntry""='" & DocEntryId & "'")
 
                     Else
-                        TheRecordSet.DoQuery("Update ""@IXVINOR_LINEID_HA"" set ""U_DocEntry""='draft-" & clsModules.sbocomp.GetNewObjectKey & "' where ""U_DocEntry""='" & DocEntryId & "'")
+                        TheRecordSet.DoQuery("Update ""@MG2S_LINEID_HA"" set ""U_DocEntry""='draft-" & clsModules.sbocomp.GetNewObjectKey & "' where ""U_DocEntry""='" & DocEntryId & "'")
                     End If
 
 

@@ -24,7 +24,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                         '20130906 - [IXVINOR_ASATC_PLf06]+
                         For idxGroup = 1 To 4
                             ' For supplier slot idxGroup, the inner query reads
-                            ' U_IXVINOR_Four, FourName, ShipCardCode and ShipToCode with that
+                            ' U_MG2S_Four, FourName, ShipCardCode and ShipToCode with that
                             ' slot number, so one sales line can give up to four rows.
                             ' Quantities are in stock units. With UseBaseUn 'N', 3 sold units
                             ' of NumPerMsr 12 give 36, and NumInBuy 6 then gives 6 purchase
@@ -37,7 +37,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                             ' the slot's ship partner and address.
                             StrSQL += "SELECT T0.""Nom"" ,T0.""Fournisseur"", Case When T0.""DropShip""='Y' then T0.""Client"" else T0.""LivrCardCode"" end ""Partenaire Livraison"", " & _
                                 "Case When T0.""DropShip""='Y' then T0.""ShipToCode"" else T0.""LivrToCode"" end ""Adresse Livraison"",  " & vbNewLine & _
-                                "T0.""DocEntry"",T0.""ObjType"" , T0.""U_IXVINOR_IDLine"" as ""LineNum"",  T0.""ItemCode"" as ""Article"", T0.""Dscription"" as ""Désignation"",   " & vbNewLine & _
+                                "T0.""DocEntry"",T0.""ObjType"" , T0.""U_MG2S_IDLine"" as ""LineNum"",  T0.""ItemCode"" as ""Article"", T0.""Dscription"" as ""Désignation"",   " & vbNewLine & _
                                 "T0.""WhsCode"" ""Magasin""," & vbNewLine & _
                                 "(T0.""Quantity""* case when coalesce(T0.""UseBaseUn"",'Y') ='N' then T0.""NumPerMsr"" else 1 end)  as ""Qte en Vente (U. stock)"",   " & vbNewLine & _
                                 "Sum(coalesce(Achat.""Quantity"",0) * case when coalesce(Achat.""UseBaseUn"",'Y') ='N' then Achat.""NumPerMsr"" else 1 end) as ""Qte en Achat (U. stock)"",   " & vbNewLine & _
@@ -53,31 +53,31 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                                 "T0.""Devise"" , T0.""VisOrder"" " & vbNewLine & _
                                 "FROM  (" & vbNewLine & _
                                 "	select T1.""ObjType"", OCRD.""CardCode"" as ""Fournisseur"",  " & _
-                                "case when OCRD.""U_IXVINOR_HAFromDoc""='Y' and coalesce(T1.""U_IXVINOR_FourName" & idxGroup.ToString & """ ,'')<>'' then T1.""U_IXVINOR_FourName" & idxGroup.ToString & """ else OCRD.""CardName"" end as ""Nom"", " & _
-                                "T0.""CardCode"" as ""Client"", T0.""ShipToCode"",T0.""DocNum"",T0.""DocEntry"", T1.""U_IXVINOR_IDLine"",T1.""ItemCode"",T2.""LeadTime"", " & _
+                                "case when OCRD.""U_IXVINOR_HAFromDoc""='Y' and coalesce(T1.""U_MG2S_FourName" & idxGroup.ToString & """ ,'')<>'' then T1.""U_MG2S_FourName" & idxGroup.ToString & """ else OCRD.""CardName"" end as ""Nom"", " & _
+                                "T0.""CardCode"" as ""Client"", T0.""ShipToCode"",T0.""DocNum"",T0.""DocEntry"", T1.""U_MG2S_IDLine"",T1.""ItemCode"",T2.""LeadTime"", " & _
                                 "T1.""WhsCode"", T1.""Dscription"",T1.""LineStatus"", T10.""DropShip"" , " & _
                                 "  T1.""UseBaseUn"", T1.""unitMsr"", T1.""NumPerMsr"",T2.""BuyUnitMsr"", T2.""NumInBuy"",  " & vbNewLine & _
                                 "	case when coalesce(OCRN.""CurrCode"",OCRD.""Currency"")='##' then 'EUR' else coalesce(OCRN.""CurrCode"",OCRD.""Currency"") end as ""Devise"" ,  " & vbNewLine & _
-                                "	Sum(T1.""Quantity"") ""Quantity"", Min(coalesce(T1.""ShipDate"",current_timestamp)) as ""Livraison"", Min(T1.""U_IXVINOR_PrixHA""/case when coalesce(""UseBaseUn"",'Y') ='N' then ""NumPerMsr"" else 1 end) as ""Prix"" , " & vbNewLine & _
-                                " T1.""U_IXVINOR_ShipCardCode" & idxGroup.ToString & """ as ""LivrCardCode"" , T1.""U_IXVINOR_ShipToCode" & idxGroup.ToString & """ as ""LivrToCode"" " & vbNewLine & _
+                                "	Sum(T1.""Quantity"") ""Quantity"", Min(coalesce(T1.""ShipDate"",current_timestamp)) as ""Livraison"", Min(T1.""U_MG2S_PrixHA""/case when coalesce(""UseBaseUn"",'Y') ='N' then ""NumPerMsr"" else 1 end) as ""Prix"" , " & vbNewLine & _
+                                " T1.""U_MG2S_ShipCardCode" & idxGroup.ToString & """ as ""LivrCardCode"" , T1.""U_MG2S_ShipToCode" & idxGroup.ToString & """ as ""LivrToCode"" " & vbNewLine & _
                                 "    ,T2.""UgpEntry"", T2.""PUoMEntry"", Min(T1.""DocVisOrder"") ""VisOrder"" " & vbNewLine & _
                                 "	from OQUT T0   " & vbNewLine & _
-                                "	INNER JOIN ""IXVINOR_SELRETIA_vwAchatLiesDevis""(" & ParentDocEntry & ") T1  on T1.""DocEntry""=T0.""DocEntry""" & vbCrLf & _
+                                "	INNER JOIN ""MG2S_DVTC_vwAchatLiesDevis""(" & ParentDocEntry & ") T1  on T1.""DocEntry""=T0.""DocEntry""" & vbCrLf & _
                                 "	INNER JOIN OWHS T10 ON T1.""WhsCode"" = T10.""WhsCode""  " & vbNewLine & _
                                 "	INNER JOIN OITM T2 ON T1.""ItemCode"" = T2.""ItemCode"" and T2.""PrchseItem"" ='Y'  " & vbNewLine & _
-                                "	Left Join OCRN on T1.""U_IXVINOR_DeviseHA""=OCRN.""CurrCode""  " & vbNewLine & _
-                                "	Left Join OCRD on T1.""U_IXVINOR_Four" & idxGroup.ToString & """=OCRD.""CardCode"" and OCRD.""CardType""='S'  " & vbNewLine & _
+                                "	Left Join OCRN on T1.""U_MG2S_DeviseHA""=OCRN.""CurrCode""  " & vbNewLine & _
+                                "	Left Join OCRD on T1.""U_MG2S_Four" & idxGroup.ToString & """=OCRD.""CardCode"" and OCRD.""CardType""='S'  " & vbNewLine & _
                                 "	where  T0.""DocNum""='" & ParentDocNum & "' and T1.""LineStatus""='O' and T0.""CANCELED""='N'  " & vbNewLine & _
-                                "	group by T1.""ObjType"",  OCRD.""CardCode"",case when OCRD.""U_IXVINOR_HAFromDoc""='Y'  and coalesce(T1.""U_IXVINOR_FourName" & idxGroup.ToString & """,'')<>'' then T1.""U_IXVINOR_FourName" & idxGroup.ToString & """  else OCRD.""CardName"" end ," & _
-                                "T0.""CardCode"" , T0.""ShipToCode"", T0.""DocNum"",T0.""DocEntry"",T1.""U_IXVINOR_IDLine"",T1.""ItemCode"",T2.""LeadTime"", T1.""WhsCode"", T1.""Dscription"", T1.""LineStatus"" ,T10.""DropShip"" , " & _
+                                "	group by T1.""ObjType"",  OCRD.""CardCode"",case when OCRD.""U_IXVINOR_HAFromDoc""='Y'  and coalesce(T1.""U_MG2S_FourName" & idxGroup.ToString & """,'')<>'' then T1.""U_MG2S_FourName" & idxGroup.ToString & """  else OCRD.""CardName"" end ," & _
+                                "T0.""CardCode"" , T0.""ShipToCode"", T0.""DocNum"",T0.""DocEntry"",T1.""U_MG2S_IDLine"",T1.""ItemCode"",T2.""LeadTime"", T1.""WhsCode"", T1.""Dscription"", T1.""LineStatus"" ,T10.""DropShip"" , " & _
                                 "T1.""UseBaseUn""," & _
                                 " T1.""unitMsr"", T1.""NumPerMsr"",T2.""BuyUnitMsr"", T2.""NumInBuy"", " & vbNewLine & _
                                 "	case when coalesce(OCRN.""CurrCode"",OCRD.""Currency"")='##' then 'EUR' else coalesce(OCRN.""CurrCode"",OCRD.""Currency"") end  ,   " & vbNewLine & _
-                                "	T1.""U_IXVINOR_ShipCardCode" & idxGroup.ToString & """ , T1.""U_IXVINOR_ShipToCode" & idxGroup.ToString & """  " & vbNewLine & _
+                                "	T1.""U_MG2S_ShipCardCode" & idxGroup.ToString & """ , T1.""U_MG2S_ShipToCode" & idxGroup.ToString & """  " & vbNewLine & _
                                 " ,T2.""UgpEntry"", T2.""PUoMEntry"")T0 " & vbNewLine & _
-                                "Left Join ""IXVINOR_SELRETIA_vwACHATS""(0,'') Achat On Achat.""Vte""= T0.""U_IXVINOR_IDLine"" and T0.""WhsCode""=Achat.""WhsCode"" and T0.""ItemCode""=Achat.""ItemCode""  " & vbNewLine & _
+                                "Left Join ""MG2S_DVTC_vwACHATS""(0,'') Achat On Achat.""Vte""= T0.""U_MG2S_IDLine"" and T0.""WhsCode""=Achat.""WhsCode"" and T0.""ItemCode""=Achat.""ItemCode""  " & vbNewLine & _
                                 "Left Join ""OUOM"" UOM On UOM.""UomEntry""= Case When T0.""UgpEntry""= -1 then -1 else T0.""PUoMEntry"" end " & vbNewLine & _
-                                "where  T0.""U_IXVINOR_IDLine"" in (@ListOfSelected)"
+                                "where  T0.""U_MG2S_IDLine"" in (@ListOfSelected)"
 
                             ' Slot 1 keeps lines with no supplier, so every selected line
                             ' shows at least once. Slots 2 to 4 add a row only when their code
@@ -91,7 +91,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                             ' en Achat (U. stock)", which is 0 when nothing has been bought
                             ' yet.
                             StrSQL += "Group by T0.""ObjType"",  T0.""Fournisseur"" ,T0.""Nom"",Case When T0.""DropShip""='Y' then T0.""Client"" else T0.""LivrCardCode"" end, Case When T0.""DropShip""='Y' then T0.""ShipToCode"" else T0.""LivrToCode"" end, " & _
-                                "T0.""DocEntry"", T0.""U_IXVINOR_IDLine"" ,T0.""ItemCode"", T0.""Dscription"",  T0.""WhsCode"" ," & vbNewLine & _
+                                "T0.""DocEntry"", T0.""U_MG2S_IDLine"" ,T0.""ItemCode"", T0.""Dscription"",  T0.""WhsCode"" ," & vbNewLine & _
                                 "T0.""UgpEntry"",UOM.""UomCode"" ," & vbNewLine & _
                                 "T0.""DropShip"", T0.""Prix"", T0.""Devise"",T0.""Quantity"",T0.""UseBaseUn"",T0.""unitMsr"", T0.""NumPerMsr"" , T0.""BuyUnitMsr"", T0.""NumInBuy"" ,T0.""Livraison"", T0.""LeadTime"", T0.""VisOrder"" "
 
@@ -113,7 +113,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                             ' them.
                             StrSQL += "SELECT T0.""Nom"" ,T0.""Fournisseur"", Case When T0.""DropShip""='Y' then T0.""Client"" else T0.""LivrCardCode"" end ""Partenaire Livraison"", " & _
                             "Case When T0.""DropShip""='Y' then T0.""ShipToCode"" else T0.""LivrToCode"" end ""Adresse Livraison"",  " & vbNewLine & _
-                            "T0.""DocEntry"",T0.""ObjType"",T0.""U_IXVINOR_IDLine"" as ""LineNum"",T0.""ItemCode"" as ""Article"",T0.""Dscription"" as ""Désignation""," & vbNewLine & _
+                            "T0.""DocEntry"",T0.""ObjType"",T0.""U_MG2S_IDLine"" as ""LineNum"",T0.""ItemCode"" as ""Article"",T0.""Dscription"" as ""Désignation""," & vbNewLine & _
                             "T0.""WhsCode"" ""Magasin""," & vbNewLine & _
                             "(T0.""Quantity"" * case when coalesce(T0.""UseBaseUn"",'Y') ='N' then T0.""NumPerMsr"" else 1 end) as ""Qte en Vente (U. stock)""," & vbNewLine & _
                             "Sum(coalesce(Achat.""Quantity"",0) * case when coalesce(Achat.""UseBaseUn"",'Y') ='N' then Achat.""NumPerMsr"" else 1 end) as ""Qte en Achat (U. stock)""," & vbNewLine & _
@@ -128,37 +128,37 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                             "T0.""Prix""*T0.""NumInBuy"" ""Prix""," & vbNewLine & _
                             "T0.""Devise"", T0.""VisOrder"" " & vbNewLine & _
                             "FROM (select T1.""ObjType"",OCRD.""CardCode"" as ""Fournisseur""," & _
-                            "case when OCRD.""U_IXVINOR_HAFromDoc""='Y' and coalesce(T1.""U_IXVINOR_FourName" & idxGroup.ToString & """,'')<>'' then T1.""U_IXVINOR_FourName" & idxGroup.ToString & """ else OCRD.""CardName"" end as ""Nom""," & _
-                            "T0.""CardCode"" as ""Client"",T0.""ShipToCode"",T0.""DocNum"",T0.""DocEntry"",T1.""U_IXVINOR_IDLine"",T1.""ItemCode"",T2.""LeadTime""" & _
+                            "case when OCRD.""U_IXVINOR_HAFromDoc""='Y' and coalesce(T1.""U_MG2S_FourName" & idxGroup.ToString & """,'')<>'' then T1.""U_MG2S_FourName" & idxGroup.ToString & """ else OCRD.""CardName"" end as ""Nom""," & _
+                            "T0.""CardCode"" as ""Client"",T0.""ShipToCode"",T0.""DocNum"",T0.""DocEntry"",T1.""U_MG2S_IDLine"",T1.""ItemCode"",T2.""LeadTime""" & _
                             ",T1.""WhsCode"",T1.""Dscription"",T1.""LineStatus"",T10.""DropShip""," & _
                             "T1.""UseBaseUn"",T1.""unitMsr"",T1.""NumPerMsr"",T2.""BuyUnitMsr"",T2.""NumInBuy""," & vbNewLine & _
                             "	case when coalesce(OCRN.""CurrCode"",OCRD.""Currency"")='##' then 'EUR' else coalesce(OCRN.""CurrCode"",OCRD.""Currency"") end as ""Devise""," & vbNewLine & _
-                            "	Sum(T1.""Quantity"") ""Quantity"",Min(coalesce(T1.""ShipDate"",current_timestamp)) as ""Livraison"",Min(T1.""U_IXVINOR_PrixHA""/case when coalesce(""UseBaseUn"",'Y') ='N' then ""NumPerMsr"" else 1 end) as ""Prix""," & _
+                            "	Sum(T1.""Quantity"") ""Quantity"",Min(coalesce(T1.""ShipDate"",current_timestamp)) as ""Livraison"",Min(T1.""U_MG2S_PrixHA""/case when coalesce(""UseBaseUn"",'Y') ='N' then ""NumPerMsr"" else 1 end) as ""Prix""," & _
                             " " & vbNewLine & _
-                            "    T1.""U_IXVINOR_ShipCardCode" & idxGroup.ToString & """ as ""LivrCardCode"" , T1.""U_IXVINOR_ShipToCode" & idxGroup.ToString & """ as ""LivrToCode"" " & vbNewLine & _
+                            "    T1.""U_MG2S_ShipCardCode" & idxGroup.ToString & """ as ""LivrCardCode"" , T1.""U_MG2S_ShipToCode" & idxGroup.ToString & """ as ""LivrToCode"" " & vbNewLine & _
                             "    ,T2.""UgpEntry"", T2.""PUoMEntry"", Min(T1.""DocVisOrder"") ""VisOrder"" " & vbNewLine & _
                             "	from ORDR T0   " & vbNewLine & _
-                            " 	INNER JOIN ""IXVINOR_SELRETIA_vwAchatLiesCommande""(" & ParentDocEntry & ") T1 on T1.""DocEntry""=T0.""DocEntry""" & vbNewLine & _
+                            " 	INNER JOIN ""MG2S_DVTC_vwAchatLiesCommande""(" & ParentDocEntry & ") T1 on T1.""DocEntry""=T0.""DocEntry""" & vbNewLine & _
                             " 	INNER JOIN OWHS T10 ON T1.""WhsCode"" = T10.""WhsCode"" " & vbNewLine & _
                             " 	INNER JOIN OITM T2 ON T1.""ItemCode"" = T2.""ItemCode"" and T2.""PrchseItem"" ='Y' " & vbNewLine & _
-                            " 	Left Join OCRN on T1.""U_IXVINOR_DeviseHA""=OCRN.""CurrCode"" " & vbNewLine & _
-                            " 	Left Join OCRD on T1.""U_IXVINOR_Four" & idxGroup.ToString & """=OCRD.""CardCode"" and OCRD.""CardType""='S' " & vbNewLine & _
+                            " 	Left Join OCRN on T1.""U_MG2S_DeviseHA""=OCRN.""CurrCode"" " & vbNewLine & _
+                            " 	Left Join OCRD on T1.""U_MG2S_Four" & idxGroup.ToString & """=OCRD.""CardCode"" and OCRD.""CardType""='S' " & vbNewLine & _
                             " 	where T0.""DocEntry""=" & ParentDocEntry & " and T1.""LineStatus""='O' and T0.""CANCELED""='N' " & vbNewLine & _
-                            " 	group by T1.""ObjType"",OCRD.""CardCode"",case when OCRD.""U_IXVINOR_HAFromDoc""='Y' and coalesce(T1.""U_IXVINOR_FourName" & idxGroup.ToString & """,'')<>'' then T1.""U_IXVINOR_FourName" & idxGroup.ToString & """ else OCRD.""CardName"" end,T0.""CardCode""," & _
-                            "T0.""ShipToCode"",T0.""DocNum"",T0.""DocEntry"",T1.""U_IXVINOR_IDLine"",T1.""ItemCode"",T2.""LeadTime""" & _
+                            " 	group by T1.""ObjType"",OCRD.""CardCode"",case when OCRD.""U_IXVINOR_HAFromDoc""='Y' and coalesce(T1.""U_MG2S_FourName" & idxGroup.ToString & """,'')<>'' then T1.""U_MG2S_FourName" & idxGroup.ToString & """ else OCRD.""CardName"" end,T0.""CardCode""," & _
+                            "T0.""ShipToCode"",T0.""DocNum"",T0.""DocEntry"",T1.""U_MG2S_IDLine"",T1.""ItemCode"",T2.""LeadTime""" & _
                             ",T1.""WhsCode"",T1.""Dscription"",T1.""LineStatus"",T10.""DropShip"",T1.""UseBaseUn"",T1.""unitMsr"",T1.""NumPerMsr"",T2.""BuyUnitMsr"",T2.""NumInBuy""," & vbNewLine & _
                             " 	case when coalesce(OCRN.""CurrCode"",OCRD.""Currency"")='##' then 'EUR' else coalesce(OCRN.""CurrCode"",OCRD.""Currency"") end , " & vbNewLine & _
-                            "	T1.""U_IXVINOR_ShipCardCode" & idxGroup.ToString & """ , T1.""U_IXVINOR_ShipToCode" & idxGroup.ToString & """ " & vbNewLine & _
+                            "	T1.""U_MG2S_ShipCardCode" & idxGroup.ToString & """ , T1.""U_MG2S_ShipToCode" & idxGroup.ToString & """ " & vbNewLine & _
                             "    ,T2.""UgpEntry"", T2.""PUoMEntry"")T0 " & vbNewLine & _
-                            "Left Join ""IXVINOR_SELRETIA_vwACHATS""(0,'') Achat On Achat.""Vte""= T0.""U_IXVINOR_IDLine"" and T0.""WhsCode""=Achat.""WhsCode"" and T0.""ItemCode""=Achat.""ItemCode"" " & vbNewLine & _
+                            "Left Join ""MG2S_DVTC_vwACHATS""(0,'') Achat On Achat.""Vte""= T0.""U_MG2S_IDLine"" and T0.""WhsCode""=Achat.""WhsCode"" and T0.""ItemCode""=Achat.""ItemCode"" " & vbNewLine & _
                             "Left Join ""OUOM"" UOM On UOM.""UomEntry""= Case When T0.""UgpEntry""= -1 then -1 else T0.""PUoMEntry"" end " & vbNewLine & _
-                            "where T0.""U_IXVINOR_IDLine"" in (@ListOfSelected) "
+                            "where T0.""U_MG2S_IDLine"" in (@ListOfSelected) "
                             If idxGroup <> 1 Then
                                 StrSQL += " And coalesce(T0.""Fournisseur"",'')<>'' "
                             End If
 
                             StrSQL += "Group by T0.""ObjType"",T0.""Fournisseur"",T0.""Nom"",Case When T0.""DropShip""='Y' then T0.""Client"" else T0.""LivrCardCode"" end, Case When T0.""DropShip""='Y' then T0.""ShipToCode"" else T0.""LivrToCode"" end, " & _
-                            "T0.""DocEntry"",T0.""U_IXVINOR_IDLine"",T0.""ItemCode"", T0.""Dscription"",  T0.""WhsCode"" ," & vbNewLine & _
+                            "T0.""DocEntry"",T0.""U_MG2S_IDLine"",T0.""ItemCode"", T0.""Dscription"",  T0.""WhsCode"" ," & vbNewLine & _
                             "T0.""UgpEntry"",UOM.""UomCode"" ," & vbNewLine & _
                             "T0.""DropShip"", T0.""Prix"", T0.""Devise"",T0.""Quantity"",T0.""UseBaseUn"", T0.""unitMsr"", T0.""NumPerMsr"" ,T0.""BuyUnitMsr"", T0.""NumInBuy"" ,T0.""Livraison"", T0.""LeadTime"", T0.""VisOrder"" "
 
@@ -330,7 +330,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                     ' Quantity in the document currency.
                     StrSQL = "Select ""ObjType"" as ""Type"", Achat.""LineStatus"" as ""Statut""," & _
                             " ""CardCode"" as ""Code F."", ""CardName"" ""Fournisseur"", ""DocEntry"" as "">"", ""DocNum"" ""Document n°"", ""Quantity"" ""Qte"", " & _
-                            " ""unitMsr"" ""Unité"" , ""NumPerMsr""  ""Article par Qte"", ""Quantity""*( case when coalesce(""UseBaseUn"",'Y') ='N' then ""NumPerMsr"" else 1 end) ""Qte de stock"",""Price""*""Quantity"" as ""Montant (Doc)"", ""Currency"" as ""Devise"" from ""IXVINOR_SELRETIA_vwACHATS""(0,'$Vte') Achat "
+                            " ""unitMsr"" ""Unité"" , ""NumPerMsr""  ""Article par Qte"", ""Quantity""*( case when coalesce(""UseBaseUn"",'Y') ='N' then ""NumPerMsr"" else 1 end) ""Qte de stock"",""Price""*""Quantity"" as ""Montant (Doc)"", ""Currency"" as ""Devise"" from ""MG2S_DVTC_vwACHATS""(0,'$Vte') Achat "
                     If ZeGridAchats.Rows.SelectedRows.Count = 1 Then
                         Dim selIdx As Integer = ZeGridAchats.GetDataTableRowIndex(ZeGridAchats.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))
                         ' GetDataTableRowIndex can give a negative index for a row with no

@@ -81,9 +81,9 @@ Partial Public Class ModuleAchat_frmAssistantAchat
             'c'est sale mais je vais boucler. Avec un tableau lignes à checker, pas très opti comme d'habitude mais en urgence on va 
             'dire que ça ira pour cette fois
             oRs.DoQuery("Select ""DocNum"" from POR1 T0 inner join OPOR T2 on T2.""DocEntry"" =T0.""DocEntry""  " & _
-                " where coalesce(T0.""U_IXVINOR_IDLine"",'') <>''  and T2.""CANCELED""='N'  and T2.""DocStatus""='O'  and not exists" & _
-                " (Select 1 from ""@IXVINOR_LINEID_HA"" T1 where T1.""U_DocEntry""=cast(T0.""DocEntry"" as varchar(20))" & _
-                " and  T1.""U_ItemCode""=T0.""ItemCode"" and T1.""U_IXVINOR_LineID""=T0.""U_IXVINOR_IDLine"" and T1.""U_DocType""='22') ")
+                " where coalesce(T0.""U_MG2S_IDLine"",'') <>''  and T2.""CANCELED""='N'  and T2.""DocStatus""='O'  and not exists" & _
+                " (Select 1 from ""@MG2S_LINEID_HA"" T1 where T1.""U_DocEntry""=cast(T0.""DocEntry"" as varchar(20))" & _
+                " and  T1.""U_ItemCode""=T0.""ItemCode"" and T1.""U_MG2S_LineID""=T0.""U_MG2S_IDLine"" and T1.""U_DocType""='22') ")
             ' The query returns one row per matching line, so the same DocNum can come back
             ' several times and be checked more than once.
             While Not oRs.EoF
@@ -117,10 +117,10 @@ Partial Public Class ModuleAchat_frmAssistantAchat
             SBOForm.DataSources.UserDataSources.Item("OpeGenDoc").ValueEx = Objets.LocalGetSetting(AppName, "Config", "OpeGenDoc", "Y")
             oCombo = SBOForm.Items.Item("cAchDocTyp").Specific
             If ParentDocType = "17" Then
-                If SBOTools.GetSelect("Select '1' from ""@IXVINOR_DVTC_PARAMS_HA"" where ""U_RDR_AO""='Y'") = "1" Then
+                If SBOTools.GetSelect("Select '1' from ""@MG2S_DVTC_PARAMS_HA"" where ""U_RDR_AO""='Y'") = "1" Then
                     oCombo.ValidValues.Add("540000006", "Appel d'offre")
                 End If
-                If SBOTools.GetSelect("Select '1' from ""@IXVINOR_DVTC_PARAMS_HA"" where ""U_RDR_POR""='Y'") = "1" Then
+                If SBOTools.GetSelect("Select '1' from ""@MG2S_DVTC_PARAMS_HA"" where ""U_RDR_POR""='Y'") = "1" Then
                     oCombo.ValidValues.Add("22", "Commande d'achat")
                 End If
                 ' With both target types allowed, the default is purchase order ("22") and the
@@ -196,19 +196,19 @@ Partial Public Class ModuleAchat_frmAssistantAchat
             Dim oRs2 As SAPbobsCOM.Recordset
             oRs = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             oRs2 = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            ' This finds purchasable item lines whose U_IXVINOR_Four1 is empty or not a supplier,
+            ' This finds purchasable item lines whose U_MG2S_Four1 is empty or not a supplier,
             ' along with the item's own CardCode from OITM. The ObjType filter means only the
             ' table matching ParentDocType returns rows.
-            oRs.DoQuery("SELECT T1.""ObjType"", T1.""DocEntry"", T1.""LineNum"", T2.""CardCode"" FROM OQUT T0 INNER JOIN QUT1 T1 ON T1.""DocEntry"" = T0.""DocEntry"" INNER JOIN OITM T2 ON T1.""ItemCode"" = T2.""ItemCode"" AND T2.""PrchseItem"" = 'Y' LEFT OUTER JOIN OCRD ON T1.""U_IXVINOR_Four1"" = OCRD.""CardCode"" AND OCRD.""CardType"" = 'S' WHERE OCRD.""CardCode"" IS NULL and T0.""DocNum""='" & Objets.StrClean(ParentDocNum, False) & "' and T0.""ObjType""='" & ParentDocType & _
-             "' union SELECT T1.""ObjType"", T1.""DocEntry"", T1.""LineNum"", T2.""CardCode"" FROM ORDR T0 INNER JOIN RDR1 T1 ON T1.""DocEntry"" = T0.""DocEntry"" INNER JOIN OITM T2 ON T1.""ItemCode"" = T2.""ItemCode"" AND T2.""PrchseItem"" = 'Y' LEFT OUTER JOIN OCRD ON T1.""U_IXVINOR_Four1"" = OCRD.""CardCode"" AND OCRD.""CardType"" = 'S' WHERE OCRD.""CardCode"" IS NULL and T0.""DocNum""='" & Objets.StrClean(ParentDocNum, False) & "' and T0.""ObjType""='" & ParentDocType & "'")
+            oRs.DoQuery("SELECT T1.""ObjType"", T1.""DocEntry"", T1.""LineNum"", T2.""CardCode"" FROM OQUT T0 INNER JOIN QUT1 T1 ON T1.""DocEntry"" = T0.""DocEntry"" INNER JOIN OITM T2 ON T1.""ItemCode"" = T2.""ItemCode"" AND T2.""PrchseItem"" = 'Y' LEFT OUTER JOIN OCRD ON T1.""U_MG2S_Four1"" = OCRD.""CardCode"" AND OCRD.""CardType"" = 'S' WHERE OCRD.""CardCode"" IS NULL and T0.""DocNum""='" & Objets.StrClean(ParentDocNum, False) & "' and T0.""ObjType""='" & ParentDocType & _
+             "' union SELECT T1.""ObjType"", T1.""DocEntry"", T1.""LineNum"", T2.""CardCode"" FROM ORDR T0 INNER JOIN RDR1 T1 ON T1.""DocEntry"" = T0.""DocEntry"" INNER JOIN OITM T2 ON T1.""ItemCode"" = T2.""ItemCode"" AND T2.""PrchseItem"" = 'Y' LEFT OUTER JOIN OCRD ON T1.""U_MG2S_Four1"" = OCRD.""CardCode"" AND OCRD.""CardType"" = 'S' WHERE OCRD.""CardCode"" IS NULL and T0.""DocNum""='" & Objets.StrClean(ParentDocNum, False) & "' and T0.""ObjType""='" & ParentDocType & "'")
             If Not oRs.EoF Then
                 If sboapp.MessageBox("Certains fournisseurs ne sont pas définis. Souhaitez vous renseigner à la place le fournisseur définis dans la fiche article?", 1, "Oui", "Non") = 1 Then
                     While Not oRs.EoF
                         ' Both updates run for every row; the ObjType condition leaves only the
                         ' table of the source document affected.
-                        oRs2.DoQuery("Update QUT1 set ""U_IXVINOR_Four1""='" & Objets.StrClean(oRs.Fields.Item("CardCode").Value.ToString, False) & "' where ""DocEntry""=" & oRs.Fields.Item("DocEntry").Value.ToString & " and ""LineNum""=" & oRs.Fields.Item("LineNum").Value.ToString & _
+                        oRs2.DoQuery("Update QUT1 set ""U_MG2S_Four1""='" & Objets.StrClean(oRs.Fields.Item("CardCode").Value.ToString, False) & "' where ""DocEntry""=" & oRs.Fields.Item("DocEntry").Value.ToString & " and ""LineNum""=" & oRs.Fields.Item("LineNum").Value.ToString & _
                                      " and ""ObjType""=" & oRs.Fields.Item("ObjType").Value.ToString)
-                        oRs2.DoQuery("Update RDR1 set ""U_IXVINOR_Four1""='" & Objets.StrClean(oRs.Fields.Item("CardCode").Value.ToString, False) & "' where ""DocEntry""=" & oRs.Fields.Item("DocEntry").Value.ToString & " and ""LineNum""=" & oRs.Fields.Item("LineNum").Value.ToString & _
+                        oRs2.DoQuery("Update RDR1 set ""U_MG2S_Four1""='" & Objets.StrClean(oRs.Fields.Item("CardCode").Value.ToString, False) & "' where ""DocEntry""=" & oRs.Fields.Item("DocEntry").Value.ToString & " and ""LineNum""=" & oRs.Fields.Item("LineNum").Value.ToString & _
                                      " and ""ObjType""=" & oRs.Fields.Item("ObjType").Value.ToString)
                         oRs.MoveNext()
                     End While
@@ -217,7 +217,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
             If ParentDocType = "17" Then
                 ' This only warns. The assistant still opens when quantities differ from the
                 ' original quote.
-                oRs.DoQuery("select 1 from ""IXVINOR_DVTC_vwAchatLiesCommande"" (" & ParentDocEntry & ") where coalesce(""BaseSalQty"", ""SalQty"")<>""SalQty"" and ""ObjType""='LINK_ACH'")
+                oRs.DoQuery("select 1 from ""MG2S_DVTC_vwAchatLiesCommande"" (" & ParentDocEntry & ") where coalesce(""BaseSalQty"", ""SalQty"")<>""SalQty"" and ""ObjType""='LINK_ACH'")
                 If Not oRs.EoF Then
                     sboapp.MessageBox("Attention, les quantités validées en commandes diffèrent de celles du devis d'origine. " & vbCrLf & "Merci d'ajuster les quantités d'articles liés aux lignes de ventes en écarts.")
                 End If
@@ -226,11 +226,11 @@ Partial Public Class ModuleAchat_frmAssistantAchat
             If ParentDocType = "17" Then
                 ' Codes are compared case-insensitively, and a code matching an item's
                 ' U_SYMETIX_DVT_ItemCode counts as existing.
-                oRs.DoQuery("select ""ItemCode"" from ""IXVINOR_DVTC_vwAchatLiesCommande"" (" & ParentDocEntry & _
+                oRs.DoQuery("select ""ItemCode"" from ""MG2S_DVTC_vwAchatLiesCommande"" (" & ParentDocEntry & _
                             ")  where UPPER(""ItemCode"") not in " & _
                             "(Select UPPER(""ItemCode"") from OITM UNION ALL Select UPPER(""U_SYMETIX_DVT_ItemCode"") from OITM) ")
             Else
-                oRs.DoQuery("select ""ItemCode"" from ""IXVINOR_DVTC_vwAchatLiesCommande"" (" & ParentDocEntry & _
+                oRs.DoQuery("select ""ItemCode"" from ""MG2S_DVTC_vwAchatLiesCommande"" (" & ParentDocEntry & _
                             ")  where UPPER(""ItemCode"") not in " & _
                                                         "(Select UPPER(""ItemCode"") from OITM UNION ALL Select UPPER(""U_SYMETIX_DVT_ItemCode"") from OITM) ")
             End If
@@ -261,11 +261,11 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                     Return False
                 End Try
             End If
-            ' This rewrites U_ItemCode on every row of @IXVINOR_DVTC_LACHL, not only on this
+            ' This rewrites U_ItemCode on every row of @MG2S_DVTC_LACHL, not only on this
             ' document's rows, so that it holds the exact OITM code. A row matched
             ' case-insensitively or through U_SYMETIX_DVT_ItemCode gets that item's code, so "abc12"
             ' becomes "ABC12".
-            oRs.DoQuery("UPDATE T1 SET T1.""U_ItemCode"" = T2.""ItemCode"" FROM ""@IXVINOR_DVTC_LACHL"" T1 INNER JOIN OITM T2 ON UPPER(T2.""ItemCode"")=UPPER(T1.""U_ItemCode"") OR T2.""U_SYMETIX_DVT_ItemCode""=T1.""U_ItemCode"" where UPPER(T1.""U_ItemCode"") <> UPPER(T2.""ItemCode"")")
+            oRs.DoQuery("UPDATE T1 SET T1.""U_ItemCode"" = T2.""ItemCode"" FROM ""@MG2S_DVTC_LACHL"" T1 INNER JOIN OITM T2 ON UPPER(T2.""ItemCode"")=UPPER(T1.""U_ItemCode"") OR T2.""U_SYMETIX_DVT_ItemCode""=T1.""U_ItemCode"" where UPPER(T1.""U_ItemCode"") <> UPPER(T2.""ItemCode"")")
 
 
         Catch ex As Exception

@@ -138,19 +138,19 @@ Public Class ModuleAchat_frmLineAchat
             RStmp = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oRecordset)
             RSt.DoQuery("Select V.""DocNum"" as ""Devis"" from PQT1  
 Left Join ( 
-Select V.""U_IXVINOR_IDLine"" ,OQUT.""DocNum"", Case Min(CASE when OQUT.""CANCELED""='Y' then 0 else  
+Select V.""U_MG2S_IDLine"" ,OQUT.""DocNum"", Case Min(CASE when OQUT.""CANCELED""='Y' then 0 else  
 						CASE When T0.""LineStatus"" = 'C' OR OQUT.""DocStatus"" ='C' then 1 else 
 							CASE When T0.""LineType"" = 'A' then 2 else 3 end  
 						end 
 					end) when 0 then 'Annulé' when 1 then 'Cloturé' when 2 then 'Alternatif' else 'En cours' end  ""Statut"" 
 from OQUT  
-inner join ""IXVINOR_DVTC_vwAchatLiesDevis""(0) T0 on T0.""DocEntry""=OQUT.""DocEntry""
-Inner join ""@IXVINOR_LINEID_HA"" T1 on T0.""U_IXVINOR_IDLine""=T1.""U_IXVINOR_LineID"" and T1.""U_DocEntry""=cast(T0.""DocEntry""  as Varchar(20)) and T1.""U_DocType""=T0.""ObjType"" and T1.""U_ItemCode""=T0.""ItemCode""       
-inner join ""@IXVINOR_LINKS""  T2 on T2.""U_LineID_Vte""=T0.""U_IXVINOR_IDLine""  
-Inner join (Select T0.""U_IXVINOR_IDLine"", T0.""DocEntry""  from PQT1 T0  
-Inner join ""@IXVINOR_LINEID_HA"" T1 on T0.""U_IXVINOR_IDLine""=T1.""U_IXVINOR_LineID"" and T1.""U_DocEntry""=cast(T0.""DocEntry"" as Varchar(20)) and T1.""U_DocType""=T0.""ObjType"" and T1.""U_ItemCode""=T0.""ItemCode"" 
+inner join ""MG2S_DVTC_vwAchatLiesDevis""(0) T0 on T0.""DocEntry""=OQUT.""DocEntry""
+Inner join ""@MG2S_LINEID_HA"" T1 on T0.""U_MG2S_IDLine""=T1.""U_MG2S_LineID"" and T1.""U_DocEntry""=cast(T0.""DocEntry""  as Varchar(20)) and T1.""U_DocType""=T0.""ObjType"" and T1.""U_ItemCode""=T0.""ItemCode""       
+inner join ""@MG2S_LINKS""  T2 on T2.""U_LineID_Vte""=T0.""U_MG2S_IDLine""  
+Inner join (Select T0.""U_MG2S_IDLine"", T0.""DocEntry""  from PQT1 T0  
+Inner join ""@MG2S_LINEID_HA"" T1 on T0.""U_MG2S_IDLine""=T1.""U_MG2S_LineID"" and T1.""U_DocEntry""=cast(T0.""DocEntry"" as Varchar(20)) and T1.""U_DocType""=T0.""ObjType"" and T1.""U_ItemCode""=T0.""ItemCode"" 
 WHERE T0.""DocEntry""='" & ParentDocKey & "' )  V  
-on V.""U_IXVINOR_IDLine""=T2.""U_LineID_Ach"" group by V.""U_IXVINOR_IDLine"",OQUT.""DocNum"")V on V.""U_IXVINOR_IDLine"" = PQT1.""U_IXVINOR_IDLine""   
+on V.""U_MG2S_IDLine""=T2.""U_LineID_Ach"" group by V.""U_MG2S_IDLine"",OQUT.""DocNum"")V on V.""U_MG2S_IDLine"" = PQT1.""U_MG2S_IDLine""   
 where ""DocEntry""='" & ParentDocKey & "' and ""Quantity""<>0 ")
 
             ' Unlike the grid query, this scan also covers closed parent lines. The first
@@ -162,7 +162,7 @@ where ""DocEntry""='" & ParentDocKey & "' and ""Quantity""<>0 ")
                     ReplaceItems = False
                     Exit While
                 End If
-                RStmp.DoQuery("Select 1 from QUT1 INNER JOIN OQUT On QUT1.""DocEntry""=OQUT.""DocEntry"" where OQUT.""DocNum""='" & StrClean(RSt.Fields.Item(0).Value.ToString, False) & "' and exists (Select 1 from ""@IXVINOR_DVTC_LACHL"" where ""U_DocEntry""=QUT1.""DocEntry"" and ""U_BaseLineNum""=QUT1.""U_IXVINOR_DVTC_IDLAL"" ) ")
+                RStmp.DoQuery("Select 1 from QUT1 INNER JOIN OQUT On QUT1.""DocEntry""=OQUT.""DocEntry"" where OQUT.""DocNum""='" & StrClean(RSt.Fields.Item(0).Value.ToString, False) & "' and exists (Select 1 from ""@MG2S_DVTC_LACHL"" where ""U_DocEntry""=QUT1.""DocEntry"" and ""U_BaseLineNum""=QUT1.""U_MG2S_DVTC_IDLAL"" ) ")
                 If Not RStmp.EoF Then
                     MG2S_SBOClass.SBOTools.SetStatusBarMessage("Le devis n°" & RSt.Fields.Item(0).Value.ToString & " contient des achats liés, il ne sera pas possible de modifier les articles lors de la mise à jour.", SAPbouiCOM.BoMessageTime.bmt_Medium, False)
                     ReplaceItems = False
@@ -193,19 +193,19 @@ INNER JOIN OITM ON OITM.""ItemCode"" = PQT1.""ItemCode""
 LEFT JOIN OUOM T0 ON  PQT1.""UomEntry"" = T0.""UomEntry"" 
 LEFT JOIN OUOM T1 ON  COALESCE(OITM.""IUoMEntry"", -1) = T1.""UomEntry"" 
 Left Join ( 
-Select V.""U_IXVINOR_IDLine"" ,OQUT.""DocNum"", Case Min(CASE when OQUT.""CANCELED""='Y' then 0 else  
+Select V.""U_MG2S_IDLine"" ,OQUT.""DocNum"", Case Min(CASE when OQUT.""CANCELED""='Y' then 0 else  
 						CASE When T0.""LineStatus"" = 'C' OR OQUT.""DocStatus"" ='C' then 1 else 
 							CASE When T0.""LineType"" = 'A' then 2 else 3 end  
 						end 
 					end) when 0 then 'Annulé' when 1 then 'Cloturé' when 2 then 'Alternatif' else 'En cours' end  ""Statut"" 
 from OQUT  
-inner join ""IXVINOR_DVTC_vwAchatLiesDevis""(0) T0 on T0.""DocEntry""=OQUT.""DocEntry""
-Inner join ""@IXVINOR_LINEID_HA"" T1 on T0.""U_IXVINOR_IDLine""=T1.""U_IXVINOR_LineID"" and T1.""U_DocEntry""=cast(T0.""DocEntry"" as Varchar(20)) and T1.""U_DocType""=T0.""ObjType"" and T1.""U_ItemCode""=T0.""ItemCode""       
-inner join ""@IXVINOR_LINKS""  T2 on T2.""U_LineID_Vte""=T0.""U_IXVINOR_IDLine""  
-Inner join (Select T0.""U_IXVINOR_IDLine"", T0.""DocEntry""  from PQT1 T0  
-Inner join ""@IXVINOR_LINEID_HA"" T1 on T0.""U_IXVINOR_IDLine""=T1.""U_IXVINOR_LineID"" and T1.""U_DocEntry""=cast(T0.""DocEntry""  as Varchar(20)) and T1.""U_DocType""=T0.""ObjType"" and T1.""U_ItemCode""=T0.""ItemCode"" 
+inner join ""MG2S_DVTC_vwAchatLiesDevis""(0) T0 on T0.""DocEntry""=OQUT.""DocEntry""
+Inner join ""@MG2S_LINEID_HA"" T1 on T0.""U_MG2S_IDLine""=T1.""U_MG2S_LineID"" and T1.""U_DocEntry""=cast(T0.""DocEntry"" as Varchar(20)) and T1.""U_DocType""=T0.""ObjType"" and T1.""U_ItemCode""=T0.""ItemCode""       
+inner join ""@MG2S_LINKS""  T2 on T2.""U_LineID_Vte""=T0.""U_MG2S_IDLine""  
+Inner join (Select T0.""U_MG2S_IDLine"", T0.""DocEntry""  from PQT1 T0  
+Inner join ""@MG2S_LINEID_HA"" T1 on T0.""U_MG2S_IDLine""=T1.""U_MG2S_LineID"" and T1.""U_DocEntry""=cast(T0.""DocEntry""  as Varchar(20)) and T1.""U_DocType""=T0.""ObjType"" and T1.""U_ItemCode""=T0.""ItemCode"" 
 WHERE T0.""DocEntry""='" & ParentDocKey & "' )  V  
-on V.""U_IXVINOR_IDLine"" =T2.""U_LineID_Ach"" group by V.""U_IXVINOR_IDLine"" ,OQUT.""DocNum"")V on V.""U_IXVINOR_IDLine"" = PQT1.""U_IXVINOR_IDLine""   
+on V.""U_MG2S_IDLine"" =T2.""U_LineID_Ach"" group by V.""U_MG2S_IDLine"" ,OQUT.""DocNum"")V on V.""U_MG2S_IDLine"" = PQT1.""U_MG2S_IDLine""   
 where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1.""LineStatus""='O' ORDER BY 3 ")
 
                 For i As Integer = 0 To ZeGridLines.Columns.Count - 1
@@ -277,8 +277,8 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
                 'RecordSet initialisé pour une utilisation ultérieure
                 PriceForm = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oRecordset)
                 ' The new designation is cleared when the typed code is not in
-                ' IXVINOR_DVT_ListeArticles.
-                PriceForm.DoQuery("Select 1 from ""IXVINOR_DVT_ListeArticles"" where ""ItemCode"" ='" & StrClean(pItemCode, False) & "'")
+                ' MG2S_DVT_ListeArticles.
+                PriceForm.DoQuery("Select 1 from ""MG2S_DVT_ListeArticles"" where ""ItemCode"" ='" & StrClean(pItemCode, False) & "'")
                 If PriceForm.EoF Then
                     CType(ZeGridLines.DataTable, SAPbouiCOM.DataTable).SetValue("Nouvelle désignation", Dtrow, "")
                 End If
@@ -319,9 +319,9 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
                 LastLine = CInt(.GetText(eventInfo.Row))
             End With
             LastDoc = CInt(ParentDocKey)
-            If Not SBOForm.Menu.Exists("IXVINOR_NewItem") Then SBOForm.Menu.Add("IXVINOR_NewItem", "Créer article", SAPbouiCOM.BoMenuType.mt_STRING, 0)
+            If Not SBOForm.Menu.Exists("MG2S_NewItem") Then SBOForm.Menu.Add("MG2S_NewItem", "Créer article", SAPbouiCOM.BoMenuType.mt_STRING, 0)
         Else
-            If SBOForm.Menu.Exists("IXVINOR_NewItem") Then SBOForm.Menu.RemoveEx("IXVINOR_NewItem")
+            If SBOForm.Menu.Exists("MG2S_NewItem") Then SBOForm.Menu.RemoveEx("MG2S_NewItem")
         End If
 
     End Sub
@@ -406,7 +406,7 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
 
     ''' <summary>
     ''' This is Shared and takes the form UID, so it can run without the instance. It fills the new
-    ''' code, name and units from IXVINOR_DVT_ListeArticles, and returns False without changing
+    ''' code, name and units from MG2S_DVT_ListeArticles, and returns False without changing
     ''' anything when the code is not there.
     ''' </summary>
     Public Shared Function LoadItemsData(pformUID As String, DtRow As Integer, pItemCode As String) As Boolean
@@ -414,7 +414,7 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
         Dim PriceForm As SAPbobsCOM.Recordset
         'Initialisation du RecordSet pour une utilisation ultérieure
         PriceForm = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oRecordset)
-        PriceForm.DoQuery("Select ""ItemName"", coalesce(""InvntryUom"", '(Aucune)')""InvntryUom"", coalesce(""IUoMEntry"", -1)""IUoMEntry"", coalesce(""BuyUnitMsr"", '(Aucune)')""BuyUnitMsr"", ""PUoMEntry"" ""PUoMEntry"" from ""IXVINOR_DVT_ListeArticles"" where ""ItemCode"" ='" & StrClean(pItemCode, False) & "'")
+        PriceForm.DoQuery("Select ""ItemName"", coalesce(""InvntryUom"", '(Aucune)')""InvntryUom"", coalesce(""IUoMEntry"", -1)""IUoMEntry"", coalesce(""BuyUnitMsr"", '(Aucune)')""BuyUnitMsr"", ""PUoMEntry"" ""PUoMEntry"" from ""MG2S_DVT_ListeArticles"" where ""ItemCode"" ='" & StrClean(pItemCode, False) & "'")
 
         If Not PriceForm.EoF Then
             CType(ZeGridLines.DataTable, SAPbouiCOM.DataTable).SetValue("Nouveau code", DtRow, pItemCode)
@@ -476,14 +476,14 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
             ' × base AltQty) / (inventory AltQty × base BaseQty). Example: inventory row 1 = 12
             ' with base row 1 = 1 gives 12. It stays 1 when the item has no UoM group or no row is
             ' found.
-            PriceForm.DoQuery("Select  (T1.""BaseQty"" *T2.""AltQty"" )/(T1.""AltQty"" * T2.""BaseQty"") FROM ""IXVINOR_DVT_ListeArticles"" T0 INNER JOIN UGP1 T1 ON T0.""UgpEntry""= T1.""UgpEntry"" and T0.""IUoMEntry""=T1.""UomEntry"" INNER JOIN UGP1 T2 ON T0.""UgpEntry""= T2.""UgpEntry"" INNER JOIN OUGP T3 ON T0.""UgpEntry""= T3.""UgpEntry"" and T3.""BaseUom""=T2.""UomEntry"" where ""ItemCode""= '" & StrClean(pItemCode, False) & "'")
+            PriceForm.DoQuery("Select  (T1.""BaseQty"" *T2.""AltQty"" )/(T1.""AltQty"" * T2.""BaseQty"") FROM ""MG2S_DVT_ListeArticles"" T0 INNER JOIN UGP1 T1 ON T0.""UgpEntry""= T1.""UgpEntry"" and T0.""IUoMEntry""=T1.""UomEntry"" INNER JOIN UGP1 T2 ON T0.""UgpEntry""= T2.""UgpEntry"" INNER JOIN OUGP T3 ON T0.""UgpEntry""= T3.""UgpEntry"" and T3.""BaseUom""=T2.""UomEntry"" where ""ItemCode""= '" & StrClean(pItemCode, False) & "'")
             If Not PriceForm.EoF Then OldConv = PriceForm.Fields.Item(0).Value
         End If
 
         NewConv = 1
         ' NewConv stays 1 when the new item has no UoM group.
         If CType(ZeGridLines.DataTable, SAPbouiCOM.DataTable).GetValue("NewGereUM", Dtrow) = "Y" Then
-            PriceForm.DoQuery("Select  (T1.""BaseQty"" *T2.""AltQty"" )/(T1.""AltQty"" * T2.""BaseQty"") FROM ""IXVINOR_DVT_ListeArticles"" T0 INNER JOIN UGP1 T1 ON T0.""UgpEntry""= T1.""UgpEntry"" and T0.""IUoMEntry""=T1.""UomEntry"" INNER JOIN UGP1 T2 ON T0.""UgpEntry""= T2.""UgpEntry"" INNER JOIN OUGP T3 ON T0.""UgpEntry""= T3.""UgpEntry"" and T3.""BaseUom""=T2.""UomEntry"" where ""ItemCode""= '" & StrClean(NewItemCode, False) & "'")
+            PriceForm.DoQuery("Select  (T1.""BaseQty"" *T2.""AltQty"" )/(T1.""AltQty"" * T2.""BaseQty"") FROM ""MG2S_DVT_ListeArticles"" T0 INNER JOIN UGP1 T1 ON T0.""UgpEntry""= T1.""UgpEntry"" and T0.""IUoMEntry""=T1.""UomEntry"" INNER JOIN UGP1 T2 ON T0.""UgpEntry""= T2.""UgpEntry"" INNER JOIN OUGP T3 ON T0.""UgpEntry""= T3.""UgpEntry"" and T3.""BaseUom""=T2.""UomEntry"" where ""ItemCode""= '" & StrClean(NewItemCode, False) & "'")
             If Not PriceForm.EoF Then NewConv = PriceForm.Fields.Item(0).Value
         End If
 
@@ -496,7 +496,7 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
 
             Else
 
-                PriceForm.DoQuery("Select case when coalesce(""NumInBuy"", 0)<=0 then 1 else ""NumInBuy"" end from ""IXVINOR_DVT_ListeArticles"" where ""ItemCode""='" & StrClean(NewItemCode, False) & "'")
+                PriceForm.DoQuery("Select case when coalesce(""NumInBuy"", 0)<=0 then 1 else ""NumInBuy"" end from ""MG2S_DVT_ListeArticles"" where ""ItemCode""='" & StrClean(NewItemCode, False) & "'")
                 If Not PriceForm.EoF Then
                     ' This equals OldConv × NumPerMsr / (NewConv × NumInBuy), and NewConv is 1 in
                     ' this branch. Example: OldConv 1, NumPerMsr 6, NumInBuy 3 give 2. A NumInBuy
@@ -517,7 +517,7 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
             ' This is the number of stock units per purchase unit of the new item: (inventory
             ' AltQty × purchase BaseQty) / (inventory BaseQty × purchase AltQty). Example: stock
             ' unit 1 = 1 base and purchase unit 1 = 6 base give 6.
-            PriceForm.DoQuery("Select (T1.""AltQty"" * T2.""BaseQty"") / (T1.""BaseQty"" *T2.""AltQty"" ) FROM ""IXVINOR_DVT_ListeArticles"" T0 INNER JOIN UGP1 T1 ON T0.""UgpEntry""= T1.""UgpEntry"" and T0.""IUoMEntry""=T1.""UomEntry"" INNER JOIN UGP1 T2 ON T0.""UgpEntry""= T2.""UgpEntry"" and T0.""PUoMEntry""=T2.""UomEntry"" where ""ItemCode""= '" & StrClean(NewItemCode, False) & "'")
+            PriceForm.DoQuery("Select (T1.""AltQty"" * T2.""BaseQty"") / (T1.""BaseQty"" *T2.""AltQty"" ) FROM ""MG2S_DVT_ListeArticles"" T0 INNER JOIN UGP1 T1 ON T0.""UgpEntry""= T1.""UgpEntry"" and T0.""IUoMEntry""=T1.""UomEntry"" INNER JOIN UGP1 T2 ON T0.""UgpEntry""= T2.""UgpEntry"" and T0.""PUoMEntry""=T2.""UomEntry"" where ""ItemCode""= '" & StrClean(NewItemCode, False) & "'")
             If Not PriceForm.EoF Then
 
                 ' This has the same shape as the branch without a UoM group, with the factor above
@@ -564,9 +564,9 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
                 PriceForm = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oRecordset)
 
                 ' This is an optional check. A saved user query named 'Vérification MAJ Prix' in
-                ' category IXVINOR_DVTC runs for each checked line whose item changes, with
+                ' category MG2S_DVTC runs for each checked line whose item changes, with
                 ' @@DocEntry and @@LineNum replaced. Without that query the check is skipped.
-                PriceForm.DoQuery("select ""QString""  from OUQR T1 inner Join OQCN T2 on T1.""QCategory"" = T2.""CategoryId"" where T2.""CatName"" = 'IXVINOR_DVTC' and T1.""QName"" = 'Vérification MAJ Prix' ")
+                PriceForm.DoQuery("select ""QString""  from OUQR T1 inner Join OQCN T2 on T1.""QCategory"" = T2.""CategoryId"" where T2.""CatName"" = 'MG2S_DVTC' and T1.""QName"" = 'Vérification MAJ Prix' ")
                 If Not PriceForm.EoF Then
                     XPathToExecute = PriceForm.Fields.Item(0).Value.ToString
 
@@ -625,9 +625,9 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
                         CloseLock.Add(PriceForm.Fields.Item(0).Value.ToString & "-" & PriceForm.Fields.Item(1).Value.ToString, "")
                     End If
                 End If
-                ' These are the sales quotations linked to any parent line through @IXVINOR_LINKS,
+                ' These are the sales quotations linked to any parent line through @MG2S_LINKS,
                 ' for U_DocType '23' or 'LINK_ACH'.
-                PriceForm.DoQuery("Select ""Series"",""DocNum"" from OQUT where ""DocEntry"" in (Select ""U_DocEntry"" from ""@IXVINOR_LINEID_HA"" where ""U_DocType"" in ('23', 'LINK_ACH') and ""U_IXVINOR_LineID"" in (Select ""U_LineID_Vte"" from ""@IXVINOR_LINKS"" where ""U_LineID_Ach"" in (Select ""U_IXVINOR_IDLine"" from PQT1 where ""DocEntry""='" & ParentDocKey & "') group by ""U_LineID_Vte"")) ")
+                PriceForm.DoQuery("Select ""Series"",""DocNum"" from OQUT where ""DocEntry"" in (Select ""U_DocEntry"" from ""@MG2S_LINEID_HA"" where ""U_DocType"" in ('23', 'LINK_ACH') and ""U_MG2S_LineID"" in (Select ""U_LineID_Vte"" from ""@MG2S_LINKS"" where ""U_LineID_Ach"" in (Select ""U_MG2S_IDLine"" from PQT1 where ""DocEntry""='" & ParentDocKey & "') group by ""U_LineID_Vte"")) ")
                 While Not PriceForm.EoF
                     If Not CloseLock.ContainsKey(PriceForm.Fields.Item(0).Value.ToString & "-" & PriceForm.Fields.Item(1).Value.ToString) Then
                         CloseLock.Add(PriceForm.Fields.Item(0).Value.ToString & "-" & PriceForm.Fields.Item(1).Value.ToString, "")
@@ -659,8 +659,8 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
 
                 ' Every line is first marked NC, and checked lines are set back to OK below. The
                 ' totals, the freight split, vwACHATS and the linked-quotation query all select
-                ' U_IXVINOR_StatutHA = 'OK', so unchecked lines drop out of this run.
-                PriceForm.DoQuery("Update PQT1 Set ""U_IXVINOR_StatutHA""='NC' where ""DocEntry""='" & ParentDocKey & "'")
+                ' U_MG2S_StatutHA = 'OK', so unchecked lines drop out of this run.
+                PriceForm.DoQuery("Update PQT1 Set ""U_MG2S_StatutHA""='NC' where ""DocEntry""='" & ParentDocKey & "'")
                 Dim ItemUpdated As Boolean = False
 
                 Dim ItemForUpdate As New Hashtable
@@ -680,17 +680,17 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
 
                     If IsAtLeastOneChecked Then
 
-                        PriceForm.DoQuery("Update PQT1 Set ""U_IXVINOR_StatutHA""='OK' where ""DocEntry""='" & ParentDocKey & "' and ""LineNum""='" & DocLineNum.ToString & "'")
+                        PriceForm.DoQuery("Update PQT1 Set ""U_MG2S_StatutHA""='OK' where ""DocEntry""='" & ParentDocKey & "' and ""LineNum""='" & DocLineNum.ToString & "'")
 
                         If DocNewItemCode <> "" AndAlso DocOldItemCode <> DocNewItemCode Then
 
-                            PriceForm.DoQuery("Select ""U_IXVINOR_IDLine"" from PQT1 where ""DocEntry""='" & ParentDocKey & "' and ""LineNum""='" & DocLineNum.ToString & "'")
+                            PriceForm.DoQuery("Select ""U_MG2S_IDLine"" from PQT1 where ""DocEntry""='" & ParentDocKey & "' and ""LineNum""='" & DocLineNum.ToString & "'")
                             If Not PriceForm.EoF Then
                                 Dim IDLine As String = PriceForm.Fields.Item(0).Value.ToString
                                 Dim NewConversion As Double = CType(ZeGridLines.DataTable.GetValue("Conversion", LineNum), Double)
 
 
-                                PriceForm.DoQuery("Select case when coalesce(""NumInBuy"", 0)<=0 then 1 else ""NumInBuy"" end, coalesce(""UgpEntry"", -1)""UgpEntry"", coalesce(""IUoMEntry"", -1)""IUoMEntry"", coalesce(""SUoMEntry"", -1)""SUoMEntry"", coalesce(""PUoMEntry"", -1)""PUoMEntry"" from ""IXVINOR_DVT_ListeArticles"" where ""ItemCode""='" & StrClean(DocNewItemCode, False) & "'")
+                                PriceForm.DoQuery("Select case when coalesce(""NumInBuy"", 0)<=0 then 1 else ""NumInBuy"" end, coalesce(""UgpEntry"", -1)""UgpEntry"", coalesce(""IUoMEntry"", -1)""IUoMEntry"", coalesce(""SUoMEntry"", -1)""SUoMEntry"", coalesce(""PUoMEntry"", -1)""PUoMEntry"" from ""MG2S_DVT_ListeArticles"" where ""ItemCode""='" & StrClean(DocNewItemCode, False) & "'")
                                 If Not PriceForm.EoF Then
                                     ' A new item in a UoM group must have default inventory and
                                     ' purchase UoMs. Otherwise the run stops before items are
@@ -718,7 +718,7 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
                                     ItemForUpdate.Add(IDLine, NewItemValue)
                                 End If
 
-                                PriceForm.DoQuery("Select ""U_LineID_Vte"" from ""@IXVINOR_LINKS"" where ""U_LineID_Ach""='" & StrClean(IDLine, False) & "' group by ""U_LineID_Vte"" ")
+                                PriceForm.DoQuery("Select ""U_LineID_Vte"" from ""@MG2S_LINKS"" where ""U_LineID_Ach""='" & StrClean(IDLine, False) & "' group by ""U_LineID_Vte"" ")
                                 While Not PriceForm.EoF
                                     If Not ItemForUpdate.Contains(PriceForm.Fields.Item(0).Value.ToString) Then
                                         ItemForUpdate.Add(PriceForm.Fields.Item(0).Value.ToString, NewItemValue)
@@ -776,7 +776,7 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
 
 
                 ' Only open lines marked OK enter the total that weights the freight split.
-                PriceForm.DoQuery("Select Sum(""LineTotal""), Sum(""TotalFrgn"") from PQT1 where ""LineStatus""='O' and ""U_IXVINOR_StatutHA""='OK' and ""DocEntry""=" & ParentDocKey)
+                PriceForm.DoQuery("Select Sum(""LineTotal""), Sum(""TotalFrgn"") from PQT1 where ""LineStatus""='O' and ""U_MG2S_StatutHA""='OK' and ""DocEntry""=" & ParentDocKey)
                 If Not PriceForm.EoF Then
                     If CurrentDevisDevise <> DeviseSys Then
                         ParentDocTot = CType(PriceForm.Fields.Item(1).Value, Double)
@@ -797,7 +797,7 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
                 Dim LockDoc As Boolean = False
                 ' Closed OK lines are only reported here. The loop below also requires LineStatus
                 ' 'O', so they get no new values.
-                PriceForm.DoQuery("Select 1 from PQT1 where ""LineStatus""='C' and ""U_IXVINOR_StatutHA""='OK' and ""DocEntry""=" & ParentDocKey)
+                PriceForm.DoQuery("Select 1 from PQT1 where ""LineStatus""='C' and ""U_MG2S_StatutHA""='OK' and ""DocEntry""=" & ParentDocKey)
                 If Not PriceForm.EoF Then
                     sboapp.MessageBox("Au moins une ligne de l'appel d'offre est cloturée. Ces lignes ne seront pas mises à jour.", 1, "Ok", "", "")
                     LockDoc = True
@@ -807,7 +807,7 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
                 ' PQT2 rows are the line's own expenses, summed per line, and lines without
                 ' expenses get 0. The Quantity <> 0 filter keeps QteInStock from being zero while
                 ' NumPerMsr is non-zero.
-                PriceForm.DoQuery("Select T0.""LineNum"",T0.""LineTotal"",T0.""TotalFrgn"",""UseBaseUn"",""NumPerMsr"",""Quantity"", SUM(coalesce(T1.""TotalFrgn"",0)) ""FrgnFret"", SUM(coalesce(T1.""LineTotal"",0)) fret from PQT1  T0 left join PQT2 T1 on T0.""LineNum"" = T1.""LineNum"" and T0.""DocEntry""= T1.""DocEntry""  where ""LineStatus""='O' and ""U_IXVINOR_StatutHA""='OK' and T0.""Quantity""<>0 and T0.""DocEntry"" =" & ParentDocKey & " group by T0.""LineNum"",T0.""LineTotal"",T0.""TotalFrgn"",""UseBaseUn"",""NumPerMsr"",""Quantity""")
+                PriceForm.DoQuery("Select T0.""LineNum"",T0.""LineTotal"",T0.""TotalFrgn"",""UseBaseUn"",""NumPerMsr"",""Quantity"", SUM(coalesce(T1.""TotalFrgn"",0)) ""FrgnFret"", SUM(coalesce(T1.""LineTotal"",0)) fret from PQT1  T0 left join PQT2 T1 on T0.""LineNum"" = T1.""LineNum"" and T0.""DocEntry""= T1.""DocEntry""  where ""LineStatus""='O' and ""U_MG2S_StatutHA""='OK' and T0.""Quantity""<>0 and T0.""DocEntry"" =" & ParentDocKey & " group by T0.""LineNum"",T0.""LineTotal"",T0.""TotalFrgn"",""UseBaseUn"",""NumPerMsr"",""Quantity""")
                 While Not PriceForm.EoF
                     Dim LineFretTot As Double
                     Dim UpdateTarifFields As SAPbobsCOM.Fields = PriceForm.Fields
@@ -822,7 +822,7 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
                     End If
                     ' Foreign amounts are used whenever the document currency is not the system
                     ' currency, the same choice as for ParentDocTot and ParentDocFretTot.
-                    ' U_IXVINOR_DeviseHA records that currency.
+                    ' U_MG2S_DeviseHA records that currency.
                     If CurrentDevisDevise <> DeviseSys Then
                         CurrentLineFrgnFrais = UpdateTarifFields.Item("TotalFrgn").Value
                         LineFretTot = UpdateTarifFields.Item("FrgnFret").Value / QteInStock
@@ -850,7 +850,7 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
                     ' PrixHA and FraisHA are stored per stock unit. Example: a LineTotal of 240
                     ' over 120 stock units gives 2, and line expenses of 24 plus a freight share
                     ' of 6 give 0.25.
-                    PriceFormTmp.DoQuery("Update PQT1 Set ""U_IXVINOR_PrixHA""= " & ValClean(CurrentLineFrgnFrais / QteInStock, False, True) & ", ""U_IXVINOR_FraisHA""= " & ValClean(LineFretTot, False, True) & ",  ""U_IXVINOR_DeviseHA""= '" & StrClean(CurrentDevisDevise, False) & "'  where ""LineNum""=" & PriceForm.Fields.Item(0).Value.ToString & " and ""DocEntry""=" & ParentDocKey)
+                    PriceFormTmp.DoQuery("Update PQT1 Set ""U_MG2S_PrixHA""= " & ValClean(CurrentLineFrgnFrais / QteInStock, False, True) & ", ""U_MG2S_FraisHA""= " & ValClean(LineFretTot, False, True) & ",  ""U_MG2S_DeviseHA""= '" & StrClean(CurrentDevisDevise, False) & "'  where ""LineNum""=" & PriceForm.Fields.Item(0).Value.ToString & " and ""DocEntry""=" & ParentDocKey)
                     ParentDocTot -= CurrentLineFrgnFrais
                     UpdateTarifFields = Nothing
                     PriceForm.MoveNext()
@@ -863,7 +863,7 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
 
                 ' This gives one row per linked sales quotation, reached through parent lines
                 ' still marked OK.
-                PriceForm.DoQuery("Select T0.""DocEntry"", OQUT.""CANCELED"" , OQUT.""DocStatus"",OQUT.""DocNum""  from OQUT     INNER JOIN ""IXVINOR_DVTC_vwAchatLiesDevis""(0) T0 on T0.""DocEntry""=OQUT.""DocEntry"" Inner join ""@IXVINOR_LINEID_HA"" T1 on T0.""U_IXVINOR_IDLine""=T1.""U_IXVINOR_LineID"" and T1.""U_DocEntry""=cast(T0.""DocEntry"" as Varchar(20)) and T1.""U_DocType""=T0.""ObjType"" and T1.""U_ItemCode""=T0.""ItemCode""       inner join ""@IXVINOR_LINKS""  T2 on T2.""U_LineID_Vte""=T0.""U_IXVINOR_IDLine""  Inner join (Select T0.""U_IXVINOR_IDLine"", T0.""DocEntry""  from PQT1 T0  Inner join ""@IXVINOR_LINEID_HA"" T1 on T0.""U_IXVINOR_IDLine""=T1.""U_IXVINOR_LineID"" and T1.""U_DocEntry""=cast(T0.""DocEntry""  as Varchar(20)) and T1.""U_DocType""=T0.""ObjType"" and T1.""U_ItemCode""=T0.""ItemCode"" where T0.""U_IXVINOR_StatutHA"" ='OK')  V  on V.""U_IXVINOR_IDLine"" =T2.""U_LineID_Ach""   Where V.""DocEntry"" ='" & ParentDocKey & "'   group by T0.""DocEntry"", OQUT.""CANCELED"" , OQUT.""DocStatus"",OQUT.""DocNum""  ")
+                PriceForm.DoQuery("Select T0.""DocEntry"", OQUT.""CANCELED"" , OQUT.""DocStatus"",OQUT.""DocNum""  from OQUT     INNER JOIN ""MG2S_DVTC_vwAchatLiesDevis""(0) T0 on T0.""DocEntry""=OQUT.""DocEntry"" Inner join ""@MG2S_LINEID_HA"" T1 on T0.""U_MG2S_IDLine""=T1.""U_MG2S_LineID"" and T1.""U_DocEntry""=cast(T0.""DocEntry"" as Varchar(20)) and T1.""U_DocType""=T0.""ObjType"" and T1.""U_ItemCode""=T0.""ItemCode""       inner join ""@MG2S_LINKS""  T2 on T2.""U_LineID_Vte""=T0.""U_MG2S_IDLine""  Inner join (Select T0.""U_MG2S_IDLine"", T0.""DocEntry""  from PQT1 T0  Inner join ""@MG2S_LINEID_HA"" T1 on T0.""U_MG2S_IDLine""=T1.""U_MG2S_LineID"" and T1.""U_DocEntry""=cast(T0.""DocEntry""  as Varchar(20)) and T1.""U_DocType""=T0.""ObjType"" and T1.""U_ItemCode""=T0.""ItemCode"" where T0.""U_MG2S_StatutHA"" ='OK')  V  on V.""U_MG2S_IDLine"" =T2.""U_LineID_Ach""   Where V.""DocEntry"" ='" & ParentDocKey & "'   group by T0.""DocEntry"", OQUT.""CANCELED"" , OQUT.""DocStatus"",OQUT.""DocNum""  ")
 
 
                 tDelayUpdateTarif += chrono.ValueSeconds
@@ -934,11 +934,11 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
                                 If .LineStatus = SAPbobsCOM.BoStatus.bost_Open AndAlso .RemainingOpenQuantity = .Quantity Then
 
                                     chrono.ToString()
-                                    PriceFormTmp.DoQuery("Select * from ""@IXVINOR_DVTC_LACHL"" where ""U_DocEntry""=" & XmlinOPQT.DocEntry.ToString & " and ""U_BaseLineNum""='" & StrClean(ArtUpdateFields.Item("U_IXVINOR_DVTC_IDLAL").Value.ToString, False) & "'")
+                                    PriceFormTmp.DoQuery("Select * from ""@MG2S_DVTC_LACHL"" where ""U_DocEntry""=" & XmlinOPQT.DocEntry.ToString & " and ""U_BaseLineNum""='" & StrClean(ArtUpdateFields.Item("U_MG2S_DVTC_IDLAL").Value.ToString, False) & "'")
 
                                     Dim pArray As New Collection
                                     Dim pIsOK As Boolean = True
-                                    ' Rows in @IXVINOR_DVTC_LACHL for this line mean its purchase
+                                    ' Rows in @MG2S_DVTC_LACHL for this line mean its purchase
                                     ' values are kept there, so they are queued as table updates.
                                     ' Otherwise the line's own IDLine is written onto the document
                                     ' line.
@@ -949,9 +949,9 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
 
                                             ' Only sub-lines with an OK purchase in vwACHATS are
                                             ' kept.
-                                            rst2.DoQuery("Select 1 from ""IXVINOR_DVTC_vwACHATS""(" & ParentDocKey & ",'" & StrClean(PriceFormTmp.Fields.Item("U_IXVINOR_IDLine").Value.ToString, False) & "') V where ""StatutHA""='OK'")
+                                            rst2.DoQuery("Select 1 from ""MG2S_DVTC_vwACHATS""(" & ParentDocKey & ",'" & StrClean(PriceFormTmp.Fields.Item("U_MG2S_IDLine").Value.ToString, False) & "') V where ""StatutHA""='OK'")
                                             If Not rst2.EoF Then
-                                                pArray.Add(PriceFormTmp.Fields.Item("U_IXVINOR_IDLine").Value.ToString)
+                                                pArray.Add(PriceFormTmp.Fields.Item("U_MG2S_IDLine").Value.ToString)
                                             End If
 
                                             PriceFormTmp.MoveNext()
@@ -960,14 +960,14 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
 
                                     Else
 
-                                        PriceFormTmp.DoQuery("Select 1 from ""IXVINOR_DVTC_vwACHATS""(" & ParentDocKey & ",'" & StrClean(ArtUpdateFields.Item("U_IXVINOR_IDLine").Value.ToString, False) & "') V where ""StatutHA""='OK'")
+                                        PriceFormTmp.DoQuery("Select 1 from ""MG2S_DVTC_vwACHATS""(" & ParentDocKey & ",'" & StrClean(ArtUpdateFields.Item("U_MG2S_IDLine").Value.ToString, False) & "') V where ""StatutHA""='OK'")
                                         If Not PriceFormTmp.EoF Then
-                                            pArray.Add(ArtUpdateFields.Item("U_IXVINOR_IDLine").Value.ToString)
+                                            pArray.Add(ArtUpdateFields.Item("U_MG2S_IDLine").Value.ToString)
                                         End If
                                     End If
                                     tDelayUpdateTarif += chrono.ValueSeconds
                                     ' pIsOK chooses the target for every collected ID: either the
-                                    ' document line, or queued statements for @IXVINOR_DVTC_LACHL.
+                                    ' document line, or queued statements for @MG2S_DVTC_LACHL.
                                     For Each AchLineID As String In pArray
                                         chrono.ToString()
                                         If AchLineID <> "" Then
@@ -1011,7 +1011,7 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
 
 
                 ' This runs after every quotation is saved. UpdateDocuments reloads each one by
-                ' DocNum and recomputes prices from IXVINOR_GetLinePrice, which is given document
+                ' DocNum and recomputes prices from MG2S_GetLinePrice, which is given document
                 ' key and line number.
                 If UpdatedOQUT.Count > 0 Then
                     For Each DevisDocNum As String In UpdatedOQUT.Keys
@@ -1081,7 +1081,7 @@ bye:
 
     ''' <summary>
     ''' This reloads an open quotation, or an order for any other doctype, by DocNum and refreshes
-    ''' its fully open lines from IXVINOR_GetLinePrice. A closed or missing document only shows a
+    ''' its fully open lines from MG2S_GetLinePrice. A closed or missing document only shows a
     ''' message. An update failure is reported but not returned to the caller.
     ''' </summary>
     Public Shared Sub UpdateDocuments(doctype As SAPbobsCOM.BoObjectTypes, DocNum As String, DoMargeUpdate As Boolean, DoPriceUpdate As Boolean)
@@ -1116,7 +1116,7 @@ bye:
         For i As Integer = 0 To PriceDoc.Lines.Count - 1
             PriceDoc.Lines.SetCurrentLine(i)
             If PriceDoc.Lines.LineStatus = SAPbobsCOM.BoStatus.bost_Open AndAlso PriceDoc.Lines.RemainingOpenQuantity = PriceDoc.Lines.Quantity Then
-                PriceForm.DoQuery("Select ""GrossBuyPr"", ""UnitPrice"" from ""IXVINOR_GetLinePrice"" (" & PriceDoc.DocObjectCodeEx & "," & PriceDoc.DocEntry.ToString & "," & PriceDoc.Lines.LineNum.ToString & ") ")
+                PriceForm.DoQuery("Select ""GrossBuyPr"", ""UnitPrice"" from ""MG2S_GetLinePrice"" (" & PriceDoc.DocObjectCodeEx & "," & PriceDoc.DocEntry.ToString & "," & PriceDoc.Lines.LineNum.ToString & ") ")
                 If Not PriceForm.EoF Then
                     ' The gross buy price is set only on regular lines.
                     If DoMargeUpdate AndAlso PriceDoc.Lines.LineType = SAPbobsCOM.BoDocLineType.dlt_Regular Then
@@ -1241,10 +1241,10 @@ bye:
                     End If
                     If .LineStatus <> SAPbobsCOM.BoStatus.bost_Close Then
 
-                        If ItemForUpdate.ContainsKey(.UserFields.Fields.Item("U_IXVINOR_IDLine").Value.ToString) Then
-                            Dim ItemValue As Hashtable = CType(ItemForUpdate.Item(.UserFields.Fields.Item("U_IXVINOR_IDLine").Value.ToString), Hashtable)
-                            LinkList.Add("Update ""@IXVINOR_LINEID_HA"" set ""U_ItemCode""='" & StrClean(CStr(ItemValue.Item("NEWITEMCODE")), False) & "' Where ""U_IXVINOR_LineID""='" & StrClean(.UserFields.Fields.Item("U_IXVINOR_IDLine").Value.ToString, False) & "'")
-                            SQLString += ",'" & StrClean(.UserFields.Fields.Item("U_IXVINOR_IDLine").Value.ToString, False) & "'"
+                        If ItemForUpdate.ContainsKey(.UserFields.Fields.Item("U_MG2S_IDLine").Value.ToString) Then
+                            Dim ItemValue As Hashtable = CType(ItemForUpdate.Item(.UserFields.Fields.Item("U_MG2S_IDLine").Value.ToString), Hashtable)
+                            LinkList.Add("Update ""@MG2S_LINEID_HA"" set ""U_ItemCode""='" & StrClean(CStr(ItemValue.Item("NEWITEMCODE")), False) & "' Where ""U_MG2S_LineID""='" & StrClean(.UserFields.Fields.Item("U_MG2S_IDLine").Value.ToString, False) & "'")
+                            SQLString += ",'" & StrClean(.UserFields.Fields.Item("U_MG2S_IDLine").Value.ToString, False) & "'"
                             SBOTools.AddLog("UpdateGenericItems : Ligne " & .LineNum.ToString & " ; Nouvel article : " & CStr(ItemValue.Item("NEWITEMCODE")), 5)
                             .ItemCode = CStr(ItemValue.Item("NEWITEMCODE"))
                             .ItemDescription = CStr(ItemValue.Item("NEWITEMNAME"))
@@ -1329,7 +1329,7 @@ bye:
             FrmWait.SetMessage("1 de 2 : Remplacement des articles en cours ... " & vbNewLine & "Lecture du/des devis ")
             ' The linked sales quotations are those holding a U_DocType '23' line whose ID is
             ' linked to one of the changed purchase lines.
-            PriceForm.DoQuery("Select ""DocEntry"" from OQUT where ""DocEntry"" in (Select ""U_DocEntry"" from ""@IXVINOR_LINEID_HA"" where ""U_DocType""='23' and ""U_IXVINOR_LineID"" in (Select ""U_LineID_Vte"" from ""@IXVINOR_LINKS"" where ""U_LineID_Ach"" in (" & SQLString & ") group by ""U_LineID_Vte""))")
+            PriceForm.DoQuery("Select ""DocEntry"" from OQUT where ""DocEntry"" in (Select ""U_DocEntry"" from ""@MG2S_LINEID_HA"" where ""U_DocType""='23' and ""U_MG2S_LineID"" in (Select ""U_LineID_Vte"" from ""@MG2S_LINKS"" where ""U_LineID_Ach"" in (" & SQLString & ") group by ""U_LineID_Vte""))")
 
             While Not PriceForm.EoF
                 Dim NewXmlOQUTs As SAPbobsCOM.Documents = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
@@ -1347,13 +1347,13 @@ bye:
                 With NewXmlOQUTs.Lines
                     For i As Integer = 0 To .Count - 1
                         .SetCurrentLine(i)
-                        If ItemForUpdate.ContainsKey(.UserFields.Fields.Item("U_IXVINOR_IDLine").Value.ToString) Then
-                            Dim ItemValue As Hashtable = CType(ItemForUpdate.Item(.UserFields.Fields.Item("U_IXVINOR_IDLine").Value.ToString), Hashtable)
+                        If ItemForUpdate.ContainsKey(.UserFields.Fields.Item("U_MG2S_IDLine").Value.ToString) Then
+                            Dim ItemValue As Hashtable = CType(ItemForUpdate.Item(.UserFields.Fields.Item("U_MG2S_IDLine").Value.ToString), Hashtable)
                             PriceFormTmp.DoQuery("Select ""ItemCode"", ""ItemName"", OITM.""NumInSale"",OITM.""SalUnitMsr"",OITM.""UserText"", Coalesce(""SUoMEntry"", -1) ""SUoMEntry"" from OITM where ""ItemCode""='" & StrClean(CStr(ItemValue.Item("NEWITEMCODE")), False) & "'")
                             ' When the new code is not in OITM, the line is left as it was.
                             If Not PriceFormTmp.EoF Then
                                 UpdateItem = True
-                                LinkList.Add("Update ""@IXVINOR_LINEID_HA"" set ""U_ItemCode""='" & StrClean(CStr(ItemValue.Item("NEWITEMCODE")), False) & "' Where ""U_IXVINOR_LineID""='" & StrClean(.UserFields.Fields.Item("U_IXVINOR_IDLine").Value.ToString, False) & "'")
+                                LinkList.Add("Update ""@MG2S_LINEID_HA"" set ""U_ItemCode""='" & StrClean(CStr(ItemValue.Item("NEWITEMCODE")), False) & "' Where ""U_MG2S_LineID""='" & StrClean(.UserFields.Fields.Item("U_MG2S_IDLine").Value.ToString, False) & "'")
                                 SBOTools.AddLog("UpdateGenericItems : Ligne " & .LineNum.ToString & " ; Nouvel article : " & CStr(ItemValue.Item("NEWITEMCODE")), 5)
 
                                 .ItemCode = CStr(ItemValue.Item("NEWITEMCODE"))
@@ -1746,7 +1746,7 @@ ExitFunct:
 
             rst = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oRecordset)
 
-            rst.DoQuery("Select * from ""IXVINOR_DVTC_vwACHATS""(0,'" & StrClean(IDLine, False) & "')  V where ""StatutHA""='OK' ")
+            rst.DoQuery("Select * from ""MG2S_DVTC_vwACHATS""(0,'" & StrClean(IDLine, False) & "')  V where ""StatutHA""='OK' ")
 
             Me.IDLine = IDLine
 
@@ -1758,9 +1758,9 @@ ExitFunct:
 
                 purchaseQteInStock = CType(rst.Fields.Item("Quantity").Value, Double)
                 If rst.Fields.Item("UseBaseUn").Value = "N" Then purchaseQteInStock = CType(purchaseQteInStock * rst.Fields.Item("NumPerMsr").Value, Double)
-                PurPriceSto = CType(rst.Fields.Item("U_IXVINOR_PrixHA").Value, Double)
-                PurFraisSto = CType(rst.Fields.Item("U_IXVINOR_FraisHA").Value, Double)
-                Devise = CType(rst.Fields.Item("U_IXVINOR_DeviseHA").Value, String)
+                PurPriceSto = CType(rst.Fields.Item("U_MG2S_PrixHA").Value, Double)
+                PurFraisSto = CType(rst.Fields.Item("U_MG2S_FraisHA").Value, Double)
+                Devise = CType(rst.Fields.Item("U_MG2S_DeviseHA").Value, String)
                 CardCode = CType(rst.Fields.Item("CardCode").Value, String)
                 CardName = CType(rst.Fields.Item("CardName").Value, String)
                 Rate = CType(rst.Fields.Item("DocRate").Value, Double)
@@ -1780,9 +1780,9 @@ ExitFunct:
                 While Not rst.EoF
 
                     If rst.Fields.Item("DocEntry").Value = ParentDocKey Then
-                        PurPriceSto = CType(rst.Fields.Item("U_IXVINOR_PrixHA").Value, Double)
-                        Devise = CType(rst.Fields.Item("U_IXVINOR_DeviseHA").Value, String)
-                        PurFraisSto = CType(rst.Fields.Item("U_IXVINOR_FraisHA").Value, Double)
+                        PurPriceSto = CType(rst.Fields.Item("U_MG2S_PrixHA").Value, Double)
+                        Devise = CType(rst.Fields.Item("U_MG2S_DeviseHA").Value, String)
+                        PurFraisSto = CType(rst.Fields.Item("U_MG2S_FraisHA").Value, Double)
                         CardCode = CType(rst.Fields.Item("CardCode").Value, String)
                         Frgn = CType(rst.Fields.Item("DocRate").Value, Double)
                         qte = CType(rst.Fields.Item("Quantity").Value, Double)
@@ -1820,13 +1820,13 @@ ExitFunct:
                 PurPriceSto = PurPriceSto * Lines.UnitsOfMeasurment
                 PurFraisSto = PurFraisSto * Lines.UnitsOfMeasurment
             End If
-            Lines.UserFields.Fields.Item("U_IXVINOR_DeviseHA").Value = Devise
-            Lines.UserFields.Fields.Item("U_IXVINOR_PrixHA").Value = PurPriceSto
-            Lines.UserFields.Fields.Item("U_IXVINOR_FraisHA").Value = PurFraisSto
-            Lines.UserFields.Fields.Item("U_IXVINOR_Four").Value = CardCode
-            Lines.UserFields.Fields.Item("U_IXVINOR_FourName").Value = CardName
-            Lines.UserFields.Fields.Item("U_IXVINOR_Rate").Value = Rate
-            Lines.UserFields.Fields.Item("U_IXVINOR_StatutHA").Value = "AR"
+            Lines.UserFields.Fields.Item("U_MG2S_DeviseHA").Value = Devise
+            Lines.UserFields.Fields.Item("U_MG2S_PrixHA").Value = PurPriceSto
+            Lines.UserFields.Fields.Item("U_MG2S_FraisHA").Value = PurFraisSto
+            Lines.UserFields.Fields.Item("U_MG2S_Four").Value = CardCode
+            Lines.UserFields.Fields.Item("U_MG2S_FourName").Value = CardName
+            Lines.UserFields.Fields.Item("U_MG2S_Rate").Value = Rate
+            Lines.UserFields.Fields.Item("U_MG2S_StatutHA").Value = "AR"
             Lines.Quantity = lineQte
 
         End Sub
@@ -1834,7 +1834,7 @@ ExitFunct:
             Dim rst As SAPbobsCOM.Recordset
 
             rst = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oRecordset)
-            rst.DoQuery("Select * from  ""@IXVINOR_DVTC_LACHL"" where  ""U_IXVINOR_IDLine"" = '" & StrClean(IDLine, False) & "'")
+            rst.DoQuery("Select * from  ""@MG2S_DVTC_LACHL"" where  ""U_MG2S_IDLine"" = '" & StrClean(IDLine, False) & "'")
 
             While Not rst.EoF
 
@@ -1842,7 +1842,7 @@ ExitFunct:
                 lineQte = lineQte / rst.Fields.Item("U_NumPerMsr").Value
                 PurPriceSto = PurPriceSto * rst.Fields.Item("U_NumPerMsr").Value
                 PurFraisSto = PurFraisSto * rst.Fields.Item("U_NumPerMsr").Value
-                Dim tmpStr As String = "Update ""@IXVINOR_DVTC_LACHL"" Set ""U_IXVINOR_DeviseHA""= '" & StrClean(Devise, False) & "', ""U_IXVINOR_PrixHA""= " & ValClean(PurPriceSto, False, True) & ", ""U_IXVINOR_FraisHA""= " & ValClean(PurFraisSto, False, True) & ", ""U_IXVINOR_Four""= '" & StrClean(CardCode, False) & "', ""U_IXVINOR_FourName""= '" & StrClean(CardName, False) & "', ""U_IXVINOR_Rate""= " & ValClean(Rate, False, True) & ", ""U_IXVINOR_StatutHA""= 'AR', ""U_Quantity"" = " & ValClean(lineQte, False, True) & " Where ""Code"" = '" & StrClean(rst.Fields.Item("Code").Value.ToString, False) & "' "
+                Dim tmpStr As String = "Update ""@MG2S_DVTC_LACHL"" Set ""U_MG2S_DeviseHA""= '" & StrClean(Devise, False) & "', ""U_MG2S_PrixHA""= " & ValClean(PurPriceSto, False, True) & ", ""U_MG2S_FraisHA""= " & ValClean(PurFraisSto, False, True) & ", ""U_MG2S_Four""= '" & StrClean(CardCode, False) & "', ""U_MG2S_FourName""= '" & StrClean(CardName, False) & "', ""U_MG2S_Rate""= " & ValClean(Rate, False, True) & ", ""U_MG2S_StatutHA""= 'AR', ""U_Quantity"" = " & ValClean(lineQte, False, True) & " Where ""Code"" = '" & StrClean(rst.Fields.Item("Code").Value.ToString, False) & "' "
                 FlushToTableSQL.Add(tmpStr)
                 rst.MoveNext()
 
