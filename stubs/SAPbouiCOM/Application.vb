@@ -125,6 +125,7 @@ Namespace SAPbouiCOM
                 InHandlers -= 1
             End Try
             If Not bubble Then Return
+            OpenDocumentForm(MenuUID)
             ev = New SAPbouiCOM.MenuEvent With {.MenuUID = MenuUID, .BeforeAction = False}
             InHandlers += 1
             Try
