@@ -104,7 +104,20 @@ Namespace SAPbouiCOM
                 _Forms.Register(f)
                 added.Add(f)
             Next
-            _LastBatchResults = "<?xml version=""1.0"" encoding=""UTF-16""?><result><errors/></result>"
+            ' Menu entries: each under its FatherUID (Type 1 entry, 2 popup), at Position or at the end; an entry that
+            ' fails is reported in the batch results, as the client does, and the others are added.
+            Dim errors As String = ""
+            For Each n As Xml.XmlElement In doc.SelectNodes("/Application/Menus/action[@type='add']/Menu")
+                Try
+                    Dim subs As Menus = _Menus.Item(Form.Attr(n, "FatherUID")).SubMenus
+                    Dim pos As Integer
+                    If Not Integer.TryParse(Form.Attr(n, "Position"), pos) OrElse pos < 0 Then pos = subs.Count
+                    subs.Add(Form.Attr(n, "UniqueID"), Form.Attr(n, "String"), CInt(Form.Attr(n, "Type", "1")), pos).Enabled = Form.Attr(n, "Enabled", "1") <> "0"
+                Catch ex As Runtime.InteropServices.COMException
+                    errors &= "<error code=""-1"" descr=""" & Security.SecurityElement.Escape(ex.Message) & """/>"
+                End Try
+            Next
+            _LastBatchResults = "<?xml version=""1.0"" encoding=""UTF-16""?><result><errors>" & errors & "</errors></result>"
             For Each f As Form In added
                 RaiseItemEvent(f, "", BoEventTypes.et_FORM_LOAD, -1, "", False)
             Next
@@ -292,9 +305,18 @@ Namespace SAPbouiCOM
             Return m
         End Function
 
+        ''' <summary>Removes an entry (with its sub-entries) from this menu or, as the client does, from anywhere in its menus.</summary>
         Public Sub RemoveEx(ByVal UniqueID As String)
             Dim m As MenuItem = _Items.Find(Function(x) x.UID = UniqueID)
-            If m Is Nothing Then Throw New Runtime.InteropServices.COMException("Menu - Not found [" & UniqueID & "]", -1)
+            If m Is Nothing Then
+                Dim owner As MenuItem = _App.MenuIndex.Values.FirstOrDefault(Function(p) p.SubMenus._Items.Exists(Function(x) x.UID = UniqueID))
+                If owner Is Nothing Then Throw New Runtime.InteropServices.COMException("Menu - Not found [" & UniqueID & "]", -1)
+                owner.SubMenus.RemoveEx(UniqueID)
+                Return
+            End If
+            While m.SubMenus.Count > 0
+                m.SubMenus.RemoveEx(m.SubMenus.Item(0).UID)
+            End While
             _Items.Remove(m)
             _App.MenuIndex.Remove(UniqueID)
         End Sub

@@ -20,6 +20,9 @@
 '         </specific>
 '       </item>
 '     </action></items>
+'     <ChooseFromListCollection><action type="add">
+'       <ChooseFromList UniqueID="CFL_1" ObjectType="2" MultiSelection="0" IsSystem="0"/>   (ObjectType: the object's number)
+'     </action></ChooseFromListCollection>
 '   </form></action></forms></Application>
 ' An item is shown on pane p when from_pane = to_pane = 0 or from_pane <= p <= to_pane. Item.Specific is the object
 ' of its kind: a class of this assembly named after the kind (Button, EditText, Grid, ComboBox...) built with
@@ -175,6 +178,9 @@ Namespace SAPbouiCOM
                 Next
                 Dim q As Xml.XmlNode = d.SelectSingleNode("Query")
                 If q IsNot Nothing AndAlso q.InnerText.Trim <> "" Then dt.ExecuteQuery(q.InnerText)
+            Next
+            For Each c As Xml.XmlElement In n.SelectNodes("ChooseFromListCollection/action[@type='add']/ChooseFromList[@IsSystem!='1']")
+                f.ChooseFromLists.Add(New ChooseFromListCreationParams With {.UniqueID = Attr(c, "UniqueID"), .ObjectType = Attr(c, "ObjectType"), .MultiSelection = Attr(c, "MultiSelection") = "1"})
             Next
             For Each i As Xml.XmlElement In n.SelectNodes("items/action[@type='add']/item")
                 Dim it As Item = f.Items.Add(Attr(i, "uid"), IntAttr(i, "type", BoFormItemTypes.it_STATIC))

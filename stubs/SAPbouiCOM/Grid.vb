@@ -302,6 +302,11 @@ Namespace SAPbouiCOM
         Public Sub ExecuteQuery(ByVal QueryStr As String)
             Dim rs As SAPbobsCOM.Recordset = Form.App.Company.GetDICompany().GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             rs.DoQuery(QueryStr)
+            Load(rs)
+        End Sub
+
+        ''' <summary>Fills the table (columns and rows) with the rows of a DI recordset.</summary>
+        Friend Sub Load(ByVal rs As SAPbobsCOM.Recordset)
             Columns.List.Clear()
             Data.Clear()
             For i As Integer = 0 To rs.Fields.Count - 1
