@@ -104,20 +104,7 @@ Namespace SAPbouiCOM
                 _Forms.Register(f)
                 added.Add(f)
             Next
-            ' Menu entries: each under its FatherUID (Type 1 entry, 2 popup), at Position or at the end; an entry that
-            ' fails is reported in the batch results, as the client does, and the others are added.
-            Dim errors As String = ""
-            For Each n As Xml.XmlElement In doc.SelectNodes("/Application/Menus/action[@type='add']/Menu")
-                Try
-                    Dim subs As Menus = _Menus.Item(Form.Attr(n, "FatherUID")).SubMenus
-                    Dim pos As Integer
-                    If Not Integer.TryParse(Form.Attr(n, "Position"), pos) OrElse pos < 0 Then pos = subs.Count
-                    subs.Add(Form.Attr(n, "UniqueID"), Form.Attr(n, "String"), CInt(Form.Attr(n, "Type", "1")), pos).Enabled = Form.Attr(n, "Enabled", "1") <> "0"
-                Catch ex As Runtime.InteropServices.COMException
-                    errors &= "<error code=""-1"" descr=""" & Security.SecurityElement.Escape(ex.Message) & """/>"
-                End Try
-            Next
-            _LastBatchResults = "<?xml version=""1.0"" encoding=""UTF-16""?><result><errors>" & errors & "</errors></result>"
+            _LastBatchResults = "<?xml version=""1.0"" encoding=""UTF-16""?><result><errors/></result>"
             For Each f As Form In added
                 RaiseItemEvent(f, "", BoEventTypes.et_FORM_LOAD, -1, "", False)
             Next
