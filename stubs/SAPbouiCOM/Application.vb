@@ -127,6 +127,7 @@ Namespace SAPbouiCOM
                 InHandlers -= 1
             End Try
             If Not bubble Then Return
+            OpenDocumentForm(MenuUID)
             ev = New SAPbouiCOM.MenuEvent With {.MenuUID = MenuUID, .BeforeAction = False}
             InHandlers += 1
             Try
@@ -293,9 +294,18 @@ Namespace SAPbouiCOM
             Return m
         End Function
 
+        ''' <summary>Removes an entry (with its sub-entries) from this menu or, as the client does, from anywhere in its menus.</summary>
         Public Sub RemoveEx(ByVal UniqueID As String)
             Dim m As MenuItem = _Items.Find(Function(x) x.UID = UniqueID)
-            If m Is Nothing Then Throw New Runtime.InteropServices.COMException("Menu - Not found [" & UniqueID & "]", -1)
+            If m Is Nothing Then
+                Dim owner As MenuItem = _App.MenuIndex.Values.FirstOrDefault(Function(p) p.SubMenus._Items.Exists(Function(x) x.UID = UniqueID))
+                If owner Is Nothing Then Throw New Runtime.InteropServices.COMException("Menu - Not found [" & UniqueID & "]", -1)
+                owner.SubMenus.RemoveEx(UniqueID)
+                Return
+            End If
+            While m.SubMenus.Count > 0
+                m.SubMenus.RemoveEx(m.SubMenus.Item(0).UID)
+            End While
             _Items.Remove(m)
             _App.MenuIndex.Remove(UniqueID)
         End Sub
