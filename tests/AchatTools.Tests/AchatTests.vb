@@ -42,6 +42,35 @@ Public Class AchatTests
                                  .ObjectKey = "<?xml version=""1.0"" encoding=""UTF-16"" ?><DocumentParams><DocEntry>" & docEntry & "</DocEntry></DocumentParams>"})
     End Sub
 
+    ''' <summary>Job 16: the start installs dvtc_Achats.o1umd (user tables, the line fields on every document table the
+    ''' module reads, header and partner fields), the DEEE/SORECOP fields and the two formatted searches; CheckSQLInstall
+    ''' stops at its first table function, which SQLite can't create. Installing again changes nothing.</summary>
+    <Fact>
+    Public Sub Install_UserTablesFieldsAndSearches_AgainChangesNothing()
+        Using h As New AchatToolsHost
+            Assert.Equal(New Object() {"IXVINOR_DT_ZU", "MG2S_DVTC_LACHL", "MG2S_DVTC_OITMASS", "MG2S_DVTC_PARAMS", "MG2S_DVTC_PARAMS_HA", "MG2S_LINEID_HA", "MG2S_LINKS"},
+                         h.Rows("SELECT ""TableName"" FROM OUTB WHERE ""TableName"" IN ('IXVINOR_DT_ZU', 'MG2S_DVTC_LACHL', 'MG2S_DVTC_OITMASS', 'MG2S_DVTC_PARAMS', 'MG2S_DVTC_PARAMS_HA', 'MG2S_LINEID_HA', 'MG2S_LINKS') ORDER BY 1").Select(Function(r) r(0)).ToArray)
+            Assert.Equal(New Object() {"DRF1", "POR1", "PQT1", "QUT1", "RDR1"}, h.Rows("SELECT ""TableID"" FROM CUFD WHERE ""AliasID""='MG2S_IDLine' AND ""TableID"" NOT LIKE '@%' ORDER BY 1").Select(Function(r) r(0)).ToArray)
+            Assert.Equal(New List(Of Object()) From {New Object() {"NC", ""}, New Object() {"AE", "AO Envoyé"}, New Object() {"AR", "AO Reçu"}, New Object() {"OK", "Validée"}},
+                         h.Rows("SELECT T1.""FldValue"", T1.""Descr"" FROM CUFD T0 INNER JOIN UFD1 T1 ON T1.""TableID""=T0.""TableID"" AND T1.""FieldID""=T0.""FieldID"" WHERE T0.""TableID""='PQT1' AND T0.""AliasID""='MG2S_StatutHA' ORDER BY T1.""IndexID"""))
+            For Each f As String() In {New String() {"OPQT", "IXVINOR_ValDate"}, New String() {"OPOR", "IXVINOR_ShipToCard"}, New String() {"OCRD", "IXVINOR_HAFromDoc"},
+                                       New String() {"@MG2S_DVTC_PARAMS", "GratuitesActif"}, New String() {"@MG2S_DVTC_PARAMS_HA", "CONF_PRIX"}, New String() {"OEXD", "SYMETIX_TAX"}, New String() {"OITM", "SYMETIX_SORECOP"}}
+                Assert.True(h.Rows("SELECT 1 FROM CUFD WHERE ""TableID""=@p0 AND ""AliasID""=@p1", f(0), f(1)).Count = 1, f(0) & "." & f(1))
+            Next
+            Assert.Equal(New List(Of Object()) From {New Object() {"Liste articles", "MG2S_SelLines", "ZeGrid", "Nouveau code"}, New Object() {"Vérification MAJ Prix", "", "", ""}},
+                         h.Rows("SELECT T0.""QName"", T2.""FormID"", T2.""ItemID"", T2.""ColID"" FROM OUQR T0 INNER JOIN OQCN T1 ON T1.""CategoryId""=T0.""QCategory"" LEFT JOIN CSHS T2 ON T2.""QueryId""=T0.""IntrnalKey"" WHERE T1.""CatName""='MG2S_DVTC' ORDER BY T0.""IntrnalKey"""))
+            Assert.Contains(h.App.Messages, Function(m) m.StartsWith("B1SolriTixAchatTools : Achats : installation SQL : #Err:-1 : SQLite Error 1: 'near ""FUNCTION"": syntax error'"))
+            Assert.DoesNotContain(h.App.Messages, Function(m) m.StartsWith("B1SolriTixAchatTools : Achats : installation : "))
+
+            Dim counts As Func(Of Object()) = Function() New Object() {h.Rows("SELECT 1 FROM OUTB").Count, h.Rows("SELECT 1 FROM CUFD").Count, h.Rows("SELECT 1 FROM UFD1").Count, h.Rows("SELECT 1 FROM OUQR").Count, h.Rows("SELECT 1 FROM CSHS").Count}
+            Dim before As Object() = counts()
+            Dim modif As Boolean = False
+            Assert.True(h.ModuleOf(Of clsModuleAchat).CheckInstall(modif))
+            Assert.False(modif)
+            Assert.Equal(before, counts())
+        End Using
+    End Sub
+
     ''' <summary>Job 19: a purchase order added gets a line ID on each line, a new one or the one of the purchase quotation
     ''' line it was copied from, recorded in @MG2S_LINEID_HA; the update event after it changes nothing more.</summary>
     <Fact>
