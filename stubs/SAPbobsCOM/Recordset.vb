@@ -98,6 +98,8 @@ Namespace SAPbobsCOM
                                 For Each row As Object() In Rows
                                     If Not TypeOf row(i) Is DBNull Then sample = row(i) : Exit For
                                 Next
+                                ' An aggregate with no value (MAX over no row) is a number on SQL Server/HANA: the DI API gives 0.
+                                If sample Is Nothing AndAlso Text.RegularExpressions.Regex.IsMatch(Names(i), "^\s*(max|min|sum|avg|count)\s*\(", Text.RegularExpressions.RegexOptions.IgnoreCase) Then decl(i) = "INTEGER"
                                 Kinds.Add(Company.KindOf(decl(i), sample))
                             Next
                             For Each row As Object() In Rows

@@ -71,6 +71,125 @@ Public Class AchatTests
         End Using
     End Sub
 
+    ''' <summary>A person opens the standard form of a menu entry, searches the document by its number and shows it.</summary>
+    Private Shared Function OpenDocument(ByVal h As AchatToolsHost, ByVal menuUID As String, ByVal docNum As Integer) As SAPbouiCOM.Form
+        h.App.ActivateMenuItem(menuUID)
+        Dim f As SAPbouiCOM.Form = h.App.Forms.ActiveForm
+        f.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE
+        CType(f.Items.Item("8").Specific, SAPbouiCOM.EditText).Value = docNum.ToString
+        f.Items.Item("1").Click()
+        Assert.Equal(SAPbouiCOM.BoFormMode.fm_OK_MODE, f.Mode)
+        Return f
+    End Function
+
+    ''' <summary>The add-on's entries that a right click on the form shows (read while the context menu is open).</summary>
+    Private Shared Function RightClickEntries(ByVal h As AchatToolsHost, ByVal f As SAPbouiCOM.Form) As String()
+        Dim shown As New List(Of String)
+        Dim look As SAPbouiCOM.Application.RightClickEventEventHandler = Nothing
+        look = Sub(ByRef e As SAPbouiCOM.ContextMenuInfo, ByRef bubble As Boolean)
+                   If e.BeforeAction Then shown.AddRange(New String() {"MG2S_AsAch", "MG2S_ActPx", "MG2S_MAJpx"}.Where(Function(m) f.Menu.Exists(m)))
+               End Sub
+        AddHandler h.App.RightClickEvent, look
+        h.App.RaiseRightClickEvent(New SAPbouiCOM.ContextMenuInfo With {.FormUID = f.UniqueID, .ItemUID = "38"})
+        RemoveHandler h.App.RightClickEvent, look
+        Assert.False(f.Menu.Exists("MG2S_AsAch") OrElse f.Menu.Exists("MG2S_ActPx") OrElse f.Menu.Exists("MG2S_MAJpx"))
+        Return shown.ToArray
+    End Function
+
+    ''' <summary>Jobs 17 and 18: the right click on a sales quotation, a sales order or a purchase quotation shows the
+    ''' assistant, price refresh and price confirmation entries only as @MG2S_DVTC_PARAMS_HA allows them, and only while the
+    ''' context menu is open.</summary>
+    <Fact>
+    Public Sub RightClick_EntriesShownAsTheParametersAllow()
+        Using h As New AchatToolsHost(AddressOf Data)
+            Dim qut As SAPbouiCOM.Form = OpenDocument(h, "2049", AddDoc(SAPbobsCOM.BoObjectTypes.oQuotations, "C200", New Object() {"A1", 2}))
+            Dim rdr As SAPbouiCOM.Form = OpenDocument(h, "2050", AddDoc(SAPbobsCOM.BoObjectTypes.oOrders, "C200", New Object() {"A1", 2}))
+            Dim pqt As SAPbouiCOM.Form = OpenDocument(h, "2320", AddDoc(SAPbobsCOM.BoObjectTypes.oPurchaseQuotations, "F100", New Object() {"A1", 2}))
+            Assert.Empty(RightClickEntries(h, qut))
+            Assert.Empty(RightClickEntries(h, pqt))
+
+            h.Exec("INSERT INTO ""@MG2S_DVTC_PARAMS_HA"" (""Code"", ""Name"", ""U_QUT_AO"", ""U_RDR_AO"", ""U_RDR_POR"", ""U_ACT_PRIX"", ""U_CONF_PRIX"") VALUES ('1', '1', 'Y', 'N', 'N', 'N', 'Y')")
+            Assert.Equal(New String() {"MG2S_AsAch"}, RightClickEntries(h, qut))
+            Assert.Empty(RightClickEntries(h, rdr))
+            Assert.Equal(New String() {"MG2S_MAJpx"}, RightClickEntries(h, pqt))
+
+            h.Exec("UPDATE ""@MG2S_DVTC_PARAMS_HA"" SET ""U_QUT_AO""='N', ""U_RDR_POR""='Y', ""U_ACT_PRIX""='Y', ""U_CONF_PRIX""='N'")
+            Assert.Equal(New String() {"MG2S_ActPx"}, RightClickEntries(h, qut))
+            Assert.Equal(New String() {"MG2S_AsAch", "MG2S_ActPx"}, RightClickEntries(h, rdr))
+            Assert.Empty(RightClickEntries(h, pqt))
+        End Using
+    End Sub
+
+    ''' <summary>Job 18, price refresh (MG2S_ActPx): refused on a quotation with unsaved changes; on a saved one, confirmed, it
+    ''' reads the quotation through the DI API and stops at MG2S_GetLinePrice (a table function: SQL Server/HANA), reports
+    ''' it, leaves the lines as they were and shows the quotation again.</summary>
+    <Fact>
+    Public Sub RefreshPrices_RefusedUnsaved_StopsAtGetLinePrice()
+        Using h As New AchatToolsHost(AddressOf Data)
+            Dim doc As Integer = AddDoc(SAPbobsCOM.BoObjectTypes.oQuotations, "C200", New Object() {"A1", 2})
+            Dim f As SAPbouiCOM.Form = OpenDocument(h, "2049", doc)
+            f.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
+            h.App.ActivateMenuItem("MG2S_ActPx")
+            Assert.Equal("Impossible de mettre à jour le document. Vous devez sauvegarder les modifications avant de lancer la mise à jour.", h.App.Messages.Last)
+
+            f = OpenDocument(h, "2049", doc)
+            Dim before As Integer = h.App.Messages.Count
+            h.App.ActivateMenuItem("MG2S_ActPx")
+            Dim said As List(Of String) = h.App.Messages.Skip(before).ToList
+            Assert.StartsWith("Cette fonction va recalculer les prix", said(0))
+            Assert.Contains(said, Function(m) m.Contains("no such table: MG2S_GetLinePrice") AndAlso m.Contains("Module_Achat.UpdateDocuments"))
+            Assert.Equal(New Object() {10.0, 20.0}, h.Rows("SELECT ""Price"", ""LineTotal"" FROM QUT1 WHERE ""DocEntry""=@p0", doc).Single)
+            Assert.Equal(SAPbouiCOM.BoFormMode.fm_OK_MODE, f.Mode)
+            Assert.Equal(doc.ToString, CType(f.Items.Item("8").Specific, SAPbouiCOM.EditText).Value)
+        End Using
+    End Sub
+
+    ''' <summary>Job 18, price confirmation (MG2S_MAJpx): refused on a purchase quotation with unsaved changes; on a saved
+    ''' one it opens the MG2S_SelLines form on that document, whose lines query stops at MG2S_DVTC_vwAchatLiesDevis (a table
+    ''' function: SQL Server/HANA) and is reported.</summary>
+    <Fact>
+    Public Sub ConfirmPrices_RefusedUnsaved_OpensTheLinesForm()
+        Using h As New AchatToolsHost(AddressOf Data)
+            Dim doc As Integer = AddDoc(SAPbobsCOM.BoObjectTypes.oPurchaseQuotations, "F100", New Object() {"A1", 2}, New Object() {"A2", 4})
+            Dim f As SAPbouiCOM.Form = OpenDocument(h, "2320", doc)
+            f.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
+            h.App.ActivateMenuItem("MG2S_MAJpx")
+            Assert.Equal("Impossible de mettre à jour les prix. Le document n'est pas sauvegardé.", h.App.Messages.Last)
+            Assert.Same(f, h.App.Forms.ActiveForm)
+
+            f.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+            h.App.ActivateMenuItem("MG2S_MAJpx")
+            Dim sel As SAPbouiCOM.Form = h.App.Forms.ActiveForm
+            Assert.Equal("MG2S_SelLines", sel.TypeEx)
+            Assert.Equal(doc.ToString, CType(sel.Items.Item("tDocNum").Specific, SAPbouiCOM.EditText).Value)
+            Assert.StartsWith("ModuleAchat_frmLineAchat.loadSelect : ", h.App.Messages.Last)
+            Assert.Contains("no such table: MG2S_DVTC_vwAchatLiesDevis", h.App.Messages.Last)
+        End Using
+    End Sub
+
+    ''' <summary>Job 17, purchase assistant (MG2S_AsAch): refused on a quotation with unsaved changes; on a saved one it
+    ''' records the description mapping in @IXVINOR_DT_ZU, closes the quotation form and checks the line IDs of the
+    ''' quotation, which read MG2S_DVTC_vwAchatLiesDevis (a table function: SQL Server/HANA): the load stops there and is
+    ''' reported.</summary>
+    <Fact>
+    Public Sub Assistant_RefusedUnsaved_StopsAtTheLinesView()
+        Using h As New AchatToolsHost(AddressOf Data)
+            Dim doc As Integer = AddDoc(SAPbobsCOM.BoObjectTypes.oQuotations, "C200", New Object() {"A1", 2}, New Object() {"A2", 1})
+            Dim f As SAPbouiCOM.Form = OpenDocument(h, "2049", doc)
+            f.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
+            h.App.ActivateMenuItem("MG2S_AsAch")
+            Assert.Equal("Impossible de charger l'assistant. Le document n'est pas enregistré.", h.App.Messages.Last)
+            Assert.Same(f, h.App.Forms.ActiveForm)
+
+            f.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+            h.App.ActivateMenuItem("MG2S_AsAch")
+            Assert.Equal(New Object() {"U_IXVINOR_DVT_DESC", "U_IXVINOR_DVT_DESC"}, h.Rows("SELECT ""U_ZU_Vte"", ""U_ZU_Ach"" FROM ""@IXVINOR_DT_ZU""").Single)
+            Assert.Equal(0, h.App.Forms.Count)
+            Assert.StartsWith("Erreur au chargement de l'assistant d'achat : ", h.App.Messages.Last)
+            Assert.Contains("no such table: MG2S_DVTC_vwAchatLiesDevis", h.App.Messages.Last)
+        End Using
+    End Sub
+
     ''' <summary>Job 19: a purchase order added gets a line ID on each line, a new one or the one of the purchase quotation
     ''' line it was copied from, recorded in @MG2S_LINEID_HA; the update event after it changes nothing more.</summary>
     <Fact>
