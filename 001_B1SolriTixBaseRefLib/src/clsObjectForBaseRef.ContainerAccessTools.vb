@@ -13,14 +13,13 @@ Partial Public MustInherit Class clsObjectForBaseRef
                 CType(pContainer, SAPbobsCOM.Recordset).DoQuery(pSQL)
             ElseIf TypeOf (pContainer) Is System.Data.DataTable Then
                 Dim Dt As System.Data.DataTable = CType(pContainer, System.Data.DataTable)
-                Dim Rs As SAPbobsCOM.Recordset = CType(MG2S_SBOClass.SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
-                Rs.DoQuery(pSQL)
+                Dim Rs As ADODB.Recordset = pAdo.Execute(pSQL)
                 Dt.Clear()
                 Dt.Columns.Clear()
                 For i As Integer = 0 To Rs.Fields.Count - 1
                     Dt.Columns.Add(Rs.Fields.Item(i).Name, GetType(Object))
                 Next
-                While Not Rs.EoF
+                While Not Rs.EOF
                     Dim Row As System.Data.DataRow = Dt.NewRow
                     For i As Integer = 0 To Rs.Fields.Count - 1
                         Row(i) = Rs.Fields.Item(i).Value
