@@ -16,6 +16,12 @@ Public Class StartTests
             Assert.Equal("B1SolriTixAchatTools", clsModules.AppName)
             Assert.Same(h.App, clsModules.sboapp)
 
+            ' Installed what SQLite holds (Achat's user tables), and reported each module's failures with its
+            ' getLastError: Vente reads Achat's parameters before Achat installs them; SQLite has no CREATE FUNCTION.
+            Assert.NotEmpty(h.Rows("SELECT 1 FROM OUTB WHERE ""TableName""='MG2S_DVTC_PARAMS'"))
+            Assert.Contains(h.App.Messages, Function(s) s.StartsWith("B1SolriTixAchatTools : Ventes (module) : installation : #Err:-1 : "))
+            Assert.Contains(h.App.Messages, Function(s) s.StartsWith("B1SolriTixAchatTools : Achats : installation SQL : #Err:-1 : "))
+
             ' The base reference's menus (the manager is a superuser: the SQL reinstall entry too).
             For Each uid As String In New String() {"IXVINOR_DVT_REF_MainMenu", "IXVINOR_DVT_REF_Imp", "IXVINOR_DVT_REF_Article", "IXVINOR_DVT_REF_Prix",
                                                     "IXVINOR_DVT_REF_Trad", "IXVINOR_DVT_REF_TU", "IXVINOR_DVT_REF_MAINT", "IXVINOR_DVT_REF_RECOD", "IXVINOR_DVT_REF_INSTSQL"}
