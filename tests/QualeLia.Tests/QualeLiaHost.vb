@@ -33,14 +33,14 @@ Friend Class QualeLiaHost
         Exec("INSERT INTO ""@SYMETIX_DIMAJ_DOCL"" (""Code"", ""Name"", ""U_FormType"", ""U_SQL_FieldName"", ""U_DI_PropName"", ""U_SQL_CHECK"", ""U_FieldDescr"", ""U_UPDZU_CLOSEDLINE"") VALUES (@p0, @p0, @p1, @p2, @p3, @p4, @p5, @p6)", code, formType, field, diProp, check, descr, closedLine)
     End Sub
 
-    ''' <summary>A document of the customer with one line per item (quantity 2), each based on the same line of
-    ''' the document baseEntry of type baseType when given. Its DocEntry.</summary>
-    Public Function AddDoc(ByVal type As SAPbobsCOM.BoObjectTypes, ByVal items As String(), Optional ByVal baseType As Integer = -1, Optional ByVal baseEntry As Integer = 0) As Integer
+    ''' <summary>A document of the customer with one line per item (quantity 2, or qty), each based on the same line
+    ''' of the document baseEntry of type baseType when given. Its DocEntry.</summary>
+    Public Function AddDoc(ByVal type As SAPbobsCOM.BoObjectTypes, ByVal items As String(), Optional ByVal baseType As Integer = -1, Optional ByVal baseEntry As Integer = 0, Optional ByVal qty As Double() = Nothing) As Integer
         Dim d As SAPbobsCOM.Documents = Comp.GetBusinessObject(type)
         d.CardCode = "C0001"
         For i As Integer = 0 To items.Length - 1
             If i > 0 Then d.Lines.Add()
-            d.Lines.ItemCode = items(i) : d.Lines.ItemDescription = "Article " & items(i) : d.Lines.Quantity = 2
+            d.Lines.ItemCode = items(i) : d.Lines.ItemDescription = "Article " & items(i) : d.Lines.Quantity = If(qty Is Nothing, 2, qty(i))
             If baseType >= 0 Then d.Lines.BaseType = baseType : d.Lines.BaseEntry = baseEntry : d.Lines.BaseLine = i
         Next
         If d.Add() <> 0 Then Throw New Exception(Comp.GetLastErrorDescription)

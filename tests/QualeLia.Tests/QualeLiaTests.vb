@@ -123,10 +123,29 @@ Public Class QualeLiaTests
             Dim qut As Integer = h.AddDoc(SAPbobsCOM.BoObjectTypes.oQuotations, {"A1", "A2"})
             Dim rdr As Integer = h.AddDoc(SAPbobsCOM.BoObjectTypes.oOrders, {"A1", "A2"}, 23, qut)
             Dim f As SAPbouiCOM.Form = h.OpenTool(SAPbouiCOM.BoFormObjectEnum.fo_Quotation, qut)
+            ' The person ticks "documents cibles" (the check box's data source).
             f.DataSources.UserDataSources.Item("chTarget").ValueEx = "Y"
             QualeLiaHost.Grid(f).DataTable.SetValue("R1", 0, "Cadeau")
             f.Items.Item("1").Click()
             Assert.Equal({"Cadeau", ""}, h.Col("SELECT COALESCE(""U_Remarque"", '') FROM RDR1 WHERE ""DocEntry""=@p0 ORDER BY ""LineNum""", rdr).ToArray)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Tool_CarriesAChangedValueToBaseLinesOfTheSameQuantityOnly_AndListsTheOthers()
+        Using h As New QualeLiaHost()
+            h.AddRule("R1", "139", "Remarque")
+            Dim qut As Integer = h.AddDoc(SAPbobsCOM.BoObjectTypes.oQuotations, {"A1", "A2"})
+            Dim rdr As Integer = h.AddDoc(SAPbobsCOM.BoObjectTypes.oOrders, {"A1", "A2"}, 23, qut, {2, 1})
+            Dim f As SAPbouiCOM.Form = h.OpenTool(SAPbouiCOM.BoFormObjectEnum.fo_Order, rdr)
+            ' The person ticks "documents de base" (the check box's data source).
+            f.DataSources.UserDataSources.Item("chBases").ValueEx = "Y"
+            QualeLiaHost.Grid(f).DataTable.SetValue("R1", 0, "Vérifié")
+            QualeLiaHost.Grid(f).DataTable.SetValue("R1", 1, "Vérifié")
+            f.Items.Item("1").Click()
+            Assert.Equal({"Vérifié", "Vérifié"}, h.Col("SELECT ""U_Remarque"" FROM RDR1 WHERE ""DocEntry""=@p0 ORDER BY ""LineNum""", rdr).ToArray)
+            Assert.Equal({"Vérifié", ""}, h.Col("SELECT COALESCE(""U_Remarque"", '') FROM QUT1 WHERE ""DocEntry""=@p0 ORDER BY ""LineNum""", qut).ToArray)
+            Assert.Contains(h.App.Messages, Function(m) m.Contains("Devis client n° 1(Ligne 2)"))
         End Using
     End Sub
 
