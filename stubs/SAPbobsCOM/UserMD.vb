@@ -23,7 +23,8 @@ Namespace SAPbobsCOM
         Public Function Add() As Integer
             Try
                 Dim name As String = TableName.TrimStart("@"c)
-                If name = "" OrElse name.Length > 19 Then Return _Comp.SetError(-5002, "Invalid table name '" & name & "'")
+                ' Names up to 50 characters: 006 names its free-goods table IXVINOR_SELRETIA_GRATUITS (25).
+                If name = "" OrElse name.Length > 50 Then Return _Comp.SetError(-5002, "Invalid table name '" & name & "'")
                 If GetByKey(name) Then Return _Comp.SetError(-2035, "Table '" & name & "' already exists")
                 Dim cols As String
                 Select Case TableType
