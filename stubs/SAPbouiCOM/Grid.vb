@@ -303,6 +303,9 @@ Namespace SAPbouiCOM
             Dim rs As SAPbobsCOM.Recordset = Form.App.Company.GetDICompany().GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             rs.DoQuery(QueryStr)
             Load(rs)
+            ' As the client does, a query without rows leaves one blank row (IsEmpty tells it apart).
+            _NoRows = Data.Count = 0
+            If _NoRows Then Rows.Add()
         End Sub
 
         ''' <summary>Fills the table (columns and rows) with the rows of a DI recordset.</summary>
@@ -338,9 +341,11 @@ Namespace SAPbouiCOM
             Version += 1
         End Sub
 
+        Private _NoRows As Boolean = False
+
         Public ReadOnly Property IsEmpty As Boolean
             Get
-                Return Data.Count = 0
+                Return Data.Count = 0 OrElse (_NoRows AndAlso Data.Count = 1)
             End Get
         End Property
 

@@ -27,12 +27,10 @@ Public Class VenteTests
         h.Exec("INSERT INTO OCRD (""CardCode"", ""CardName"", ""CardType"") VALUES (@p0, @p1, 'C')", "C1", "Cave du port")
     End Sub
 
-    ''' <summary>Starts 006 with free goods on, stores one rule (A1 x10 gives A2 x1) and opens the window from its
-    ''' menu; returns the window once its rules are loaded.</summary>
+    ''' <summary>Opens the window from its menu (the free-goods table installed by 006's start); returns it once
+    ''' its rules are loaded.</summary>
     Private Shared Function OpenWindow(ByVal h As AchatToolsHost) As SAPbouiCOM.Form
         Assert.True(h.Rows("SELECT 1 FROM CUFD WHERE ""TableID"" = '@IXVINOR_SELRETIA_GRATUITS' AND ""AliasID"" = 'DivCode'").Count = 1, String.Join(" | ", h.App.Messages))
-        h.Exec("INSERT INTO ""@IXVINOR_SELRETIA_GRATUITS"" (""Code"", ""Name"", ""U_DateDeb"", ""U_DateFin"", ""U_ArtRef"", ""U_QteRef"", ""U_ArtGratuit"", ""U_QteGratuit"", " &
-               """U_CardCode"", ""U_GrpCode"", ""U_SSGrpCode"", ""U_DivCode"") VALUES ('0', '0', '2026-01-01', '2026-12-31', 'A1', 10, 'A2', 1, '', '', '', '')")
         Assert.True(h.App.Menus.Item("2048").SubMenus.Exists("MG2S_SolriTix_Grt"))
         h.App.ActivateMenuItem("MG2S_SolriTix_Grt")
         Dim f As SAPbouiCOM.Form = h.App.Forms.ActiveForm
@@ -59,34 +57,53 @@ Public Class VenteTests
         g.DataTable.SetValue("Quantité du gratuit", row, 2)
     End Sub
 
+    ''' <summary>Stores a rule as the window saves it.</summary>
+    Private Shared Sub StoreRule(ByVal h As AchatToolsHost, ByVal pCode As String, ByVal pArtRef As String, ByVal pQteRef As Double, ByVal pArtGratuit As String, ByVal pQteGratuit As Double)
+        h.Exec("INSERT INTO ""@IXVINOR_SELRETIA_GRATUITS"" (""Code"", ""Name"", ""U_DateDeb"", ""U_DateFin"", ""U_ArtRef"", ""U_QteRef"", ""U_ArtGratuit"", ""U_QteGratuit"", " &
+               """U_CardCode"", ""U_GrpCode"", ""U_SSGrpCode"", ""U_DivCode"") VALUES (@p0, @p0, '2026-01-01', '2026-12-31', @p1, @p2, @p3, @p4, '', '', '', '')", pCode, pArtRef, pQteRef, pArtGratuit, pQteGratuit)
+    End Sub
+
+    Private Shared Function Saved(ByVal h As AchatToolsHost) As List(Of Object())
+        Return h.Rows("SELECT ""Code"", ""U_ArtRef"", ""U_QteRef"", ""U_ArtGratuit"", ""U_QteGratuit"", ""U_CardCode"", ""U_DateDeb"", ""U_DateFin"" " &
+                      "FROM ""@IXVINOR_SELRETIA_GRATUITS"" ORDER BY ""Code""")
+    End Function
+
     <Fact>
     Public Sub MenuOpensStoredRules_RuleEnteredInGridIsSavedWithOK()
         Dim h As New AchatToolsHost(AddressOf FreeGoodsOn)
         Try
+            ' No rule yet: the window opens on one blank line, where the first rule is entered.
             Dim f As SAPbouiCOM.Form = OpenWindow(h)
             Dim g As SAPbouiCOM.Grid = f.Items.Item("gGratuit").Specific
+            Assert.Equal(1, g.DataTable.Rows.Count)
+            EnterRule(g, 0, "A3")
+            Assert.Equal("Vin blanc", g.DataTable.GetValue("Désignation du référent", 0))
+            Assert.Equal("Cave du port", g.DataTable.GetValue("Nom Client", 0))
+            ' A line complete with both items and quantities gets the next blank line.
+            Assert.Equal(2, g.DataTable.Rows.Count)
+            f.Items.Item("1").Click()
+            Assert.Equal(New Object() {"0", "A3", 6.0, "A2", 2.0, "C1", #2/1/2026#, #3/31/2026#}, Assert.Single(Saved(h)))
+
+            ' Opened again: the stored rule (ordered by referent item) with its names, then a blank line.
+            StoreRule(h, "1", "A1", 10, "A2", 1)
+            f = OpenWindow(h)
+            g = f.Items.Item("gGratuit").Specific
             Dim dt As SAPbouiCOM.DataTable = g.DataTable
-            ' The stored rule with its items' names, then a blank line for a new one.
-            Assert.Equal(2, dt.Rows.Count)
-            Assert.Equal("A1", dt.GetValue("Article référent", 0))
-            Assert.Equal("Vin rouge", dt.GetValue("Désignation du référent", 0))
-            Assert.Equal("Verre", dt.GetValue("Désignation du gratuit", 0))
-            Assert.Equal(10.0, dt.GetValue("Qté du référent", 0))
-            Assert.Equal("", dt.GetValue("Article référent", 1))
+            Assert.Equal(3, dt.Rows.Count)
+            Assert.Equal(New Object() {"A1", "Vin rouge", 10.0, "A2", "Verre", 1.0}, {dt.GetValue("Article référent", 0), dt.GetValue("Désignation du référent", 0),
+                         dt.GetValue("Qté du référent", 0), dt.GetValue("Article gratuit", 0), dt.GetValue("Désignation du gratuit", 0), dt.GetValue("Quantité du gratuit", 0)})
+            Assert.Equal("Cave du port", dt.GetValue("Nom Client", 1))
+            Assert.Equal("", dt.GetValue("Article référent", 2))
             Assert.False(g.Columns.Item("Nom Client").Editable)
 
-            EnterRule(g, 1, "A3")
-            Assert.Equal("Vin blanc", dt.GetValue("Désignation du référent", 1))
-            Assert.Equal("Cave du port", dt.GetValue("Nom Client", 1))
-            ' A line complete with both items and quantities gets the next blank line.
-            Assert.Equal(3, dt.Rows.Count)
-
+            ' A rule entered on the blank line; OK writes the grid back (codes renumbered in grid order).
+            EnterRule(g, 2, "A1")
             f.Items.Item("1").Click()
-            Dim saved = h.Rows("SELECT ""Code"", ""U_ArtRef"", ""U_QteRef"", ""U_ArtGratuit"", ""U_QteGratuit"", ""U_CardCode"", ""U_DateDeb"", ""U_DateFin"" " &
-                               "FROM ""@IXVINOR_SELRETIA_GRATUITS"" ORDER BY ""Code""")
-            Assert.Equal(2, saved.Count)
-            Assert.Equal(New Object() {"0", "A1", 10.0, "A2", 1.0, "", #1/1/2026#, #12/31/2026#}, saved(0))
-            Assert.Equal(New Object() {"1", "A3", 6.0, "A2", 2.0, "C1", #2/1/2026#, #3/31/2026#}, saved(1))
+            Dim rows As List(Of Object()) = Saved(h)
+            Assert.Equal(3, rows.Count)
+            Assert.Equal(New Object() {"0", "A1", 10.0, "A2", 1.0, "", #1/1/2026#, #12/31/2026#}, rows(0))
+            Assert.Equal(New Object() {"1", "A3", 6.0, "A2", 2.0, "C1", #2/1/2026#, #3/31/2026#}, rows(1))
+            Assert.Equal(New Object() {"2", "A1", 6.0, "A2", 2.0, "C1", #2/1/2026#, #3/31/2026#}, rows(2))
         Finally
             h.Dispose()
         End Try
@@ -96,6 +113,7 @@ Public Class VenteTests
     Public Sub FailingSave_RollsBack_KeepsWindowInUpdateModeWithItsMessage()
         Dim h As New AchatToolsHost(AddressOf FreeGoodsOn)
         Try
+            StoreRule(h, "0", "A1", 10, "A2", 1)
             Dim f As SAPbouiCOM.Form = OpenWindow(h)
             Dim g As SAPbouiCOM.Grid = f.Items.Item("gGratuit").Specific
             ' The database refuses the new rule's row.
@@ -110,8 +128,8 @@ Public Class VenteTests
             Assert.Contains(said, Function(s) s.StartsWith("frmGratuits.saveGratuite : ") AndAlso s.Contains("ligne refusée"))
             Assert.Contains("B1SolriTixAchatTools : saveGratuite : La sauvegarde a été annulée car il doit y avoir des champs manquants", said)
             ' The emptying of the table is undone with the rest: the stored rule stays.
-            Assert.Equal(New Object() {"A1"}, Assert.Single(h.Rows("SELECT ""U_ArtRef"" FROM ""@IXVINOR_SELRETIA_GRATUITS""")))
-            Assert.True(h.App.Forms.Item(f.UniqueID) Is f)
+            Assert.Equal("A1", Assert.Single(Saved(h))(1))
+            Assert.Same(f, h.App.Forms.Item(f.UniqueID))
         Finally
             h.Dispose()
         End Try
