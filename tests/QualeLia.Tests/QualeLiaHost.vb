@@ -23,14 +23,14 @@ Friend Class QualeLiaHost
         Ext.sboapp = App : Ext.sbocomp = Comp : Ext.sboforms = App.Forms : Ext.adocnSBO = Cn
         Exec("INSERT INTO OCRD (""CardCode"", ""CardName"", ""CardType"") VALUES (@p0, @p1, 'C')", "C0001", "Client")
         Dim uf As SAPbobsCOM.UserFieldsMD = Comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-        uf.TableName = "RDR1" : uf.Name = "Remarque" : uf.Description = "Remarque" : uf.Size = 100
+        uf.TableName = "INV1" : uf.Name = "Remarque" : uf.Description = "Remarque" : uf.Size = 100
         If uf.Add() <> 0 Then Throw New Exception(Comp.GetLastErrorDescription)
         If pInstall AndAlso Not (Ext.CheckInstall(False) AndAlso Ext.LoadFilter()) Then Throw New Exception(Ext.LastErrorDesc)
     End Sub
 
     ''' <summary>A rule of @SYMETIX_DIMAJ_DOCL.</summary>
-    Public Sub AddRule(ByVal code As String, ByVal formType As String, ByVal field As String, Optional ByVal diProp As String = "", Optional ByVal check As String = "", Optional ByVal descr As String = "")
-        Exec("INSERT INTO ""@SYMETIX_DIMAJ_DOCL"" (""Code"", ""Name"", ""U_FormType"", ""U_SQL_FieldName"", ""U_DI_PropName"", ""U_SQL_CHECK"", ""U_FieldDescr"") VALUES (@p0, @p0, @p1, @p2, @p3, @p4, @p5)", code, formType, field, diProp, check, descr)
+    Public Sub AddRule(ByVal code As String, ByVal formType As String, ByVal field As String, Optional ByVal diProp As String = "", Optional ByVal check As String = "", Optional ByVal descr As String = "", Optional ByVal closedLine As String = "Y")
+        Exec("INSERT INTO ""@SYMETIX_DIMAJ_DOCL"" (""Code"", ""Name"", ""U_FormType"", ""U_SQL_FieldName"", ""U_DI_PropName"", ""U_SQL_CHECK"", ""U_FieldDescr"", ""U_UPDZU_CLOSEDLINE"") VALUES (@p0, @p0, @p1, @p2, @p3, @p4, @p5, @p6)", code, formType, field, diProp, check, descr, closedLine)
     End Sub
 
     ''' <summary>A document of the customer with one line per item (quantity 2), each based on the same line of
