@@ -1,45 +1,7 @@
--- Stand-in SAP Business One company database: what 003_QualeLia's document-line update tool reads besides the
--- core schema. The users (OUSR: Company.UserSignature); the sales and purchase documents whose lines it updates
--- and follows to their base and target documents (header O<X>, lines <X>1, line and header expenses <X>2, <X>3,
--- text lines <X>10: the same shape as the purchase documents, as the DI objects read them).
-CREATE TABLE IF NOT EXISTS OUSR ("USERID" INTEGER PRIMARY KEY, "USER_CODE" NVARCHAR(25), "U_NAME" NVARCHAR(155));
-INSERT INTO OUSR ("USERID", "USER_CODE", "U_NAME") SELECT 1, 'manager', 'manager' WHERE NOT EXISTS (SELECT 1 FROM OUSR);
-
--- sales quotations (23)
-CREATE TABLE IF NOT EXISTS OQUT ("DocEntry" INTEGER PRIMARY KEY, "DocNum" INTEGER, "ObjType" NVARCHAR(20), "DocType" NVARCHAR(1) DEFAULT 'I',
-  "CANCELED" NVARCHAR(1) DEFAULT 'N', "DocStatus" NVARCHAR(1) DEFAULT 'O', "DocDate" DATE, "DocDueDate" DATE, "CardCode" NVARCHAR(15),
-  "CardName" NVARCHAR(100), "NumAtCard" NVARCHAR(100), "Comments" NVARCHAR(254), "JrnlMemo" NVARCHAR(50), "DocTotal" NUMERIC(19,6),
-  "BPLId" INTEGER);
-CREATE TABLE IF NOT EXISTS QUT1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "VisOrder" INTEGER, "ObjType" NVARCHAR(20),
-  "LineStatus" NVARCHAR(1) DEFAULT 'O', "ItemCode" NVARCHAR(50), "Dscription" NVARCHAR(200), "Quantity" NUMERIC(19,6),
-  "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "WhsCode" NVARCHAR(8), "SlpCode" INTEGER,
-  "BaseType" INTEGER DEFAULT -1, "BaseEntry" INTEGER, "BaseLine" INTEGER, "TargetType" INTEGER DEFAULT -1, "TrgetEntry" INTEGER,
-  PRIMARY KEY ("DocEntry", "LineNum"));
-CREATE TABLE IF NOT EXISTS QUT2 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "GroupNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20),
-  "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
-CREATE TABLE IF NOT EXISTS QUT3 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "ExpnsCode" INTEGER,
-  "LineTotal" NUMERIC(19,6), "Status" NVARCHAR(1) DEFAULT 'O', "BaseType" INTEGER DEFAULT -1, "BaseAbsEnt" INTEGER, "BaseLnNum" INTEGER,
-  PRIMARY KEY ("DocEntry", "LineNum"));
-CREATE TABLE IF NOT EXISTS QUT10 ("DocEntry" INTEGER NOT NULL, "LineSeq" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "AftLineNum" INTEGER,
-  "OrderNum" INTEGER, "LineType" NVARCHAR(1), "LineText" NCLOB, PRIMARY KEY ("DocEntry", "LineSeq"));
-
--- sales orders (17)
-CREATE TABLE IF NOT EXISTS ORDR ("DocEntry" INTEGER PRIMARY KEY, "DocNum" INTEGER, "ObjType" NVARCHAR(20), "DocType" NVARCHAR(1) DEFAULT 'I',
-  "CANCELED" NVARCHAR(1) DEFAULT 'N', "DocStatus" NVARCHAR(1) DEFAULT 'O', "DocDate" DATE, "DocDueDate" DATE, "CardCode" NVARCHAR(15),
-  "CardName" NVARCHAR(100), "NumAtCard" NVARCHAR(100), "Comments" NVARCHAR(254), "JrnlMemo" NVARCHAR(50), "DocTotal" NUMERIC(19,6),
-  "BPLId" INTEGER);
-CREATE TABLE IF NOT EXISTS RDR1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "VisOrder" INTEGER, "ObjType" NVARCHAR(20),
-  "LineStatus" NVARCHAR(1) DEFAULT 'O', "ItemCode" NVARCHAR(50), "Dscription" NVARCHAR(200), "Quantity" NUMERIC(19,6),
-  "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "WhsCode" NVARCHAR(8), "SlpCode" INTEGER,
-  "BaseType" INTEGER DEFAULT -1, "BaseEntry" INTEGER, "BaseLine" INTEGER, "TargetType" INTEGER DEFAULT -1, "TrgetEntry" INTEGER,
-  PRIMARY KEY ("DocEntry", "LineNum"));
-CREATE TABLE IF NOT EXISTS RDR2 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "GroupNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20),
-  "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
-CREATE TABLE IF NOT EXISTS RDR3 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "ExpnsCode" INTEGER,
-  "LineTotal" NUMERIC(19,6), "Status" NVARCHAR(1) DEFAULT 'O', "BaseType" INTEGER DEFAULT -1, "BaseAbsEnt" INTEGER, "BaseLnNum" INTEGER,
-  PRIMARY KEY ("DocEntry", "LineNum"));
-CREATE TABLE IF NOT EXISTS RDR10 ("DocEntry" INTEGER NOT NULL, "LineSeq" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "AftLineNum" INTEGER,
-  "OrderNum" INTEGER, "LineType" NVARCHAR(1), "LineText" NCLOB, PRIMARY KEY ("DocEntry", "LineSeq"));
+-- Stand-in SAP Business One company database: the sales and purchase documents that 003_QualeLia's document-line
+-- update tool follows to base and target lines, besides those of the other schema files (quotations, orders,
+-- purchase quotations, drafts: Achat.sql; purchase orders, goods receipts: 010): header O<X>, lines <X>1, line and
+-- header expenses <X>2, <X>3, text lines <X>10, the same shape as the purchase documents, as the DI objects read them.
 
 -- deliveries (15)
 CREATE TABLE IF NOT EXISTS ODLN ("DocEntry" INTEGER PRIMARY KEY, "DocNum" INTEGER, "ObjType" NVARCHAR(20), "DocType" NVARCHAR(1) DEFAULT 'I',
@@ -111,24 +73,6 @@ CREATE TABLE IF NOT EXISTS RIN3 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER 
   "LineTotal" NUMERIC(19,6), "Status" NVARCHAR(1) DEFAULT 'O', "BaseType" INTEGER DEFAULT -1, "BaseAbsEnt" INTEGER, "BaseLnNum" INTEGER,
   PRIMARY KEY ("DocEntry", "LineNum"));
 CREATE TABLE IF NOT EXISTS RIN10 ("DocEntry" INTEGER NOT NULL, "LineSeq" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "AftLineNum" INTEGER,
-  "OrderNum" INTEGER, "LineType" NVARCHAR(1), "LineText" NCLOB, PRIMARY KEY ("DocEntry", "LineSeq"));
-
--- purchase quotations (540000006)
-CREATE TABLE IF NOT EXISTS OPQT ("DocEntry" INTEGER PRIMARY KEY, "DocNum" INTEGER, "ObjType" NVARCHAR(20), "DocType" NVARCHAR(1) DEFAULT 'I',
-  "CANCELED" NVARCHAR(1) DEFAULT 'N', "DocStatus" NVARCHAR(1) DEFAULT 'O', "DocDate" DATE, "DocDueDate" DATE, "CardCode" NVARCHAR(15),
-  "CardName" NVARCHAR(100), "NumAtCard" NVARCHAR(100), "Comments" NVARCHAR(254), "JrnlMemo" NVARCHAR(50), "DocTotal" NUMERIC(19,6),
-  "BPLId" INTEGER);
-CREATE TABLE IF NOT EXISTS PQT1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "VisOrder" INTEGER, "ObjType" NVARCHAR(20),
-  "LineStatus" NVARCHAR(1) DEFAULT 'O', "ItemCode" NVARCHAR(50), "Dscription" NVARCHAR(200), "Quantity" NUMERIC(19,6),
-  "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "WhsCode" NVARCHAR(8), "SlpCode" INTEGER,
-  "BaseType" INTEGER DEFAULT -1, "BaseEntry" INTEGER, "BaseLine" INTEGER, "TargetType" INTEGER DEFAULT -1, "TrgetEntry" INTEGER,
-  PRIMARY KEY ("DocEntry", "LineNum"));
-CREATE TABLE IF NOT EXISTS PQT2 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "GroupNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20),
-  "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
-CREATE TABLE IF NOT EXISTS PQT3 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "ExpnsCode" INTEGER,
-  "LineTotal" NUMERIC(19,6), "Status" NVARCHAR(1) DEFAULT 'O', "BaseType" INTEGER DEFAULT -1, "BaseAbsEnt" INTEGER, "BaseLnNum" INTEGER,
-  PRIMARY KEY ("DocEntry", "LineNum"));
-CREATE TABLE IF NOT EXISTS PQT10 ("DocEntry" INTEGER NOT NULL, "LineSeq" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "AftLineNum" INTEGER,
   "OrderNum" INTEGER, "LineType" NVARCHAR(1), "LineText" NCLOB, PRIMARY KEY ("DocEntry", "LineSeq"));
 
 -- goods returns (21)
