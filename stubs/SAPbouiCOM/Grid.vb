@@ -41,12 +41,15 @@ Namespace SAPbouiCOM
             End Set
         End Property
 
-        ''' <summary>Follows the DataTable after a reload: columns rebuilt, selection cleared.</summary>
+        ''' <summary>Follows the DataTable after a reload: columns rebuilt, selection cleared. As the client takes
+        ''' one call at a time, a thread of the add-on and the person never see the columns half rebuilt.</summary>
         Friend Sub Sync()
-            If _DataTable Is Nothing OrElse _Version = _DataTable.Version Then Return
-            _Version = _DataTable.Version
-            _Columns.Rebuild(_DataTable)
-            _Rows.SelectedRows.Clear()
+            SyncLock _Columns
+                If _DataTable Is Nothing OrElse _Version = _DataTable.Version Then Return
+                _Version = _DataTable.Version
+                _Columns.Rebuild(_DataTable)
+                _Rows.SelectedRows.Clear()
+            End SyncLock
         End Sub
 
         Public ReadOnly Property Columns As GridColumns
