@@ -80,7 +80,7 @@ Public Class clsTraductionForBaseRef : Inherits clsObjectForBaseRef
                     _LangCodes.Add(SBORecordSet.Fields.Item(0).Value.ToString.ToUpper, SBORecordSet.Fields.Item(1).Value.ToString)
                     SBORecordSet.MoveNext()
                 Loop
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(SBORecordSet)
+                If System.Runtime.InteropServices.Marshal.IsComObject(SBORecordSet) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(SBORecordSet)
             End If
             Return _LangCodes
         End Get
@@ -100,7 +100,7 @@ Public Class clsTraductionForBaseRef : Inherits clsObjectForBaseRef
                     _OITMFieldName.Add("Field" & SBORecordSet.Fields.Item(0).Value.ToString.ToUpper, SBORecordSet.Fields.Item(1).Value.ToString)
                     SBORecordSet.MoveNext()
                 Loop
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(SBORecordSet)
+                If System.Runtime.InteropServices.Marshal.IsComObject(SBORecordSet) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(SBORecordSet)
             End If
 
             Return _OITMFieldName

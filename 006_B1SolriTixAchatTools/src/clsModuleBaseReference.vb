@@ -158,11 +158,11 @@ Partial Public Class clsModuleBaseReference
             ' ITM10 has no user-field pass.
             dicOk = New Hashtable
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(objRS)
+        If System.Runtime.InteropServices.Marshal.IsComObject(objRS) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objRS)
         objRS = Nothing
 
 
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(objItem)
+        If System.Runtime.InteropServices.Marshal.IsComObject(objItem) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objItem)
         objItem = Nothing
 
         'Creation des CHAMPS
@@ -198,7 +198,7 @@ Partial Public Class clsModuleBaseReference
                 objRS.DoQuery("Insert into ""@MG2S_DVT_" & pTableName & "_P"" (""Code"", ""Name"", ""U_UDT_ZU"", ""U_UDT_Prop"") " & _
                                 "Values ('" & (Indx.PadLeft(8, "0")) & "','" & (Indx.PadLeft(8, "0")) & "'," & Indx & ",'" & StrClean(sKey, False) & "')")
 
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(objRS)
+                If System.Runtime.InteropServices.Marshal.IsComObject(objRS) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objRS)
 
 
 
@@ -258,7 +258,7 @@ Partial Public Class clsModuleBaseReference
 
                 MetadataManager.AddDef_UserFieldMD(objUDF)
             Else
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(objRS)
+                If System.Runtime.InteropServices.Marshal.IsComObject(objRS) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objRS)
             End If
 
             ' A unique key IITEMCODE is defined on the slot holding ItemCode each time that name
@@ -273,7 +273,7 @@ Partial Public Class clsModuleBaseReference
                     .Elements.ColumnAlias = "Field" & Indx.ToString()
                 End With
                 MetadataManager.AddDef_UserKeysMD(objUKEY)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(objUKEY)
+                If System.Runtime.InteropServices.Marshal.IsComObject(objUKEY) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objUKEY)
             End If
 
         Next
@@ -302,7 +302,7 @@ Partial Public Class clsModuleBaseReference
                 objRS.DoQuery("Insert into ""@MG2S_DVT_" & pTableName & "_P"" (""Code"", ""Name"", ""U_UDT_ZU"", ""U_UDT_Prop"") " & _
                                 "Values ('" & (Indx) & "','" & (Indx) & "'," & Indx & ",'" & StrClean(sKey, False) & "')")
 
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(objRS)
+                If System.Runtime.InteropServices.Marshal.IsComObject(objRS) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objRS)
 
                 objUDF = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
                 With objUDF
@@ -334,9 +334,9 @@ Partial Public Class clsModuleBaseReference
                     End Select
                 End With
                 MetadataManager.AddDef_UserFieldMD(objUDF)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(objUDF)
+                If System.Runtime.InteropServices.Marshal.IsComObject(objUDF) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objUDF)
             Else
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(objRS)
+                If System.Runtime.InteropServices.Marshal.IsComObject(objRS) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objRS)
             End If
 
         Next

@@ -61,7 +61,7 @@ Namespace SAPbobsCOM
                 If DatabaseFile = "" Then Return SetError(-111, "No company database given")
                 _Cn = New SqliteConnection("Data Source=" & DatabaseFile & ";Default Timeout=30")
                 _Cn.Open()
-                _Cn.CreateFunction("LEFT", Function(s As String, n As Long) If(s Is Nothing, Nothing, s.Substring(0, CInt(Math.Min(n, s.Length)))))
+                _Cn.CreateFunction("LEFT_", Function(s As String, n As Long) If(s Is Nothing, Nothing, s.Substring(0, CInt(Math.Min(n, s.Length)))))
                 ' Beside this assembly where it was loaded from (CodeBase: test runners may run a shadow copy).
                 Dim dir As String = IO.Path.Combine(IO.Path.GetDirectoryName(New Uri(GetType(Company).Assembly.CodeBase).LocalPath), "schema")
                 If IO.Directory.Exists(dir) Then
@@ -212,10 +212,11 @@ Namespace SAPbobsCOM
         End Function
 
         ''' <summary>Stand-in only: the one place where the project's SQL is made fit for SQLite. Only what a job's
-        ''' query needs: SELECT TOP n; HANA's sys.columns (the columns of the company's tables); LEFT (a function of
-        ''' the connection).</summary>
+        ''' query needs: SELECT TOP n; HANA's sys.columns (the columns of the company's tables); LEFT(s, n) (a keyword
+        ''' in SQLite: called as the connection's function LEFT_).</summary>
         Public Shared Function TranslateSql(ByVal sql As String) As String
             sql = Text.RegularExpressions.Regex.Replace(sql, "\bsys\.columns\b", "(SELECT m.name AS table_name, p.name AS column_name, (SELECT file FROM pragma_database_list WHERE name='main') AS schema_name FROM sqlite_master m, pragma_table_info(m.name) p WHERE m.type='table')", Text.RegularExpressions.RegexOptions.IgnoreCase)
+            sql = Text.RegularExpressions.Regex.Replace(sql, "\bLEFT\s*\(", "LEFT_(", Text.RegularExpressions.RegexOptions.IgnoreCase)
             Dim m As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(sql, "^(\s*SELECT\s+(?:DISTINCT\s+)?)TOP\s+(\d+)\s+", Text.RegularExpressions.RegexOptions.IgnoreCase)
             If m.Success Then
                 sql = m.Groups(1).Value & sql.Substring(m.Length).TrimEnd(" "c, ";"c, vbCr(0), vbLf(0)) & " LIMIT " & m.Groups(2).Value

@@ -98,6 +98,8 @@ Namespace SAPbobsCOM
                                 For Each row As Object() In Rows
                                     If Not TypeOf row(i) Is DBNull Then sample = row(i) : Exit For
                                 Next
+                                ' An aggregate of no row (MAX of an empty table) has neither type nor value: a number, as on the server.
+                                If decl(i) = "" AndAlso sample Is Nothing AndAlso Text.RegularExpressions.Regex.IsMatch(Names(i), "^\s*(MAX|MIN|SUM|AVG)\s*\(", Text.RegularExpressions.RegexOptions.IgnoreCase) Then decl(i) = "INTEGER"
                                 Kinds.Add(Company.KindOf(decl(i), sample))
                             Next
                             For Each row As Object() In Rows

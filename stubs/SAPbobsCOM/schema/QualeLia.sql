@@ -3,7 +3,7 @@
 -- and follows to their base and target documents (header O<X>, lines <X>1, line and header expenses <X>2, <X>3,
 -- text lines <X>10: the same shape as the purchase documents, as the DI objects read them).
 CREATE TABLE IF NOT EXISTS OUSR ("USERID" INTEGER PRIMARY KEY, "USER_CODE" NVARCHAR(25), "U_NAME" NVARCHAR(155));
-INSERT INTO OUSR SELECT 1, 'manager', 'manager' WHERE NOT EXISTS (SELECT 1 FROM OUSR);
+INSERT INTO OUSR ("USERID", "USER_CODE", "U_NAME") SELECT 1, 'manager', 'manager' WHERE NOT EXISTS (SELECT 1 FROM OUSR);
 
 -- sales quotations (23)
 CREATE TABLE IF NOT EXISTS OQUT ("DocEntry" INTEGER PRIMARY KEY, "DocNum" INTEGER, "ObjType" NVARCHAR(20), "DocType" NVARCHAR(1) DEFAULT 'I',
