@@ -98,8 +98,8 @@ Namespace SAPbobsCOM
                                 For Each row As Object() In Rows
                                     If Not TypeOf row(i) Is DBNull Then sample = row(i) : Exit For
                                 Next
-                                ' An aggregate of no row (MAX of an empty table) has neither type nor value: a number, as on the server.
-                                If decl(i) = "" AndAlso sample Is Nothing AndAlso Text.RegularExpressions.Regex.IsMatch(Names(i), "^\s*(MAX|MIN|SUM|AVG)\s*\(", Text.RegularExpressions.RegexOptions.IgnoreCase) Then decl(i) = "INTEGER"
+                                ' An aggregate with no value (MAX over no row) is a number on SQL Server/HANA: the DI API gives 0.
+                                If sample Is Nothing AndAlso Text.RegularExpressions.Regex.IsMatch(Names(i), "^\s*(max|min|sum|avg|count)\s*\(", Text.RegularExpressions.RegexOptions.IgnoreCase) Then decl(i) = "INTEGER"
                                 Kinds.Add(Company.KindOf(decl(i), sample))
                             Next
                             For Each row As Object() In Rows

@@ -95,6 +95,7 @@ Namespace SAPbouiCOM
             Dim col As GridColumn = Columns.Item(dc.Name)
             If Not Item.Enabled OrElse Not Item.OnPane OrElse Not col.Editable OrElse Not col.Visible Then Throw New Runtime.InteropServices.COMException("Grid - Cell not editable [" & dc.Name & "]", -1)
             Dim row As Integer = RowMap().IndexOf(dtRow)
+            If CommonSetting.NotEditable.Contains((row + 1) & "," & (Columns.List.IndexOf(col) + 1)) Then Throw New Runtime.InteropServices.COMException("Grid - Cell not editable [" & dc.Name & "]", -1)
             Dim old As Object = _DataTable.Data(dtRow)(c)
             Dim nv As Object = dc.Convert(value)
             Dim app As Application = Item.Form.App
@@ -112,6 +113,7 @@ Namespace SAPbouiCOM
                 End If
                 app.RaiseItemEvent(ev(BoEventTypes.et_VALIDATE, False))
             End If
+            If Item.AffectsFormMode AndAlso Item.Form.Mode = BoFormMode.fm_OK_MODE AndAlso Not Equals(old, _DataTable.Data(dtRow)(c)) Then Item.Form.Mode = BoFormMode.fm_UPDATE_MODE
             app.RaiseItemEvent(ev(BoEventTypes.et_LOST_FOCUS, False))
         End Sub
 
@@ -302,6 +304,14 @@ Namespace SAPbouiCOM
         Public Sub ExecuteQuery(ByVal QueryStr As String)
             Dim rs As SAPbobsCOM.Recordset = Form.App.Company.GetDICompany().GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             rs.DoQuery(QueryStr)
+            Load(rs)
+            ' As the client does, a query without rows leaves one blank row (IsEmpty tells it apart).
+            _NoRows = Data.Count = 0
+            If _NoRows Then Rows.Add()
+        End Sub
+
+        ''' <summary>Fills the table (columns and rows) with the rows of a DI recordset.</summary>
+        Friend Sub Load(ByVal rs As SAPbobsCOM.Recordset)
             Columns.List.Clear()
             Data.Clear()
             For i As Integer = 0 To rs.Fields.Count - 1
@@ -333,9 +343,11 @@ Namespace SAPbouiCOM
             Version += 1
         End Sub
 
+        Private _NoRows As Boolean = False
+
         Public ReadOnly Property IsEmpty As Boolean
             Get
-                Return Data.Count = 0
+                Return Data.Count = 0 OrElse (_NoRows AndAlso Data.Count = 1)
             End Get
         End Property
 
@@ -377,7 +389,6 @@ Namespace SAPbouiCOM
             Else
                 g.TypeIn(rowIndex, c, Value)
             End If
-            If Form.Mode = BoFormMode.fm_OK_MODE AndAlso ShownInGrid() Then Form.Mode = BoFormMode.fm_UPDATE_MODE
         End Sub
     End Class
 

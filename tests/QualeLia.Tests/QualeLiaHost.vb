@@ -23,24 +23,24 @@ Friend Class QualeLiaHost
         Ext.sboapp = App : Ext.sbocomp = Comp : Ext.sboforms = App.Forms : Ext.adocnSBO = Cn
         Exec("INSERT INTO OCRD (""CardCode"", ""CardName"", ""CardType"") VALUES (@p0, @p1, 'C')", "C0001", "Client")
         Dim uf As SAPbobsCOM.UserFieldsMD = Comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-        uf.TableName = "RDR1" : uf.Name = "Remarque" : uf.Description = "Remarque" : uf.Size = 100
+        uf.TableName = "INV1" : uf.Name = "Remarque" : uf.Description = "Remarque" : uf.Size = 100
         If uf.Add() <> 0 Then Throw New Exception(Comp.GetLastErrorDescription)
         If pInstall AndAlso Not (Ext.CheckInstall(False) AndAlso Ext.LoadFilter()) Then Throw New Exception(Ext.LastErrorDesc)
     End Sub
 
     ''' <summary>A rule of @SYMETIX_DIMAJ_DOCL.</summary>
-    Public Sub AddRule(ByVal code As String, ByVal formType As String, ByVal field As String, Optional ByVal diProp As String = "", Optional ByVal check As String = "", Optional ByVal descr As String = "")
-        Exec("INSERT INTO ""@SYMETIX_DIMAJ_DOCL"" (""Code"", ""Name"", ""U_FormType"", ""U_SQL_FieldName"", ""U_DI_PropName"", ""U_SQL_CHECK"", ""U_FieldDescr"") VALUES (@p0, @p0, @p1, @p2, @p3, @p4, @p5)", code, formType, field, diProp, check, descr)
+    Public Sub AddRule(ByVal code As String, ByVal formType As String, ByVal field As String, Optional ByVal diProp As String = "", Optional ByVal check As String = "", Optional ByVal descr As String = "", Optional ByVal closedLine As String = "Y")
+        Exec("INSERT INTO ""@SYMETIX_DIMAJ_DOCL"" (""Code"", ""Name"", ""U_FormType"", ""U_SQL_FieldName"", ""U_DI_PropName"", ""U_SQL_CHECK"", ""U_FieldDescr"", ""U_UPDZU_CLOSEDLINE"") VALUES (@p0, @p0, @p1, @p2, @p3, @p4, @p5, @p6)", code, formType, field, diProp, check, descr, closedLine)
     End Sub
 
-    ''' <summary>A document of the customer with one line per item (quantity 2), each based on the same line of
-    ''' the document baseEntry of type baseType when given. Its DocEntry.</summary>
-    Public Function AddDoc(ByVal type As SAPbobsCOM.BoObjectTypes, ByVal items As String(), Optional ByVal baseType As Integer = -1, Optional ByVal baseEntry As Integer = 0) As Integer
+    ''' <summary>A document of the customer with one line per item (quantity 2, or qty), each based on the same line
+    ''' of the document baseEntry of type baseType when given. Its DocEntry.</summary>
+    Public Function AddDoc(ByVal type As SAPbobsCOM.BoObjectTypes, ByVal items As String(), Optional ByVal baseType As Integer = -1, Optional ByVal baseEntry As Integer = 0, Optional ByVal qty As Double() = Nothing) As Integer
         Dim d As SAPbobsCOM.Documents = Comp.GetBusinessObject(type)
         d.CardCode = "C0001"
         For i As Integer = 0 To items.Length - 1
             If i > 0 Then d.Lines.Add()
-            d.Lines.ItemCode = items(i) : d.Lines.ItemDescription = "Article " & items(i) : d.Lines.Quantity = 2
+            d.Lines.ItemCode = items(i) : d.Lines.ItemDescription = "Article " & items(i) : d.Lines.Quantity = If(qty Is Nothing, 2, qty(i))
             If baseType >= 0 Then d.Lines.BaseType = baseType : d.Lines.BaseEntry = baseEntry : d.Lines.BaseLine = i
         Next
         If d.Add() <> 0 Then Throw New Exception(Comp.GetLastErrorDescription)
