@@ -25,7 +25,10 @@ CREATE TABLE IF NOT EXISTS OCRD ("CardCode" NVARCHAR(15) PRIMARY KEY, "CardName"
 
 -- items and warehouses
 CREATE TABLE IF NOT EXISTS OITM ("ItemCode" NVARCHAR(50) PRIMARY KEY, "ItemName" NVARCHAR(100), "InvntItem" NVARCHAR(1) DEFAULT 'Y',
-  "PrchseItem" NVARCHAR(1) DEFAULT 'Y', "SellItem" NVARCHAR(1) DEFAULT 'Y', "CardCode" NVARCHAR(15));
+  "PrchseItem" NVARCHAR(1) DEFAULT 'Y', "SellItem" NVARCHAR(1) DEFAULT 'Y', "CardCode" NVARCHAR(15), "FrgnName" NVARCHAR(100),
+  "ItmsGrpCod" INTEGER, "CodeBars" NVARCHAR(254), "SuppCatNum" NVARCHAR(50), "BuyUnitMsr" NVARCHAR(100), "SalUnitMsr" NVARCHAR(100),
+  "InvntryUom" NVARCHAR(100), "validFor" NVARCHAR(1) DEFAULT 'Y', "frozenFor" NVARCHAR(1) DEFAULT 'N', "ISCommCode" INTEGER,
+  "ISWeight" NUMERIC(19,6));
 CREATE TABLE IF NOT EXISTS OWHS ("WhsCode" NVARCHAR(8) PRIMARY KEY, "WhsName" NVARCHAR(100));
 
 -- freight / additional expense codes
