@@ -27,6 +27,8 @@ Module Program
         Dim comp As New SAPbobsCOM.Company With {.CompanyDB = file}
         If comp.Connect() <> 0 Then Throw New Exception(comp.GetLastErrorDescription)
         MG2S_SBOClass.SBOTools.SBOcomp = comp
+        Dim rs As SAPbobsCOM.Recordset = comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        rs.DoQuery("INSERT INTO OITB (""ItmsGrpCod"", ""ItmsGrpNam"") VALUES (100, 'Articles')")
         Dim ado As New ADODB.Connection
         ado.Open(file)
         Dim import As New clsArticleForBaseRef("BaseRefLibExample", comp, ado, Sub(m, isErr) Console.WriteLine("  [{0}] {1}", If(isErr, "erreur", "info"), m))
@@ -54,7 +56,6 @@ Module Program
             Console.WriteLine("  row {0}: {1} - {2}", r("#RowNum"), r("Statut Import"), r("Détail"))
         Next
 
-        Dim rs As SAPbobsCOM.Recordset = comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         Console.WriteLine("Reference base (@MG2S_DVT_OITM):")
         Dim cols As New List(Of String)
         rs.DoQuery("SELECT T1.""U_UDT_Prop"", 'U_' || T2.""AliasID"" FROM ""@MG2S_DVT_OITM_P"" T1 INNER JOIN CUFD T2 ON T2.""TableID""='@MG2S_DVT_OITM' AND T2.""AliasID""='Field' || T1.""U_UDT_ZU"" WHERE T1.""U_UDT_Prop"" IN ('ItemCode', 'ItemName', 'ForeignName') ORDER BY 1")
