@@ -350,7 +350,7 @@ Namespace SAPbouiCOM
             End Get
             Set(ByVal v As String)
                 Dim app As Application = Item.Form.App
-                If app.InHandlers > 0 Then
+                If Not app.ByAPerson Then
                     SetValue(v)
                     Return
                 End If

@@ -379,7 +379,7 @@ Namespace SAPbouiCOM
             Dim c As Integer = ColIndex(Column)
             CheckRow(rowIndex)
             Dim g As Grid = Nothing
-            If Form.App.InHandlers = 0 Then
+            If Form.App.ByAPerson Then
                 For i As Integer = 0 To Form.Items.Count - 1
                     If TypeOf Form.Items.Item(i).Specific Is Grid AndAlso CType(Form.Items.Item(i).Specific, Grid).DataTable Is Me Then g = Form.Items.Item(i).Specific
                 Next

@@ -1,3 +1,6 @@
 -- Stand-in SAP Business One company database: what 006's BaseRef module and 001 read besides the core schema.
 -- The languages of the translations (OLNG: the user languages by short name).
 CREATE TABLE IF NOT EXISTS OLNG ("Code" INTEGER PRIMARY KEY, "Name" NVARCHAR(100), "ShortName" NVARCHAR(10));
+-- The currencies (OCRN), with the company's main currency.
+CREATE TABLE IF NOT EXISTS OCRN ("CurrCode" NVARCHAR(3) PRIMARY KEY, "CurrName" NVARCHAR(20));
+INSERT INTO OCRN SELECT "MainCurncy", "MainCurncy" FROM OADM WHERE NOT EXISTS (SELECT 1 FROM OCRN);

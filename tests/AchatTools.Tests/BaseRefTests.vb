@@ -1,0 +1,83 @@
+Imports System.IO
+Imports System.Threading
+Imports B1_SolriTix_Achat_Tools
+Imports Xunit
+
+''' <summary>Jobs 20-23: 006's reference-base module from the add-on's start, as a person uses it in the client.</summary>
+Public Class BaseRefTests
+
+    Private Shared ReadOnly Data As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BaseRefData")
+
+    ''' <summary>An item group and a language, as a company has them.</summary>
+    Private Shared Sub Company(ByVal h As AchatToolsHost)
+        h.Exec("INSERT INTO OITB (""ItmsGrpCod"", ""ItmsGrpNam"") VALUES (100, 'Articles')")
+        h.Exec("INSERT INTO OLNG (""Code"", ""Name"", ""ShortName"") VALUES (3, 'English', 'EN')")
+    End Sub
+
+    Private Shared Function Wait(ByVal h As AchatToolsHost, ByVal what As Func(Of Boolean)) As Boolean
+        Dim deadline As Date = Now.AddSeconds(60)
+        While Not what()
+            If Now > deadline Then Return False
+            Thread.Sleep(50)
+        End While
+        Return True
+    End Function
+
+    ''' <summary>The "Field N" column of the reference base that holds an item property.</summary>
+    Private Shared Function RefColumn(ByVal h As AchatToolsHost, ByVal prop As String) As String
+        Return "U_" & h.Rows("SELECT T2.""AliasID"" FROM ""@MG2S_DVT_OITM_P"" T1 INNER JOIN CUFD T2 ON T2.""TableID""='@MG2S_DVT_OITM' AND T2.""AliasID""='Field' || T1.""U_UDT_ZU"" WHERE T1.""U_UDT_Prop""=@p0", prop)(0)(0)
+    End Function
+
+    ''' <summary>The import assistant of a menu, with a file chosen and read (pane 1 to the mapping, pane 2).</summary>
+    Private Shared Function OpenImport(ByVal h As AchatToolsHost, ByVal menu As String, ByVal file As String, Optional ByVal format As String = "0") As SAPbouiCOM.Form
+        h.App.ActivateMenuItem(menu)
+        Dim f As SAPbouiCOM.Form = h.App.Forms.ActiveForm
+        CType(f.Items.Item("cFileForm").Specific, SAPbouiCOM.ComboBox).Select(format, SAPbouiCOM.BoSearchKey.psk_ByValue)
+        CType(f.Items.Item("tFileName").Specific, SAPbouiCOM.EditText).Value = Path.Combine(Data, file)
+        CType(f.Items.Item("tStartData").Specific, SAPbouiCOM.EditText).Value = "2" ' data from line 2
+        If format = "0" Then h.App.NextAnswers.Enqueue(1) ' the file has its column names on its first line
+        f.Items.Item("bSuivant").Click()
+        Assert.Equal(2, f.PaneLevel)
+        Return f
+    End Function
+
+    <Fact>
+    Public Sub Job20_Install_ReferenceTables_ItemPropertyFields_SqlStepsReported()
+        Using h As New AchatToolsHost
+            For Each t As String In {"MG2S_DVT_OITM_P", "MG2S_DVT_ITM10_P", "MG2S_DVT_OITM", "MG2S_DVT_ITM10", "MG2S_DVT_ITM1", "IXVINOR_DVT_MLT1", "IXVINOR_DVT_MAPS", "MG2S_DVT_RECOD_REF", "MG2S_DVT_OSPP", "MG2S_DVT_SPP1", "MG2S_DVT_SPP2", "MG2S_DVT_PARAM_REF", "MG2S_DVTC_OITMASS"}
+                Assert.NotEmpty(h.Rows("SELECT 1 FROM OUTB WHERE ""TableName""=@p0", t))
+            Next
+            ' One Field N column a DI item property, ItemCode under a unique key; the correspondence file names the OITM columns.
+            Assert.Equal("U_Field" & h.Rows("SELECT ""U_UDT_ZU"" FROM ""@MG2S_DVT_OITM_P"" WHERE ""U_UDT_Prop""='ItemName'")(0)(0), RefColumn(h, "ItemName"))
+            Assert.NotEmpty(h.Rows("SELECT 1 FROM OUKD WHERE ""TableName""='MG2S_DVT_OITM' AND ""KeyName""='IITEMCODE'"))
+            Assert.Equal("FrgnName", h.Rows("SELECT ""U_OITMNAME"" FROM ""@MG2S_DVT_OITM_P"" WHERE ""U_UDT_Prop""='ForeignName'")(0)(0))
+            Assert.Equal("Y", h.Rows("SELECT ""U_TradEnabled"" FROM ""@MG2S_DVT_OITM_P"" WHERE ""U_UDT_Prop""='ItemName'")(0)(0))
+            Assert.NotEmpty(h.Rows("SELECT 1 FROM CUFD WHERE ""TableID""='OITM' AND ""AliasID""='SYMETIX_DVT_ItemCode'"))
+            ' SQLite has no CREATE FUNCTION: the SQL install stops there and says so.
+            Assert.Contains(h.App.Messages, Function(s) s.StartsWith("B1SolriTixAchatTools : Base Référence Articles : installation SQL : #Err:-1 : ") AndAlso s.Contains("FUNCTION"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job21_ImportArticles_Csv_MappedByHeader_Preview_Import_ErrorRow()
+        Using h As New AchatToolsHost(AddressOf Company)
+            Dim f As SAPbouiCOM.Form = OpenImport(h, "IXVINOR_DVT_REF_Article", "articles.csv")
+            f.Items.Item("bSuivant").Click()
+            Assert.Equal(3, f.PaneLevel)
+            Dim preview As SAPbouiCOM.DataTable = CType(f.Items.Item("ZePrevisu").Specific, SAPbouiCOM.Grid).DataTable
+            Assert.Equal(3, preview.Rows.Count)
+
+            h.App.NextAnswers.Enqueue(2) ' no simulation in SAP
+            h.App.NextAnswers.Enqueue(1) ' confirm
+            h.App.NextAnswers.Enqueue(2) ' no error file
+            f.Items.Item("bRunImport").Click()
+            Assert.True(Wait(h, Function() h.App.Messages.Exists(Function(s) s.StartsWith("Des erreurs se sont produite"))))
+            Dim code As String = RefColumn(h, "ItemCode"), name As String = RefColumn(h, "ItemName")
+            Dim refs = h.Rows("SELECT """ & code & """, """ & name & """ FROM ""@MG2S_DVT_OITM"" ORDER BY 1")
+            Assert.Equal({"REF001", "REF002"}, refs.Select(Function(r) CStr(r(0))).ToArray)
+            Assert.Equal("Vis inox 4x20", refs(0)(1))
+            Assert.Equal("ERREUR", preview.GetValue("Statut Import", 2))
+            Assert.Contains("Code article non défini", CStr(preview.GetValue("Détail", 2)))
+        End Using
+    End Sub
+End Class
