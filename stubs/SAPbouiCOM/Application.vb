@@ -106,6 +106,7 @@ Namespace SAPbouiCOM
                 added.Add(f)
             Next
             AddMenusFromXml(doc)
+            UpdateFormsFromXml(doc)
             _LastBatchResults = "<?xml version=""1.0"" encoding=""UTF-16""?><result><errors/></result>"
             For Each f As Form In added
                 RaiseItemEvent(f, "", BoEventTypes.et_FORM_LOAD, -1, "", False)

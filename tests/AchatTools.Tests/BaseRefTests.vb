@@ -80,4 +80,84 @@ Public Class BaseRefTests
             Assert.Contains("Code article non défini", CStr(preview.GetValue("Détail", 2)))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub Job22_RecodingDefinition_Saved_Reloaded()
+        Using h As New AchatToolsHost
+            h.App.ActivateMenuItem("IXVINOR_DVT_REF_RECOD")
+            Dim f As SAPbouiCOM.Form = h.App.Forms.ActiveForm
+            CType(f.Items.Item("tRecodName").Specific, SAPbouiCOM.EditText).Value = "FAMILLE"
+            CType(f.Items.Item("tDfltValue").Specific, SAPbouiCOM.EditText).Value = "Divers"
+            Dim values As SAPbouiCOM.DataTable = f.DataSources.DataTables.Item("Values")
+            For Each r As String() In {New String() {"N", "VIS", "Visserie"}, New String() {"Y", "EC*", "Ecrous"}}
+                f.Items.Item("bAddLine").Click()
+                values.SetValue("Type valeur", values.Rows.Count - 1, r(0))
+                values.SetValue("Valeur Fichier", values.Rows.Count - 1, r(1))
+                values.SetValue("Valeur Importée", values.Rows.Count - 1, r(2))
+            Next
+            f.Items.Item("bSave").Click()
+            Dim rows = h.Rows("SELECT ""U_IsDflt"", ""U_UseLike"", ""U_Source"", ""U_Target"" FROM ""@MG2S_DVT_RECOD_REF"" WHERE ""U_Name""='FAMILLE' ORDER BY ""U_IsDflt"", ""U_Source""")
+            Assert.Equal(3, rows.Count)
+            Assert.Equal({"N", "Y", "EC*", "Ecrous"}, rows(0).Select(Function(v) CStr(v)).ToArray)
+            Assert.Equal({"N", "N", "VIS", "Visserie"}, rows(1).Select(Function(v) CStr(v)).ToArray)
+            Assert.Equal("Divers", rows(2)(3))
+            ' Saved, it is reloaded under its name: the combo of names, its two values and its default.
+            Assert.True(f.Items.Item("cRecodName").Visible)
+            Assert.Equal(2, values.Rows.Count)
+            Assert.Equal("Divers", f.DataSources.UserDataSources.Item("DfltValue").ValueEx)
+            ' A strict value given twice is refused, and the stored definition stays as it was.
+            f.Items.Item("bAddLine").Click()
+            values.SetValue("Type valeur", values.Rows.Count - 1, "N")
+            values.SetValue("Valeur Fichier", values.Rows.Count - 1, "VIS")
+            f.Items.Item("bSave").Click()
+            Assert.Contains(h.App.Messages, Function(m) m.Contains("""VIS"" ne peut pas être recodifier plusieurs fois"))
+            Assert.Equal(3, h.Rows("SELECT 1 FROM ""@MG2S_DVT_RECOD_REF"" WHERE ""U_Name""='FAMILLE'").Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job23_Maintenance_Columns_Filter_CreateInSap_DeleteFromReference()
+        Using h As New AchatToolsHost(AddressOf Company)
+            Dim code As String = RefColumn(h, "ItemCode"), name As String = RefColumn(h, "ItemName")
+            For Each r As String() In {New String() {"00000001", "R-VIS", "Vis"}, New String() {"00000002", "R-ECR", "Ecrou"}, New String() {"00000003", "R-RON", "Rondelle"}}
+                h.Exec("INSERT INTO ""@MG2S_DVT_OITM"" (""Code"", ""Name"", """ & code & """, """ & name & """) VALUES (@p0, @p0, @p1, @p2)", r(0), r(1), r(2))
+            Next
+            h.App.ActivateMenuItem("IXVINOR_DVT_REF_MAINT")
+            Dim f As SAPbouiCOM.Form = h.App.Forms.ActiveForm
+            Dim grid As SAPbouiCOM.Grid = f.Items.Item("gSelection").Specific
+            Assert.True(Wait(h, Function() CType(f.Items.Item("cTypeF1").Specific, SAPbouiCOM.ComboBox).ValidValues.Count > 1 AndAlso grid.DataTable.Rows.Count = 3))
+
+            ' Displayed columns: the defaults (code, name, group), saved, back to the selection.
+            f.Items.Item("bGoAff").Click()
+            Assert.Equal(2, f.PaneLevel)
+            f.Items.Item("bGoSel").Click()
+            Assert.Equal(1, f.PaneLevel)
+            Assert.Equal(3, grid.DataTable.Rows.Count)
+
+            ' A filter on the name: "R*" finds the rondelle only.
+            CType(f.Items.Item("cTypeF1").Specific, SAPbouiCOM.ComboBox).Select("ItemName", SAPbouiCOM.BoSearchKey.psk_ByValue)
+            CType(f.Items.Item("tValF1").Specific, SAPbouiCOM.EditText).Value = "R*"
+            f.Items.Item("bRecherche").Click()
+            Assert.Equal(1, grid.DataTable.Rows.Count)
+            Assert.Equal("R-RON", grid.DataTable.GetValue(code, 0))
+
+            ' Created in SAP: it leaves the list; the item has the reference's name.
+            grid.DataTable.SetValue("Sélectionner", 0, "Y")
+            f.Items.Item("bCreer").Click()
+            Assert.Equal("Rondelle", h.Rows("SELECT ""ItemName"" FROM OITM WHERE ""ItemCode""='R-RON'")(0)(0))
+            Assert.True(grid.DataTable.IsEmpty)
+
+            ' Deleted from the reference base, without the filter.
+            CType(f.Items.Item("tValF1").Specific, SAPbouiCOM.EditText).Value = ""
+            f.Items.Item("bRecherche").Click()
+            Assert.Equal(2, grid.DataTable.Rows.Count)
+            For r As Integer = 0 To grid.DataTable.Rows.Count - 1
+                If grid.DataTable.GetValue(code, r) = "R-ECR" Then grid.DataTable.SetValue("Sélectionner", r, "Y")
+            Next
+            h.App.NextAnswers.Enqueue(1)
+            f.Items.Item("bDelete").Click()
+            Assert.Equal({"R-RON", "R-VIS"}, h.Rows("SELECT """ & code & """ FROM ""@MG2S_DVT_OITM"" ORDER BY 1").Select(Function(r) CStr(r(0))).ToArray)
+            Assert.Equal(1, grid.DataTable.Rows.Count)
+        End Using
+    End Sub
 End Class
