@@ -34,8 +34,10 @@ Public Class BaseRefTests
         Dim f As SAPbouiCOM.Form = h.App.Forms.ActiveForm
         CType(f.Items.Item("cFileForm").Specific, SAPbouiCOM.ComboBox).Select(format, SAPbouiCOM.BoSearchKey.psk_ByValue)
         CType(f.Items.Item("tFileName").Specific, SAPbouiCOM.EditText).Value = Path.Combine(Data, file)
-        CType(f.Items.Item("tStartData").Specific, SAPbouiCOM.EditText).Value = "2" ' data from line 2
-        If format = "0" Then h.App.NextAnswers.Enqueue(1) ' the file has its column names on its first line
+        If format = "0" Then
+            CType(f.Items.Item("tStartData").Specific, SAPbouiCOM.EditText).Value = "2" ' data from line 2
+            h.App.NextAnswers.Enqueue(1) ' the file has its column names on its first line
+        End If
         f.Items.Item("bSuivant").Click()
         Assert.Equal(2, f.PaneLevel)
         Return f
@@ -158,6 +160,69 @@ Public Class BaseRefTests
             f.Items.Item("bDelete").Click()
             Assert.Equal({"R-RON", "R-VIS"}, h.Rows("SELECT """ & code & """ FROM ""@MG2S_DVT_OITM"" ORDER BY 1").Select(Function(r) CStr(r(0))).ToArray)
             Assert.Equal(1, grid.DataTable.Rows.Count)
+        End Using
+    End Sub
+
+    ''' <summary>The row of the mapping grid whose destination is a target.</summary>
+    Private Shared Function MapRow(ByVal f As SAPbouiCOM.Form, ByVal target As String) As Integer
+        Dim dt As SAPbouiCOM.DataTable = CType(f.Items.Item("ZeMapRules").Specific, SAPbouiCOM.Grid).DataTable
+        For r As Integer = 0 To dt.Rows.Count - 1
+            If dt.GetValue("Champ destination", r) = target Then Return r
+        Next
+        Return -1
+    End Function
+
+    ''' <summary>A source chosen in the mapping grid that opens the concatenation / recoding window: the file's fields
+    ''' ("$name"), typed values (and a recoding's name) put together there, then OK.</summary>
+    Private Shared Sub Compose(ByVal h As AchatToolsHost, ByVal f As SAPbouiCOM.Form, ByVal target As String, ByVal source As String, ByVal recod As String, ParamArray parts As String())
+        CType(f.Items.Item("ZeMapRules").Specific, SAPbouiCOM.Grid).DataTable.SetValue("Champ Source", MapRow(f, target), source)
+        Dim c As SAPbouiCOM.Form = h.App.Forms.ActiveForm
+        If recod IsNot Nothing Then CType(c.Items.Item("cRecodName").Specific, SAPbouiCOM.ComboBox).Select(recod, SAPbouiCOM.BoSearchKey.psk_ByValue)
+        For Each p As String In parts
+            If p.StartsWith("$") Then
+                CType(c.Items.Item("cFileValue").Specific, SAPbouiCOM.ComboBox).Select(p.Substring(1), SAPbouiCOM.BoSearchKey.psk_ByValue)
+                c.Items.Item("bAddField").Click()
+            Else
+                CType(c.Items.Item("tUserValue").Specific, SAPbouiCOM.EditText).Value = p
+                c.Items.Item("bAddVal").Click()
+            End If
+        Next
+        c.Items.Item("bOK").Click()
+    End Sub
+
+    <Fact>
+    Public Sub Job21_ImportArticles_Xml_Concatenation_Recoding_SavedMappingReloaded()
+        Using h As New AchatToolsHost(AddressOf Company)
+            h.Exec("INSERT INTO ""@MG2S_DVT_RECOD_REF"" (""Code"", ""Name"", ""U_Name"", ""U_IsDflt"", ""U_UseLike"", ""U_Source"", ""U_Target"") VALUES ('1', '1', 'FAMILLE', 'N', 'N', 'VIS', 'Visserie'), ('2', '2', 'FAMILLE', 'Y', 'N', NULL, 'Divers')")
+            Dim f As SAPbouiCOM.Form = OpenImport(h, "IXVINOR_DVT_REF_Article", "articles.xml", "1")
+            Compose(h, f, "ItemName", "Concat", Nothing, "$ItemName", " / ", "$Fam")
+            Compose(h, f, "ForeignName", "Recod", "FAMILLE", "$Fam")
+            Dim map As SAPbouiCOM.DataTable = CType(f.Items.Item("ZeMapRules").Specific, SAPbouiCOM.Grid).DataTable
+            Assert.Equal("$[ItemName] / $[Fam]", map.GetValue("Valeur", MapRow(f, "ItemName")))
+            Assert.Equal("FAMILLE{$[Fam]}", map.GetValue("Valeur", MapRow(f, "ForeignName")))
+            CType(f.Items.Item("tConfName").Specific, SAPbouiCOM.EditText).Value = "XML"
+            f.Items.Item("bSaveConf").Click()
+
+            h.App.NextAnswers.Enqueue(1) ' the file's columns used only in the expressions: go on
+            f.Items.Item("bSuivant").Click()
+            Assert.Equal(3, f.PaneLevel)
+            h.App.NextAnswers.Enqueue(2) ' no simulation in SAP
+            h.App.NextAnswers.Enqueue(1) ' confirm
+            f.Items.Item("bRunImport").Click()
+            Dim code As String = RefColumn(h, "ItemCode"), name As String = RefColumn(h, "ItemName"), frgn As String = RefColumn(h, "ForeignName")
+            Assert.True(Wait(h, Function() h.Rows("SELECT 1 FROM ""@MG2S_DVT_OITM""").Count = 2))
+            Dim refs = h.Rows("SELECT """ & code & """, """ & name & """, """ & frgn & """ FROM ""@MG2S_DVT_OITM"" ORDER BY 1")
+            Assert.Equal({"REF010", "Cheville 6mm / CHV", "Divers"}, refs(0).Select(Function(v) CStr(v)).ToArray)
+            Assert.Equal({"REF011", "Vis 8mm / VIS", "Visserie"}, refs(1).Select(Function(v) CStr(v)).ToArray)
+
+            ' The saved mapping, chosen in a new assistant, gives the same sources back.
+            Dim g As SAPbouiCOM.Form = OpenImport(h, "IXVINOR_DVT_REF_Article", "articles.xml", "1")
+            g.Items.Item("cMapRule").Click()
+            h.App.NextAnswers.Enqueue(1) ' the mapping on screen is replaced
+            CType(g.Items.Item("cMapRule").Specific, SAPbouiCOM.ComboBox).Select("XML", SAPbouiCOM.BoSearchKey.psk_ByValue)
+            map = CType(g.Items.Item("ZeMapRules").Specific, SAPbouiCOM.Grid).DataTable
+            Assert.Equal("Recod", map.GetValue("Champ Source", MapRow(g, "ForeignName")))
+            Assert.Equal("$[ItemName] / $[Fam]", map.GetValue("Valeur", MapRow(g, "ItemName")))
         End Using
     End Sub
 End Class
