@@ -225,4 +225,48 @@ Public Class BaseRefTests
             Assert.Equal("$[ItemName] / $[Fam]", map.GetValue("Valeur", MapRow(g, "ItemName")))
         End Using
     End Sub
+
+    ''' <summary>From the mapping (pane 2) to the end of an import run: go on at each question, no simulation in SAP, no
+    ''' error file; done when the assistant says so or the rows are in.</summary>
+    Private Shared Sub RunImport(ByVal h As AchatToolsHost, ByVal f As SAPbouiCOM.Form, ByVal button As String, ByVal answers As Integer(), ByVal done As Func(Of Boolean))
+        Thread.Sleep(1000) ' a person's pace: the preview's staging table is named after the second
+        f.Items.Item("bSuivant").Click()
+        For Each a As Integer In answers
+            h.App.NextAnswers.Enqueue(a)
+        Next
+        f.Items.Item(button).Click()
+        Assert.True(Wait(h, done))
+    End Sub
+
+    <Fact>
+    Public Sub Job21_ImportTranslations_UserTable_SpecialPricesStopAtTheirProcedures()
+        Using h As New AchatToolsHost(AddressOf Company)
+            h.Exec("INSERT INTO OITM (""ItemCode"", ""ItemName"") VALUES ('REF001', 'Vis inox 4x20')")
+            h.Exec("INSERT INTO ""@MG2S_DVT_OITM"" (""Code"", ""Name"", """ & RefColumn(h, "ItemCode") & """) VALUES ('00000001', '00000001', 'REF001')")
+
+            ' Translations: kept in the reference base and given to the SAP item.
+            Dim f As SAPbouiCOM.Form = OpenImport(h, "IXVINOR_DVT_REF_Trad", "traductions.csv")
+            RunImport(h, f, "bRunImport", {2, 1}, Function() h.Rows("SELECT 1 FROM ""@IXVINOR_DVT_MLT1""").Count = 1)
+            Assert.Equal({"REF001", "EN", "ItemName", "Stainless screw 4x20"}, h.Rows("SELECT ""U_ItemCode"", ""U_LangCode"", ""U_FieldName"", ""U_FieldValue"" FROM ""@IXVINOR_DVT_MLT1""")(0).Select(Function(v) CStr(v)).ToArray)
+            Assert.True(Wait(h, Function() h.Rows("SELECT 1 FROM OMLT T0 INNER JOIN MLT1 T1 ON T1.""TranEntry""=T0.""TranEntry"" WHERE T0.""PK""='REF001' AND T1.""Trans""='Stainless screw 4x20'").Count = 1))
+
+            ' A user table: rows keyed by their Code.
+            h.App.ActivateMenuItem("IXVINOR_DVT_REF_TU")
+            f = h.App.Forms.ActiveForm
+            CType(f.Items.Item("cUDT").Specific, SAPbouiCOM.ComboBox).Select("MG2S_DVT_RECOD_REF", SAPbouiCOM.BoSearchKey.psk_ByValue)
+            CType(f.Items.Item("tFileName").Specific, SAPbouiCOM.EditText).Value = Path.Combine(Data, "table.csv")
+            CType(f.Items.Item("tStartData").Specific, SAPbouiCOM.EditText).Value = "2"
+            h.App.NextAnswers.Enqueue(1)
+            f.Items.Item("bSuivant").Click()
+            RunImport(h, f, "bRunImport", {1}, Function() h.Rows("SELECT 1 FROM ""@MG2S_DVT_RECOD_REF"" WHERE ""U_Name""='PAYS'").Count = 2)
+            Assert.Equal("Allemagne", h.Rows("SELECT ""U_Target"" FROM ""@MG2S_DVT_RECOD_REF"" WHERE ""Code""='11'")(0)(0))
+
+            ' Special prices go through the SQL procedures of the install, which SQLite cannot hold: each row reports it.
+            f = OpenImport(h, "IXVINOR_DVT_REF_Prix", "prix.csv")
+            RunImport(h, f, "bImportP", {2, 1, 2}, Function() h.App.Messages.Exists(Function(s) s.StartsWith("Des erreurs se sont produite")))
+            Dim preview As SAPbouiCOM.DataTable = CType(f.Items.Item("ZePrevisu").Specific, SAPbouiCOM.Grid).DataTable
+            Assert.Equal("ERREUR", preview.GetValue("Statut Import", 0))
+            Assert.Contains("MG2S_DVT_SPPRICE", CStr(preview.GetValue("Détail", 0)))
+        End Using
+    End Sub
 End Class
