@@ -1195,7 +1195,7 @@ K_Exit:
                 Dim localext As String = localfilepath.Substring(localfilepath.LastIndexOf(".") + 1, localfilepath.Length - (localfilepath.LastIndexOf(".") + 1))
 
                 Dim NomFichier As String = localfilepath.Substring(localfilepath.LastIndexOf("\") + 1, localfilepath.Length - (localfilepath.LastIndexOf("\") + 1))
-                clt.LocalSaveSetting(clsModules.AppName, "Config", "RepertoireImport", localfilepath.Substring(0, localfilepath.LastIndexOf("\")))
+                clt.LocalSaveSetting(clsModules.AppName, "Config", "RepertoireImport", localfilepath.Substring(0, localfilepath.LastIndexOf(IO.Path.DirectorySeparatorChar)))
                 clt.LocalSaveSetting(clsModules.AppName, "Config", "ExtImport", rep.FilterIndex)
             Else
                 GoTo K_Exit
@@ -1439,7 +1439,7 @@ K_Exit:
                                 localfilepath = rep.FileName
                                 Dim localext As String = localfilepath.Substring(localfilepath.LastIndexOf(".") + 1, localfilepath.Length - (localfilepath.LastIndexOf(".") + 1))
                                 Dim NomFichier As String = localfilepath.Substring(localfilepath.LastIndexOf("\") + 1, localfilepath.Length - (localfilepath.LastIndexOf("\") + 1))
-                                clt.LocalSaveSetting(clsModules.AppName, "Config", "RepertoireImport", localfilepath.Substring(0, localfilepath.LastIndexOf("\")))
+                                clt.LocalSaveSetting(clsModules.AppName, "Config", "RepertoireImport", localfilepath.Substring(0, localfilepath.LastIndexOf(IO.Path.DirectorySeparatorChar)))
                             End If
                             rep.Dispose()
                             saveendwait.Close()
@@ -1585,7 +1585,7 @@ K_Exit:
                                 Dim localext As String = localfilepath.Substring(localfilepath.LastIndexOf(".") + 1, localfilepath.Length - (localfilepath.LastIndexOf(".") + 1))
                                 Dim NomFichier As String = localfilepath.Substring(localfilepath.LastIndexOf("\") + 1, localfilepath.Length - (localfilepath.LastIndexOf("\") + 1))
                                 clt.LocalSaveSetting(clsModules.AppName, "Config", "ExtImport", rep.FilterIndex)
-                                clt.LocalSaveSetting(clsModules.AppName, "Config", "RepertoireImport", localfilepath.Substring(0, localfilepath.LastIndexOf("\")))
+                                clt.LocalSaveSetting(clsModules.AppName, "Config", "RepertoireImport", localfilepath.Substring(0, localfilepath.LastIndexOf(IO.Path.DirectorySeparatorChar)))
                             End If
                             rep.Dispose()
                             saveendwait.Close()

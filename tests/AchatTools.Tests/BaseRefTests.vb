@@ -269,4 +269,64 @@ Public Class BaseRefTests
             Assert.Contains("MG2S_DVT_SPPRICE", CStr(preview.GetValue("Détail", 0)))
         End Using
     End Sub
+
+    ''' <summary>What a person does in a file dialog (Mono's Windows Forms) that the add-on opens: the file name typed
+    ''' in its name field, then its Open or Save button.</summary>
+    Private Shared Function AnswerFileDialog(ByVal file As String, ByVal button As String) As Boolean
+        Dim deadline As Date = Now.AddSeconds(60)
+        While Now < deadline
+            For Each frm As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form).ToList
+                Dim ctl As New List(Of System.Windows.Forms.Control)
+                Dim walk As Action(Of System.Windows.Forms.Control) = Sub(c)
+                                                                           ctl.Add(c)
+                                                                           For Each k As System.Windows.Forms.Control In c.Controls
+                                                                               walk(k)
+                                                                           Next
+                                                                       End Sub
+                walk(frm)
+                Dim name As System.Windows.Forms.ComboBox = ctl.OfType(Of System.Windows.Forms.ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDown)
+                Dim save As System.Windows.Forms.Button = ctl.OfType(Of System.Windows.Forms.Button).FirstOrDefault(Function(b) b.Text.Replace("&", "") = button)
+                If name IsNot Nothing AndAlso save IsNot Nothing Then
+                    frm.Invoke(Sub()
+                                   name.Text = file
+                                   save.PerformClick()
+                               End Sub)
+                    Return True
+                End If
+            Next
+            Thread.Sleep(100)
+        End While
+        Return False
+    End Function
+
+    <Fact>
+    Public Sub Job21_FileChosenInTheOpenDialog_ErrorFileNamedInTheSaveDialog()
+        Using h As New AchatToolsHost(AddressOf Company)
+            ' The file chosen in the open dialog, then shown.
+            h.App.ActivateMenuItem("IXVINOR_DVT_REF_Article")
+            Dim f As SAPbouiCOM.Form = h.App.Forms.ActiveForm
+            CType(f.Items.Item("tStartData").Specific, SAPbouiCOM.EditText).Value = "2"
+            h.App.NextAnswers.Enqueue(1) ' show the file
+            h.App.NextAnswers.Enqueue(1) ' its column names on its first line
+            f.Items.Item("bFileSrc").Click()
+            Assert.True(AnswerFileDialog(Path.Combine(Data, "articles.csv"), "Open"))
+            Dim shown As SAPbouiCOM.DataTable = CType(f.Items.Item("ItemsList").Specific, SAPbouiCOM.Grid).DataTable
+            Assert.True(Wait(h, Function() shown.Rows.Count = 3 AndAlso shown.Columns.Count = 3))
+            h.App.NextAnswers.Enqueue(1)
+            f.Items.Item("bSuivant").Click()
+
+            ' The rejected row written to the file named in the save dialog.
+            Dim target As String = Path.Combine(Path.GetTempPath(), "baseref_err_" & Guid.NewGuid.ToString("N") & ".csv")
+            Try
+                RunImport(h, f, "bRunImport", {2, 1, 1}, Function() h.App.Messages.Exists(Function(s) s.StartsWith("Des erreurs se sont produite")))
+                Assert.True(AnswerFileDialog(target, "Save"))
+                Assert.True(Wait(h, Function() h.App.Messages.Exists(Function(s) s.StartsWith("Fichier des erreurs"))))
+                Dim lines As String() = IO.File.ReadAllLines(target, Text.Encoding.GetEncoding("iso-8859-1"))
+                Assert.Equal(2, lines.Length)
+                Assert.Contains("Sans code", lines(1))
+            Finally
+                IO.File.Delete(target)
+            End Try
+        End Using
+    End Sub
 End Class
