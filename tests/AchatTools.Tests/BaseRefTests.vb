@@ -319,6 +319,7 @@ Public Class BaseRefTests
             Dim target As String = Path.Combine(Path.GetTempPath(), "baseref_err_" & Guid.NewGuid.ToString("N") & ".csv")
             Try
                 RunImport(h, f, "bRunImport", {2, 1, 1}, Function() h.App.Messages.Exists(Function(s) s.StartsWith("Des erreurs se sont produite")))
+                Thread.Sleep(1000) ' a person's pace: the error file's staging table is named after the second
                 Assert.True(AnswerFileDialog(target, "Save"))
                 Assert.True(Wait(h, Function() h.App.Messages.Exists(Function(s) s.StartsWith("Fichier des erreurs"))))
                 Dim lines As String() = IO.File.ReadAllLines(target, Text.Encoding.GetEncoding("iso-8859-1"))
