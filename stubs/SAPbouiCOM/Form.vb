@@ -294,6 +294,7 @@ Namespace SAPbouiCOM
             End If
             If Not app.RaiseItemAction(Form, UniqueID, BoEventTypes.et_CLICK, -1, "") Then Return
             If (Type = BoFormItemTypes.it_BUTTON OrElse Type = BoFormItemTypes.it_CHECK_BOX OrElse Type = BoFormItemTypes.it_OPTION_BUTTON OrElse Type = BoFormItemTypes.it_FOLDER) AndAlso app.Forms.Contains(Form) Then
+                If TypeOf _Specific Is CheckBox Then CType(_Specific, CheckBox).Checked = Not CType(_Specific, CheckBox).Checked
                 app.RaiseItemAction(Form, UniqueID, BoEventTypes.et_ITEM_PRESSED, -1, "")
                 If Type = BoFormItemTypes.it_BUTTON Then Form.DocumentFormPressed(UniqueID)
             End If

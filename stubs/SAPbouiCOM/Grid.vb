@@ -305,6 +305,7 @@ Namespace SAPbouiCOM
             Dim rs As SAPbobsCOM.Recordset = Form.App.Company.GetDICompany().GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             rs.DoQuery(QueryStr)
             Load(rs)
+            ResetGridCells()
             ' As the client does, a query without rows leaves one blank row (IsEmpty tells it apart).
             _NoRows = Data.Count = 0
             If _NoRows Then Rows.Add()

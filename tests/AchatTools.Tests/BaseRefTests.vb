@@ -239,7 +239,7 @@ Public Class BaseRefTests
     End Sub
 
     <Fact>
-    Public Sub Job21_ImportTranslations_UserTable_SpecialPricesStopAtTheirProcedures()
+    Public Sub Job21_ImportTranslations_UserTable_SpecialPricesReverseMapped_StopAtTheirProcedures()
         Using h As New AchatToolsHost(AddressOf Company)
             h.Exec("INSERT INTO OITM (""ItemCode"", ""ItemName"") VALUES ('REF001', 'Vis inox 4x20')")
             h.Exec("INSERT INTO ""@MG2S_DVT_OITM"" (""Code"", ""Name"", """ & RefColumn(h, "ItemCode") & """) VALUES ('00000001', '00000001', 'REF001')")
@@ -261,10 +261,31 @@ Public Class BaseRefTests
             RunImport(h, f, "bRunImport", {1}, Function() h.Rows("SELECT 1 FROM ""@MG2S_DVT_RECOD_REF"" WHERE ""U_Name""='PAYS'").Count = 2)
             Assert.Equal("Allemagne", h.Rows("SELECT ""U_Target"" FROM ""@MG2S_DVT_RECOD_REF"" WHERE ""Code""='11'")(0)(0))
 
-            ' Special prices go through the SQL procedures of the install, which SQLite cannot hold: each row reports it.
-            f = OpenImport(h, "IXVINOR_DVT_REF_Prix", "prix.csv")
+            ' Special prices, mapped in reverse (each file column to its destination) with the quantity breaks of one
+            ' column read by an interpreter: one row a break. They go through the SQL procedures of the install, which
+            ' SQLite cannot hold: each row reports it.
+            h.App.ActivateMenuItem("IXVINOR_DVT_REF_Prix")
+            f = h.App.Forms.ActiveForm
+            CType(f.Items.Item("cSeparator").Specific, SAPbouiCOM.ComboBox).Select(",", SAPbouiCOM.BoSearchKey.psk_ByValue)
+            CType(f.Items.Item("tFileName").Specific, SAPbouiCOM.EditText).Value = Path.Combine(Data, "paliers.csv")
+            CType(f.Items.Item("tStartData").Specific, SAPbouiCOM.EditText).Value = "2"
+            h.App.NextAnswers.Enqueue(1)
+            f.Items.Item("bSuivant").Click()
+            h.App.NextAnswers.Enqueue(1) ' the mapping on screen is replaced
+            f.Items.Item("chReverse").Click()
+            Dim map As SAPbouiCOM.DataTable = CType(f.Items.Item("ZeMapRules").Specific, SAPbouiCOM.Grid).DataTable
+            ' The breaks' line first: it keeps the separators its line starts with (";" between breaks, "=" in one).
+            Dim sources As String() = {"3", "0", "1", "2"}, dests As String() = {"IT.SPP2_QTE_PRIX", "OSPP.ItemCode", "OSPP.CardCode", "OSPP.Price"}
+            For c As Integer = 0 To dests.Length - 1
+                If c > 0 Then h.App.ActivateMenuItem("IXVINOR_ADD_LINE")
+                map.SetValue("Champ Source", map.Rows.Count - 1, sources(c))
+                map.SetValue("Champ destination", map.Rows.Count - 1, dests(c))
+            Next
+            Assert.Equal(4, map.Rows.Count)
             RunImport(h, f, "bImportP", {2, 1, 2}, Function() h.App.Messages.Exists(Function(s) s.StartsWith("Des erreurs se sont produite")))
             Dim preview As SAPbouiCOM.DataTable = CType(f.Items.Item("ZePrevisu").Specific, SAPbouiCOM.Grid).DataTable
+            Assert.Equal({10.0, 50.0}, {CDbl(preview.GetValue("SPP2.Amount", 0)), CDbl(preview.GetValue("SPP2.Amount", 1))})
+            Assert.Equal({9.0, 8.0}, {CDbl(preview.GetValue("SPP2.Price", 0)), CDbl(preview.GetValue("SPP2.Price", 1))})
             Assert.Equal("ERREUR", preview.GetValue("Statut Import", 0))
             Assert.Contains("MG2S_DVT_SPPRICE", CStr(preview.GetValue("Détail", 0)))
         End Using
