@@ -24,6 +24,8 @@ Public Class AchatToolsHost
     Public Sub New(Optional ByVal pPrepare As Action(Of AchatToolsHost) = Nothing)
         _Comp.CompanyDB = File
         If _Comp.Connect() <> 0 Then Throw New Exception(_Comp.GetLastErrorDescription)
+        ' Write-ahead log: the install's many statements each skip a rollback journal (a 006 start takes seconds, not 15).
+        Exec("PRAGMA journal_mode=WAL")
         If pPrepare IsNot Nothing Then pPrepare(Me)
         App = SAPbouiCOM.Application.Start(File)
         clsModules.Modules.Clear()
@@ -80,6 +82,8 @@ Public Class AchatToolsHost
         clsModules.ADOcnSBO.Close()
         _Comp.Disconnect()
         Microsoft.Data.Sqlite.SqliteConnection.ClearAllPools()
-        IO.File.Delete(File)
+        For Each f As String In New String() {File, File & "-wal", File & "-shm"}
+            IO.File.Delete(f)
+        Next
     End Sub
 End Class
