@@ -308,6 +308,7 @@ Namespace SAPbouiCOM
             Dim rs As SAPbobsCOM.Recordset = Form.App.Company.GetDICompany().GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             rs.DoQuery(QueryStr)
             Load(rs)
+            ResetGridCells()
             ' As the client does, a query without rows leaves one blank row (IsEmpty tells it apart).
             _NoRows = Data.Count = 0
             If _NoRows Then Rows.Add()
@@ -382,7 +383,7 @@ Namespace SAPbouiCOM
             Dim c As Integer = ColIndex(Column)
             CheckRow(rowIndex)
             Dim g As Grid = Nothing
-            If Form.App.InHandlers = 0 Then
+            If Form.App.ByAPerson Then
                 For i As Integer = 0 To Form.Items.Count - 1
                     If TypeOf Form.Items.Item(i).Specific Is Grid AndAlso CType(Form.Items.Item(i).Specific, Grid).DataTable Is Me Then g = Form.Items.Item(i).Specific
                 Next
