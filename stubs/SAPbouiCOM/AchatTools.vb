@@ -465,17 +465,20 @@ Namespace SAPbouiCOM
 
     Partial Public Class Application
         ''' <summary>The menu entries of a batch XML: Application/Menus/action type="add"/Menu (UniqueID, String,
-        ''' Type as BoMenuType, FatherUID, Position, Enabled, Checked, Image), each under its father entry.</summary>
+        ''' Type as BoMenuType, FatherUID, Position, Enabled, Checked, Image), each under its father entry. One
+        ''' batch at a time, whole: Menus.Exists (another thread's) sees none or all of its entries.</summary>
         Friend Sub AddMenusFromXml(ByVal doc As Xml.XmlDocument)
-            For Each n As Xml.XmlElement In doc.SelectNodes("/Application/Menus/action[@type='add']/Menu")
-                Dim pos As Integer
-                If Not Integer.TryParse(n.GetAttribute("Position"), pos) Then pos = Integer.MaxValue
-                Dim father As Menus = If(n.GetAttribute("FatherUID") = "", _Menus, Menus.Item(n.GetAttribute("FatherUID")).SubMenus)
-                Dim m As MenuItem = father.Add(n.GetAttribute("UniqueID"), n.GetAttribute("String"), CType(CInt(n.GetAttribute("Type")), BoMenuType), pos)
-                m.Enabled = n.GetAttribute("Enabled") <> "0"
-                m.Checked = n.GetAttribute("Checked") = "1"
-                m.Image = n.GetAttribute("Image")
-            Next
+            SyncLock MenuIndex
+                For Each n As Xml.XmlElement In doc.SelectNodes("/Application/Menus/action[@type='add']/Menu")
+                    Dim pos As Integer
+                    If Not Integer.TryParse(n.GetAttribute("Position"), pos) Then pos = Integer.MaxValue
+                    Dim father As Menus = If(n.GetAttribute("FatherUID") = "", _Menus, Menus.Item(n.GetAttribute("FatherUID")).SubMenus)
+                    Dim m As MenuItem = father.Add(n.GetAttribute("UniqueID"), n.GetAttribute("String"), CType(CInt(n.GetAttribute("Type")), BoMenuType), pos)
+                    m.Enabled = n.GetAttribute("Enabled") <> "0"
+                    m.Checked = n.GetAttribute("Checked") = "1"
+                    m.Image = n.GetAttribute("Image")
+                Next
+            End SyncLock
         End Sub
     End Class
 

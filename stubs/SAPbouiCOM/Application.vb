@@ -284,7 +284,9 @@ Namespace SAPbouiCOM
         End Function
 
         Public Function Exists(ByVal UniqueID As String) As Boolean
-            Return _App.MenuIndex.ContainsKey(UniqueID)
+            SyncLock _App.MenuIndex
+                Return _App.MenuIndex.ContainsKey(UniqueID)
+            End SyncLock
         End Function
 
         Public Function Add(ByVal UniqueID As String, ByVal [String] As String, ByVal Type As BoMenuType, Optional ByVal Position As Integer = Integer.MaxValue) As MenuItem

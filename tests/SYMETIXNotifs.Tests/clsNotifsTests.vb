@@ -16,24 +16,8 @@ Public Class clsNotifsTests
     n.Infos = pInfos
     n.Where = pWhere
     n.ShowInThread()
-    ' ShowInThread returns when the notice's thread is about to show its window (IsShow is set before
-    ' ShowDialog). Under Mono, closing that notice or showing the next one while its thread still maps the
-    ' window can hang the X11 driver, and two notice threads drawing text at once can crash libgdiplus (the
-    ' notices share the default font). As a person would, wait until the window is shown (Windows Forms lists a
-    ' form in OpenForms once it is mapped), then until its thread has painted it.
-    Dim deadline As Date = Now.AddSeconds(20)
-    While Not Enumerable.Range(0, Application.OpenForms.Count).Any(Function(i) Application.OpenForms(i) Is n.hWaitForm)
-      If Now > deadline Then Throw New TimeoutException("notice " & pKey & " not shown")
-      Threading.Thread.Sleep(10)
-    End While
-    Painted(n)
     Return n
   End Function
-
-  ''' <summary>Returns once the notice's thread has handled what waits for it (paint included).</summary>
-  Private Shared Sub Painted(ByVal n As clsNotifs)
-    n.hWaitForm.Invoke(New MethodInvoker(AddressOf Application.DoEvents))
-  End Sub
 
   <Fact>
   Public Sub NoticesStackReplaceByKeyAndCloseAll()
@@ -47,7 +31,6 @@ Public Class clsNotifsTests
     Assert.Equal(Screen.PrimaryScreen.WorkingArea.Width - a.hWaitForm.Width - 10, a.hWaitForm.Left)
 
     b.SetMessage("Nouveau", "texte mis à jour")
-    Painted(b)
     Assert.Equal("texte mis à jour", b.hWaitForm.Infos.Text)
 
     ' Same key: the old notice is closed and replaced.
