@@ -269,17 +269,7 @@ Namespace SAPbobsCOM
         End Function
 
         Private Function ReadRows(ByVal table As String, ByVal where As String, ParamArray values As Object()) As List(Of DocRow)
-            Dim res As New QueryResult
-            res.Load(_Comp, "SELECT * FROM """ & table & """" & where, values)
-            Dim l As New List(Of DocRow)
-            For Each r As Object() In res.Rows
-                Dim d As New DocRow
-                For i As Integer = 0 To res.Names.Count - 1
-                    d.Values(res.Names(i)) = r(i)
-                Next
-                l.Add(d)
-            Next
-            Return l
+            Return DIRowObject.ReadRows(_Comp, table, where, values)
         End Function
 
         Private Sub Insert(ByVal table As String, ByVal row As DocRow)
