@@ -1,6 +1,6 @@
 ' Stand-in for ADODB (Microsoft ActiveX Data Objects, a Windows COM library): Connection.Open/Execute
 ' and the Recordset that Execute returns, run on the SQLite file of the SAP Business One stand-in's
-' company database (the SQL made fit for SQLite by the DI stand-in's SAPbobsCOM.Company.TranslateSql).
+' company database (the SQL run by the DI stand-in's SAPbobsCOM.SqlScript, made fit for SQLite by Company.TranslateSql).
 ' Only the members that the project's files call.
 Imports Microsoft.Data.Sqlite
 
@@ -43,15 +43,15 @@ Namespace ADODB
     ''' <summary>Runs one statement; a query returns its rows in a Recordset.</summary>
     Public Function Execute(ByVal CommandText As String, Optional ByRef RecordsAffected As Object = Nothing, Optional ByVal Options As Integer = -1) As Recordset
       If State <> ObjectStateEnum.adStateOpen Then Throw New InvalidOperationException("ADODB stand-in: the connection is closed")
-      Using cmd As SqliteCommand = _cn.CreateCommand()
-        cmd.CommandText = SAPbobsCOM.Company.TranslateSql(CommandText)
-        cmd.CommandTimeout = CommandTimeout
-        Using rd As SqliteDataReader = cmd.ExecuteReader()
-          Dim rs As New Recordset(rd)
-          RecordsAffected = rd.RecordsAffected
-          Return rs
-        End Using
-      End Using
+      Dim rs As Recordset = Nothing
+      Dim n As Integer
+      SAPbobsCOM.SqlScript.Run(Function(s) New SqliteCommand(s, _cn) With {.CommandTimeout = CommandTimeout}, CommandText,
+        Sub(rd)
+          rs = New Recordset(rd)
+          n = rd.RecordsAffected
+        End Sub)
+      RecordsAffected = n
+      Return rs
     End Function
 
     Public Sub Close()

@@ -54,13 +54,13 @@ Namespace MG2S_SBOClass
         End Function
 
         ''' <summary>Whether a view, table, procedure or function of that name is in the company database (the
-        ''' stand-in's SQLite file holds tables and views only).</summary>
+        ''' stand-in's SQLite file keeps functions and procedures in SQLSCRIPT_OBJECTS).</summary>
         Public Function SQL_ObjectExist(ByVal pName As String, Optional ByVal pType As Sql_Object_Type = Sql_Object_Type.Function_) As Boolean
             Select Case pType
                 Case Sql_Object_Type.View : Return Select1("SELECT 1 FROM sqlite_master WHERE type='view' AND name=@p0", pName)
                 Case Sql_Object_Type.Table : Return Select1("SELECT 1 FROM sqlite_master WHERE type='table' AND name=@p0", pName)
             End Select
-            Return False
+            Return Select1("SELECT 1 FROM SQLSCRIPT_OBJECTS WHERE Name=@p0 AND Type=@p1", pName, If(pType = Sql_Object_Type.Procedure, "PROCEDURE", "FUNCTION"))
         End Function
 
         Private Function CufdTable(ByVal pTable As String) As String

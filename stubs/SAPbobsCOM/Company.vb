@@ -212,15 +212,25 @@ Namespace SAPbobsCOM
         End Function
 
         ''' <summary>Stand-in only: the one place where the project's SQL is made fit for SQLite. Only what a job's
-        ''' query needs: SELECT TOP n; HANA's sys.columns (the columns of the company's tables); LEFT(s, n) (a keyword
-        ''' in SQLite: called as the connection's function LEFT_).</summary>
+        ''' query needs: SELECT TOP n (also in a sub-query); HANA's sys.columns (the columns of the company's tables); LEFT(s, n) (a keyword
+        ''' in SQLite: called as the connection's function LEFT_); CAST('yyyyMMdd' AS DATETIME) (a date as stored here).</summary>
         Public Shared Function TranslateSql(ByVal sql As String) As String
             sql = Text.RegularExpressions.Regex.Replace(sql, "\bsys\.columns\b", "(SELECT m.name AS table_name, p.name AS column_name, (SELECT file FROM pragma_database_list WHERE name='main') AS schema_name FROM sqlite_master m, pragma_table_info(m.name) p WHERE m.type='table')", Text.RegularExpressions.RegexOptions.IgnoreCase)
             sql = Text.RegularExpressions.Regex.Replace(sql, "\bLEFT\s*\(", "LEFT_(", Text.RegularExpressions.RegexOptions.IgnoreCase)
-            Dim m As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(sql, "^(\s*SELECT\s+(?:DISTINCT\s+)?)TOP\s+(\d+)\s+", Text.RegularExpressions.RegexOptions.IgnoreCase)
-            If m.Success Then
-                sql = m.Groups(1).Value & sql.Substring(m.Length).TrimEnd(" "c, ";"c, vbCr(0), vbLf(0)) & " LIMIT " & m.Groups(2).Value
-            End If
+            sql = Text.RegularExpressions.Regex.Replace(sql, "\bCAST\s*\(\s*'(\d{4})(\d{2})(\d{2})'\s+AS\s+(?:DATETIME|DATE|TIMESTAMP)\s*\)", "'$1-$2-$3'", Text.RegularExpressions.RegexOptions.IgnoreCase)
+            ' SELECT TOP n of the statement, or of a sub-query in parentheses.
+            Const top As String = "(^\s*|\(\s*)(SELECT\s+(?:DISTINCT\s+)?)TOP\s+(\d+)\s+"
+            Dim m As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(sql, top, Text.RegularExpressions.RegexOptions.IgnoreCase)
+            While m.Success
+                Dim head As String = sql.Substring(0, m.Index) & m.Groups(1).Value & m.Groups(2).Value
+                If m.Groups(1).Value.StartsWith("(") Then
+                    Dim close As Integer = SqlScript.Closing(sql, m.Index)
+                    sql = head & sql.Substring(m.Index + m.Length, close - m.Index - m.Length) & " LIMIT " & m.Groups(3).Value & sql.Substring(close)
+                Else
+                    sql = head & sql.Substring(m.Length).TrimEnd(" "c, ";"c, vbCr(0), vbLf(0)) & " LIMIT " & m.Groups(3).Value
+                End If
+                m = Text.RegularExpressions.Regex.Match(sql, top, Text.RegularExpressions.RegexOptions.IgnoreCase)
+            End While
             Return sql
         End Function
 

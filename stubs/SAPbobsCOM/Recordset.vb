@@ -1,5 +1,5 @@
 ' Stand-in for SAPbobsCOM.Recordset, Fields and Field (DI API): DoQuery runs the SQL on the SQLite company file
-' (through Company.TranslateSql) and keeps the whole result in memory; Fields give the current row.
+' (through SqlScript.Run and Company.TranslateSql) and keeps the whole result in memory; Fields give the current row.
 Imports Microsoft.Data.Sqlite
 
 Namespace SAPbobsCOM
@@ -17,7 +17,7 @@ Namespace SAPbobsCOM
         ''' <summary>Runs the query. Stand-in only: Values, when given, are bound to @p0, @p1...</summary>
         Public Sub DoQuery(ByVal QueryStr As String, ParamArray Values As Object())
             Try
-                _Res.Load(_Comp, Company.TranslateSql(QueryStr), Values)
+                _Res.Load(_Comp, QueryStr, Values)
             Catch ex As SqliteException
                 Throw New Runtime.InteropServices.COMException(ex.Message & " [" & QueryStr & "]", -1)
             End Try
@@ -73,8 +73,8 @@ Namespace SAPbobsCOM
 
         Public Sub Load(ByVal comp As Company, ByVal sql As String, ParamArray values As Object())
             Names.Clear() : Kinds.Clear() : Rows.Clear()
-            Using cmd As SqliteCommand = comp.NewCommand(sql, values)
-                Using r As SqliteDataReader = cmd.ExecuteReader()
+            SqlScript.Run(Function(s) comp.NewCommand(s, values), sql,
+                Sub(r)
                     Do
                         If r.FieldCount > 0 Then
                             Names.Clear() : Rows.Clear()
@@ -109,8 +109,7 @@ Namespace SAPbobsCOM
                             Next
                         End If
                     Loop While r.NextResult()
-                End Using
-            End Using
+                End Sub)
         End Sub
 
         Private Shared Function DeclaredType(ByVal r As SqliteDataReader, ByVal i As Integer) As String
