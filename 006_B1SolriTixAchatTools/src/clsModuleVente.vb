@@ -166,6 +166,9 @@ Public Class clsModuleVente
             SBOapp.Menus.RemoveEx("MG2S_SolriTix_Grt")
         End If
 
+        '-> Seulement si les gratuits sont installés (CheckInstall : U_GratuitesActif = Y)
+        If Not SBOW.UDTExists("MG2S_DVTC_PARAMS") OrElse SBOW.GetSelect("SELECT ""U_GratuitesActif"" FROM ""@MG2S_DVTC_PARAMS""") <> "Y" Then Exit Sub
+
         '-> Chargement du menu (module Ventes - Clients : 2048)
         Dim MenuXML As String = ""
         MenuXML &= "<Application>"

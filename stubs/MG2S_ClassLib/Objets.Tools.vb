@@ -15,9 +15,9 @@ Namespace MG2S_ClassLib
             Return If(pAddQuotes, "'" & s & "'", s)
         End Function
 
-        ''' <summary>A date as the user's short date text (read back by CDate).</summary>
+        ''' <summary>A date as its ANSI text, yyyyMMdd (an SQL date literal's text; a date user data source's value).</summary>
         Public Function Date2Str(ByVal pDate As Date) As String
-            Return pDate.ToString(Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern)
+            Return pDate.ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture)
         End Function
 
         ''' <summary>A date as an SQL date literal's text, yyyy-MM-dd (with the time when pWithTime, in quotes when pWithQuotes).</summary>

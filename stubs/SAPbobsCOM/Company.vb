@@ -262,7 +262,7 @@ Namespace SAPbobsCOM
                     Return Convert.ToDouble(v)
                 Case BoFieldTypes.db_Date
                     If isNull Then Return #12/30/1899#
-                    If TypeOf v Is String Then
+                    If TypeOf v Is String OrElse TypeOf v Is Long Then ' text, or yyyyMMdd taken as a number by the DATE column
                         Dim d As Date
                         If Date.TryParseExact(CStr(v), New String() {"yyyy-MM-dd", "yyyy-MM-dd HH:mm:ss", "yyyy-MM-dd HH:mm:ss.fff", "yyyy-MM-ddTHH:mm:ss", "yyyyMMdd"}, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, d) Then Return d
                     End If

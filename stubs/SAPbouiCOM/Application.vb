@@ -64,6 +64,8 @@ Namespace SAPbouiCOM
             _Menus.Item("43520").SubMenus.Add("2304", "Achats", BoMenuType.mt_POPUP, 0)
             _Menus.Item("43520").SubMenus.Add("2048", "Ventes", BoMenuType.mt_POPUP, 1)
             _Menus.Item("43520").SubMenus.Add("3072", "Stocks", BoMenuType.mt_POPUP, 2)
+            ' The client's main menu form (type 169, the stand-in's UID), open from the start: the active form when no other is.
+            _Forms.Register(New Form(Me) With {.UniqueID = "F_169_0", .TypeEx = "169", .Type = 169})
         End Sub
 
         ''' <summary>Stand-in only: a person closes the client. Add-ons get aet_ShutDown.</summary>

@@ -66,7 +66,7 @@ Namespace SAPbouiCOM
         Friend Sub ResetGridCells()
             For i As Integer = 0 To Form.Items.Count - 1
                 Dim g As Grid = TryCast(Form.Items.Item(i).Specific, Grid)
-                If g IsNot Nothing AndAlso g.DataTable Is Me Then g.CommonSetting.NotEditable.Clear()
+                If g IsNot Nothing AndAlso g.DataTable Is Me Then g.CommonSetting.Cells.Clear()
             Next
         End Sub
     End Class

@@ -135,10 +135,12 @@ Namespace SAPbouiCOM
         Public Sub [Select]()
         End Sub
 
-        ''' <summary>Closes the form: et_FORM_CLOSE before (may be refused) and after, then et_FORM_UNLOAD.</summary>
+        ''' <summary>Closes the form: et_FORM_CLOSE before (may be refused) and after, then et_FORM_UNLOAD; its context
+        ''' menu's entries go with it.</summary>
         Public Sub Close()
             If Not App.RaiseItemEvent(Me, "", BoEventTypes.et_FORM_CLOSE, -1, "", True) Then Return
             App.Forms.Unregister(Me)
+            DropMenu()
             App.RaiseItemEvent(Me, "", BoEventTypes.et_FORM_CLOSE, -1, "", False)
             App.RaiseItemEvent(Me, "", BoEventTypes.et_FORM_UNLOAD, -1, "", False)
         End Sub
@@ -425,14 +427,29 @@ Namespace SAPbouiCOM
         Public Property UID As String = ""
         Public Property DataType As BoDataType
         Public Property Length As Integer
-        Public Property Value As String = ""
+        Private _Value As String = ""
 
-        Public Property ValueEx As String
+        ''' <summary>The value; a date (dt_DATE) is set as yyyyMMdd or as the user's date text and read as the user's
+        ''' short date.</summary>
+        Public Property Value As String
             Get
-                Return Value
+                If DataType <> BoDataType.dt_DATE OrElse _Value = "" Then Return _Value
+                Return Date.ParseExact(_Value, "yyyyMMdd", Globalization.CultureInfo.InvariantCulture).ToShortDateString
             End Get
             Set(ByVal v As String)
-                Value = v
+                ValueEx = v
+            End Set
+        End Property
+
+        ''' <summary>The value as stored: a date as yyyyMMdd.</summary>
+        Public Property ValueEx As String
+            Get
+                Return _Value
+            End Get
+            Set(ByVal v As String)
+                Dim d As Date
+                If DataType = BoDataType.dt_DATE AndAlso v <> "" AndAlso Not Date.TryParseExact(v, "yyyyMMdd", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, d) Then v = CDate(v).ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture)
+                _Value = If(v, "")
             End Set
         End Property
     End Class

@@ -90,15 +90,17 @@ Namespace SAPbouiCOM
         End Function
 
         ''' <summary>A person types a value into a cell and leaves it: refused (COMException) where the cell is not
-        ''' editable; else, for a combo box column et_COMBO_SELECT before, the value, et_COMBO_SELECT after; for
+        ''' editable (its own setting, else its column's); else, for a combo box column et_COMBO_SELECT before, the value, et_COMBO_SELECT after; for
         ''' another column the value, et_VALIDATE before (refused: the value is undone) and after; then
         ''' et_LOST_FOCUS.</summary>
         Friend Sub TypeIn(ByVal dtRow As Integer, ByVal c As Integer, ByVal value As Object)
             Dim dc As DataColumn = _DataTable.Columns.List(c)
             Dim col As GridColumn = Columns.Item(dc.Name)
-            If Not Item.Enabled OrElse Not Item.OnPane OrElse Not col.Editable OrElse Not col.Visible Then Throw New Runtime.InteropServices.COMException("Grid - Cell not editable [" & dc.Name & "]", -1)
             Dim row As Integer = RowMap().IndexOf(dtRow)
-            If CommonSetting.NotEditable.Contains((row + 1) & "," & (Columns.List.IndexOf(col) + 1)) Then Throw New Runtime.InteropServices.COMException("Grid - Cell not editable [" & dc.Name & "]", -1)
+            ' A cell's own setting (CommonSetting.SetCellEditable) comes before its column's.
+            Dim cell As String = (row + 1) & "," & (Columns.List.IndexOf(col) + 1)
+            Dim editable As Boolean = If(CommonSetting.Cells.ContainsKey(cell), CommonSetting.Cells(cell), col.Editable)
+            If Not Item.Enabled OrElse Not Item.OnPane OrElse Not editable OrElse Not col.Visible Then Throw New Runtime.InteropServices.COMException("Grid - Cell not editable [" & dc.Name & "]", -1)
             Dim old As Object = _DataTable.Data(dtRow)(c)
             Dim nv As Object = dc.Convert(value)
             Dim app As Application = Item.Form.App

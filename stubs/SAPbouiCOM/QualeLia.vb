@@ -1,8 +1,9 @@
 ' Stand-in members of the SAP Business One client's UI API (SAPbouiCOM) that 003_QualeLia calls beyond the
 ' stand-in's core: event filters (Application.GetFilter/SetFilter, EventFilters, EventFilter, FormType), a
-' person's right click with the choice of a context menu entry, Application.SendKeys, Application.OpenForm (a
-' standard document form with its items "8", the document number, and "1"), a form's context menu (Form.Menu),
-' a grid's per-cell settings (Grid.CommonSetting: a cell set not editable refuses a person's typing).
+' person's right click with the choice of a context menu entry (no after event for a form that it closed),
+' Application.SendKeys, Application.OpenForm (a standard document form with its items "8", the document number,
+' and "1"), a form's context menu (Form.Menu, whose entries go with the form), a grid's per-cell settings
+' (Grid.CommonSetting: a cell's own setting, editable or not, before its column's).
 Namespace SAPbouiCOM
     Public Enum BoFormObjectEnum
         fo_Invoice = 13
@@ -42,6 +43,8 @@ Namespace SAPbouiCOM
             If Not bubble Then Return False
             Dim chosen As Boolean = MenuIndex.ContainsKey(MenuUID) AndAlso MenuIndex(MenuUID).Enabled
             If chosen Then ActivateMenuItem(MenuUID)
+            ' No after event for a form that the chosen entry closed.
+            If Not _Forms.Exists(info.FormUID) Then Return chosen
             info.BeforeAction = False
             info.ActionSuccess = True
             InHandlers += 1
@@ -131,25 +134,39 @@ Namespace SAPbouiCOM
     Partial Public Class Form
         Private _Menu As Menus
 
-        ''' <summary>The form's context menu (right click): add-ons add their entries to it.</summary>
+        ''' <summary>The form's context menu (right click): add-ons add their entries to it; they go with the form.</summary>
         Public ReadOnly Property Menu As Menus
             Get
                 If _Menu Is Nothing Then _Menu = New Menus(App, Nothing)
                 Return _Menu
             End Get
         End Property
+
+        ''' <summary>The form closed: its context menu's entries leave the client.</summary>
+        Friend Sub DropMenu()
+            While _Menu IsNot Nothing AndAlso _Menu.Count > 0
+                _Menu.RemoveEx(_Menu.Item(0).UID)
+            End While
+        End Sub
+    End Class
+
+    Partial Public Class Forms
+        Friend Function Exists(ByVal uid As String) As Boolean
+            Return _Forms.Exists(Function(x) x.UniqueID = uid)
+        End Function
     End Class
 
     Partial Public Class Grid
         Public ReadOnly Property CommonSetting As New CommonSetting
     End Class
 
-    ''' <summary>Per-cell settings of a grid; rows and columns from 1.</summary>
+    ''' <summary>Per-cell settings of a grid; rows and columns from 1. A cell set editable or not keeps that
+    ''' setting whatever its column's.</summary>
     Partial Public Class CommonSetting
-        Friend ReadOnly NotEditable As New HashSet(Of String)
+        Friend ReadOnly Cells As New Dictionary(Of String, Boolean)
 
         Public Sub SetCellEditable(ByVal Row As Integer, ByVal Col As Integer, ByVal Editable As Boolean)
-            If Editable Then NotEditable.Remove(Row & "," & Col) Else NotEditable.Add(Row & "," & Col)
+            Cells(Row & "," & Col) = Editable
         End Sub
     End Class
 End Namespace

@@ -167,10 +167,10 @@ Public Class AchatTests
         End Using
     End Sub
 
-    ''' <summary>Job 17, purchase assistant (MG2S_AsAch): refused on a quotation with unsaved changes; on a saved one it
-    ''' records the description mapping in @IXVINOR_DT_ZU, closes the quotation form and checks the line IDs of the
-    ''' quotation, which read MG2S_DVTC_vwAchatLiesDevis (a table function: SQL Server/HANA): the load stops there and is
-    ''' reported.</summary>
+    ''' <summary>Job 17, purchase assistant (MG2S_AsAch): refused on a quotation with unsaved changes; on a saved one, chosen
+    ''' on its context menu, it records the description mapping in @IXVINOR_DT_ZU, closes the quotation form (its entry goes
+    ''' with it, no error after) and checks the line IDs of the quotation, which read MG2S_DVTC_vwAchatLiesDevis (a table
+    ''' function: SQL Server/HANA): the load stops there and is reported.</summary>
     <Fact>
     Public Sub Assistant_RefusedUnsaved_StopsAtTheLinesView()
         Using h As New AchatToolsHost(AddressOf Data)
@@ -181,12 +181,17 @@ Public Class AchatTests
             Assert.Equal("Impossible de charger l'assistant. Le document n'est pas enregistré.", h.App.Messages.Last)
             Assert.Same(f, h.App.Forms.ActiveForm)
 
+            ' Saved, the entry chosen on the quotation's context menu.
             f.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-            h.App.ActivateMenuItem("MG2S_AsAch")
+            h.Exec("INSERT INTO ""@MG2S_DVTC_PARAMS_HA"" (""Code"", ""Name"", ""U_QUT_AO"") VALUES ('1', '1', 'Y')")
+            Assert.True(h.App.RaiseRightClickEvent(New SAPbouiCOM.ContextMenuInfo With {.FormUID = f.UniqueID, .ItemUID = "38"}, "MG2S_AsAch"))
             Assert.Equal(New Object() {"U_IXVINOR_DVT_DESC", "U_IXVINOR_DVT_DESC"}, h.Rows("SELECT ""U_ZU_Vte"", ""U_ZU_Ach"" FROM ""@IXVINOR_DT_ZU""").Single)
-            Assert.Equal(0, h.App.Forms.Count)
+            Assert.Equal("169", h.App.Forms.ActiveForm.TypeEx) ' the quotation closed: the client's main menu is left
             Assert.StartsWith("Erreur au chargement de l'assistant d'achat : ", h.App.Messages.Last)
             Assert.Contains("no such table: MG2S_DVTC_vwAchatLiesDevis", h.App.Messages.Last)
+            ' The entry went with the closed form: the next quotation shows it again.
+            Assert.Equal(New String() {"MG2S_AsAch"}, RightClickEntries(h, OpenDocument(h, "2049", doc)))
+            Assert.DoesNotContain(h.App.Messages, Function(m) m.Contains("SBOapp_RightClickEvent"))
         End Using
     End Sub
 

@@ -53,6 +53,7 @@ Public Class BaseRefTests
             Assert.Equal("U_Field" & h.Rows("SELECT ""U_UDT_ZU"" FROM ""@MG2S_DVT_OITM_P"" WHERE ""U_UDT_Prop""='ItemName'")(0)(0), RefColumn(h, "ItemName"))
             Assert.NotEmpty(h.Rows("SELECT 1 FROM OUKD WHERE ""TableName""='MG2S_DVT_OITM' AND ""KeyName""='IITEMCODE'"))
             Assert.Equal("FrgnName", h.Rows("SELECT ""U_OITMNAME"" FROM ""@MG2S_DVT_OITM_P"" WHERE ""U_UDT_Prop""='ForeignName'")(0)(0))
+            Assert.Equal("QryGroup1", h.Rows("SELECT ""U_OITMNAME"" FROM ""@MG2S_DVT_OITM_P"" WHERE ""U_UDT_Prop""='Property1'")(0)(0))
             Assert.Equal("Y", h.Rows("SELECT ""U_TradEnabled"" FROM ""@MG2S_DVT_OITM_P"" WHERE ""U_UDT_Prop""='ItemName'")(0)(0))
             Assert.NotEmpty(h.Rows("SELECT 1 FROM CUFD WHERE ""TableID""='OITM' AND ""AliasID""='SYMETIX_DVT_ItemCode'"))
             ' SQLite has no CREATE FUNCTION: the SQL install stops there and says so.
@@ -61,9 +62,15 @@ Public Class BaseRefTests
     End Sub
 
     <Fact>
-    Public Sub Job21_ImportArticles_Csv_MappedByHeader_Preview_Import_ErrorRow()
+    Public Sub Job21_ImportArticles_Csv_MappedByHeader_UserValues_Preview_Import_CreatedInSap_ErrorRow()
         Using h As New AchatToolsHost(AddressOf Company)
             Dim f As SAPbouiCOM.Form = OpenImport(h, "IXVINOR_DVT_REF_Article", "articles.csv")
+            ' Values typed by the user (UDV): the items to create in SAP, with their property 1.
+            Dim map As SAPbouiCOM.DataTable = CType(f.Items.Item("ZeMapRules").Specific, SAPbouiCOM.Grid).DataTable
+            For Each target As String In {"A créer dans SAP", "Property1"}
+                map.SetValue("Champ Source", MapRow(f, target), "UDV")
+                map.SetValue("Valeur", MapRow(f, target), "Y")
+            Next
             f.Items.Item("bSuivant").Click()
             Assert.Equal(3, f.PaneLevel)
             Dim preview As SAPbouiCOM.DataTable = CType(f.Items.Item("ZePrevisu").Specific, SAPbouiCOM.Grid).DataTable
@@ -78,6 +85,7 @@ Public Class BaseRefTests
             Dim refs = h.Rows("SELECT """ & code & """, """ & name & """ FROM ""@MG2S_DVT_OITM"" ORDER BY 1")
             Assert.Equal({"REF001", "REF002"}, refs.Select(Function(r) CStr(r(0))).ToArray)
             Assert.Equal("Vis inox 4x20", refs(0)(1))
+            Assert.Equal({"REF001|Y", "REF002|Y"}, h.Rows("SELECT ""ItemCode"" || '|' || ""QryGroup1"" FROM OITM ORDER BY 1").Select(Function(r) CStr(r(0))).ToArray)
             Assert.Equal("ERREUR", preview.GetValue("Statut Import", 2))
             Assert.Contains("Code article non défini", CStr(preview.GetValue("Détail", 2)))
         End Using

@@ -22,9 +22,10 @@ Public Class StartTests
             Assert.Contains(h.App.Messages, Function(s) s.StartsWith("B1SolriTixAchatTools : Ventes (module) : installation : #Err:-1 : "))
             Assert.Contains(h.App.Messages, Function(s) s.StartsWith("B1SolriTixAchatTools : Achats : installation SQL : #Err:-1 : "))
 
-            ' Vente's free-goods entry and the base reference's menus (the manager is a superuser: the SQL
-            ' reinstall entry too); Achat's entries are on the documents' context menus.
-            Assert.True(h.App.Menus.Exists("MG2S_SolriTix_Grt"))
+            ' The base reference's menus (the manager is a superuser: the SQL reinstall entry too); not Vente's
+            ' free-goods entry, as free goods are not switched on (U_GratuitesActif); Achat's entries are on the
+            ' documents' context menus.
+            Assert.False(h.App.Menus.Exists("MG2S_SolriTix_Grt"))
             For Each uid As String In New String() {"IXVINOR_DVT_REF_MainMenu", "IXVINOR_DVT_REF_Imp", "IXVINOR_DVT_REF_Article", "IXVINOR_DVT_REF_Prix",
                                                     "IXVINOR_DVT_REF_Trad", "IXVINOR_DVT_REF_TU", "IXVINOR_DVT_REF_MAINT", "IXVINOR_DVT_REF_RECOD", "IXVINOR_DVT_REF_INSTSQL"}
                 Assert.True(h.App.Menus.Exists(uid), uid)

@@ -54,7 +54,7 @@ Public Class AssistantReceptionTests
                          host.Rows("SELECT ""U_Entry"", ""U_BaseEntry"", ""U_BaseLine"", ""U_Quantity"" FROM ""@MG2S_DVTC_ASR_LIG"" ORDER BY CAST(""Code"" AS INTEGER)"))
 
             Assert.Contains("Génération du bon de réception effectuée : Document n° 1", host.App.Messages)
-            Assert.Equal(0, host.App.Forms.Count)
+            Assert.Equal("169", host.App.Forms.ActiveForm.TypeEx) ' the assistant closed: the client's main menu is left
             Assert.Contains("Réception 1 objet 20", preview)
         End Using
     End Sub
@@ -115,7 +115,7 @@ Public Class AssistantReceptionTests
             Assert.Empty(host.Rows("SELECT * FROM ""@MG2S_DVTC_ASR_ENT"""))
             Assert.Empty(host.Rows("SELECT * FROM ""@MG2S_DVTC_ASR_LIG"""))
             Assert.Empty(host.Rows("SELECT * FROM POR1 WHERE ""LineStatus""='C'"))
-            Assert.Equal(1, host.App.Forms.Count)
+            Assert.Same(f, host.App.Forms.ActiveForm)
         End Using
     End Sub
 

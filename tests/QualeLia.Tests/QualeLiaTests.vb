@@ -60,6 +60,11 @@ Public Class QualeLiaTests
     Public Sub Tool_UpdatesAQuotationLineThroughSql()
         Using h As New QualeLiaHost()
             h.AddRule("R1", "149", "Remarque", descr:="Remarque de ligne")
+            ' A rule on a date field of the lines.
+            Dim uf As SAPbobsCOM.UserFieldsMD = h.Comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
+            uf.TableName = "INV1" : uf.Name = "DateLiv" : uf.Description = "Date de livraison" : uf.Type = SAPbobsCOM.BoFieldTypes.db_Date
+            Assert.Equal(0, uf.Add())
+            h.AddRule("R2", "149", "DateLiv")
             Dim qut As Integer = h.AddDoc(SAPbobsCOM.BoObjectTypes.oQuotations, {"A1", "A2"})
             Dim f As SAPbouiCOM.Form = h.OpenTool(SAPbouiCOM.BoFormObjectEnum.fo_Quotation, qut)
             Assert.Equal(Tool, f.TypeEx)
@@ -72,8 +77,10 @@ Public Class QualeLiaTests
             Assert.False(g.Columns.Item("LineNum").Editable)
 
             g.DataTable.SetValue("R1", 1, "Fragile")
+            g.DataTable.SetValue("R2", 1, #12/24/2026#)
             f.Items.Item("1").Click()
             Assert.Equal({"", "Fragile"}, h.Col("SELECT ""U_Remarque"" FROM QUT1 WHERE ""DocEntry""=@p0 ORDER BY ""LineNum""", qut).ToArray)
+            Assert.Equal(New Object() {#12/24/2026#}, h.Col("SELECT ""U_DateLiv"" FROM QUT1 WHERE ""DocEntry""=@p0 AND ""LineNum""=1", qut).ToArray)
             Assert.Equal(SAPbouiCOM.BoFormMode.fm_OK_MODE, f.Mode)
 
             ' A change left when the form is closed is saved on "Oui".
