@@ -31,12 +31,14 @@ Public Class StartTests
                 Assert.True(h.App.Menus.Exists(uid), uid)
             Next
 
-            ' A menu event reaches the module: it asks, then reinstalls the SQL objects and reports how it went.
+            ' A menu event reaches the module: it asks, then reinstalls the SQL objects and reports how it went; the
+            ' other modules find the client's main menu form active (no window open).
             Dim before As Integer = h.App.Messages.Count
             h.App.ActivateMenuItem("IXVINOR_DVT_REF_INSTSQL")
             Dim said As List(Of String) = h.App.Messages.Skip(before).ToList
             Assert.Contains("Confirmez vous la réinstallation des procédures SQL ?", said)
             Assert.Contains(said, Function(s) s = "Procedures SQL ré-installées" OrElse s.StartsWith("Echec de la réinstallation des procédures SQL : "))
+            Assert.DoesNotContain(said, Function(s) s.Contains("SBOapp_MenuEvent"))
         Finally
             h.Dispose()
         End Try
