@@ -22,20 +22,23 @@ Public Class StartTests
             Assert.Contains(h.App.Messages, Function(s) s.StartsWith("B1SolriTixAchatTools : Ventes (module) : installation : #Err:-1 : "))
             Assert.Contains(h.App.Messages, Function(s) s.StartsWith("B1SolriTixAchatTools : Achats : installation SQL : #Err:-1 : "))
 
-            ' Vente's free-goods entry and the base reference's menus (the manager is a superuser: the SQL
-            ' reinstall entry too); Achat's entries are on the documents' context menus.
-            Assert.True(h.App.Menus.Exists("MG2S_SolriTix_Grt"))
+            ' The base reference's menus (the manager is a superuser: the SQL reinstall entry too); not Vente's
+            ' free-goods entry, as free goods are not switched on (U_GratuitesActif); Achat's entries are on the
+            ' documents' context menus.
+            Assert.False(h.App.Menus.Exists("MG2S_SolriTix_Grt"))
             For Each uid As String In New String() {"IXVINOR_DVT_REF_MainMenu", "IXVINOR_DVT_REF_Imp", "IXVINOR_DVT_REF_Article", "IXVINOR_DVT_REF_Prix",
                                                     "IXVINOR_DVT_REF_Trad", "IXVINOR_DVT_REF_TU", "IXVINOR_DVT_REF_MAINT", "IXVINOR_DVT_REF_RECOD", "IXVINOR_DVT_REF_INSTSQL"}
                 Assert.True(h.App.Menus.Exists(uid), uid)
             Next
 
-            ' A menu event reaches the module: it asks, then reinstalls the SQL objects and reports how it went.
+            ' A menu event reaches the module: it asks, then reinstalls the SQL objects and reports how it went; the
+            ' other modules find the client's main menu form active (no window open).
             Dim before As Integer = h.App.Messages.Count
             h.App.ActivateMenuItem("IXVINOR_DVT_REF_INSTSQL")
             Dim said As List(Of String) = h.App.Messages.Skip(before).ToList
             Assert.Contains("Confirmez vous la réinstallation des procédures SQL ?", said)
             Assert.Contains(said, Function(s) s = "Procedures SQL ré-installées" OrElse s.StartsWith("Echec de la réinstallation des procédures SQL : "))
+            Assert.DoesNotContain(said, Function(s) s.Contains("SBOapp_MenuEvent"))
         Finally
             h.Dispose()
         End Try
