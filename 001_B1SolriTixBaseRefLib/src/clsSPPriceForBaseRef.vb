@@ -1071,8 +1071,6 @@ Public Class clsSPPriceForBaseRef
                 vRecordSet.DoQuery("Select * from ""@MG2S_DVT_SPP1"" where ""U_OSPP_ID""= '" & StrClean(vDataId, False) & "' ")
 
                 If Not vRecordSet.EoF Then
-                    vPrixId = vRecordSet.Fields.Item("Code").Value
-
                     vDetail_SPP1 = vPrice.SpecialPricesDataAreas
                     vDetail_SPP1.SetCurrentLine(vDetail_SPP1.Count - 1)
                     ' After GetByKey and Remove, vPrice still holds the period lines it loaded.
@@ -1087,6 +1085,7 @@ Public Class clsSPPriceForBaseRef
                     End While
 
                     While Not vRecordSet.EoF
+                        vPrixId = vRecordSet.Fields.Item("Code").Value
                         vDetail_SPP1.DateFrom = vRecordSet.Fields.Item("U_FromDate").Value
 
                         If Not vRecordSet.Fields.Item("U_ToDate").IsNull Then

@@ -106,9 +106,10 @@ Namespace SAPbobsCOM
             Cur = Rows.Count - 1
         End Sub
 
+        ''' <summary>Deletes the current line; the last one deleted, a blank line stands in its place when read.</summary>
         Public Sub Delete()
             Rows.RemoveAt(Cur)
-            If Cur >= Rows.Count Then Cur = Rows.Count - 1
+            If Cur >= Rows.Count Then Cur = Math.Max(Rows.Count - 1, 0)
         End Sub
 
         Friend ReadOnly Property Row As DocRow

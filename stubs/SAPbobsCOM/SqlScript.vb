@@ -183,7 +183,7 @@ Namespace SAPbobsCOM
                 Dim asg As Match = Regex.Match(s, "^\s*:?(\w+)\s*:=", Opts)
                 Dim into As Match = Regex.Match(Mask(s, True), "^\s*SELECT\b.*?\bINTO\b(.*?)(?=\bFROM\b|$)", Opts)
                 If ret.Success Then
-                    s = "INSERT INTO temp.""" & t & """ " & s.Substring(ret.Length)
+                    s = "INSERT INTO temp.""" & t & """ " & Company.TranslateSql(s.Substring(ret.Length).Trim)
                 ElseIf asg.Success Then
                     vars(asg.Groups(1).Value).Assign(Evaluate(newCommand, s.Substring(asg.Length), vars, temps)(0))
                     Continue For

@@ -44,7 +44,7 @@ Public Class AchatTests
 
     ''' <summary>Job 16: the start installs dvtc_Achats.o1umd (user tables, the line fields on every document table the
     ''' module reads, header and partner fields), the DEEE/SORECOP fields and the two formatted searches; CheckSQLInstall
-    ''' stops at its first table function, which SQLite can't create. Installing again changes nothing.</summary>
+    ''' its table functions and procedure. Installing again changes nothing.</summary>
     <Fact>
     Public Sub Install_UserTablesFieldsAndSearches_AgainChangesNothing()
         Using h As New AchatToolsHost
@@ -59,14 +59,18 @@ Public Class AchatTests
             Next
             Assert.Equal(New List(Of Object()) From {New Object() {"Liste articles", "MG2S_SelLines", "ZeGrid", "Nouveau code"}, New Object() {"Vérification MAJ Prix", "", "", ""}},
                          h.Rows("SELECT T0.""QName"", T2.""FormID"", T2.""ItemID"", T2.""ColID"" FROM OUQR T0 INNER JOIN OQCN T1 ON T1.""CategoryId""=T0.""QCategory"" LEFT JOIN CSHS T2 ON T2.""QueryId""=T0.""IntrnalKey"" WHERE T1.""CatName""='MG2S_DVTC' ORDER BY T0.""IntrnalKey"""))
-            Assert.Contains(h.App.Messages, Function(m) m.StartsWith("B1SolriTixAchatTools : Achats : installation SQL : #Err:-1 : SQLite Error 1: 'near ""FUNCTION"": syntax error'"))
-            Assert.DoesNotContain(h.App.Messages, Function(m) m.StartsWith("B1SolriTixAchatTools : Achats : installation : "))
+            Assert.DoesNotContain(h.App.Messages, Function(m) m.StartsWith("B1SolriTixAchatTools : Achats : installation"))
+            ' CheckSQLInstall: the table functions and the procedure, which answer (no purchase yet).
+            Assert.Equal(New Object() {"MG2S_DVTC_vwAchatLiesCommande|FUNCTION", "MG2S_DVTC_vwAchatLiesDevis|FUNCTION", "MG2S_DVTC_vwACHATS|FUNCTION", "MG2S_GetLinePrice|FUNCTION", "MG2S_spUpdateLineIDAO|PROCEDURE"},
+                         h.Rows("SELECT Name || '|' || Type FROM SQLSCRIPT_OBJECTS WHERE Name LIKE 'MG2S_DVTC%' OR Name LIKE 'MG2S_GetLinePrice' OR Name LIKE 'MG2S_sp%' ORDER BY Name").Select(Function(r) r(0)).ToArray)
+            Assert.Empty(h.Rows("SELECT ""DocEntry"" FROM ""MG2S_DVTC_vwAchatLiesDevis""(0)"))
 
             Dim counts As Func(Of Object()) = Function() New Object() {h.Rows("SELECT 1 FROM OUTB").Count, h.Rows("SELECT 1 FROM CUFD").Count, h.Rows("SELECT 1 FROM UFD1").Count, h.Rows("SELECT 1 FROM OUQR").Count, h.Rows("SELECT 1 FROM CSHS").Count}
             Dim before As Object() = counts()
             Dim modif As Boolean = False
             Assert.True(h.ModuleOf(Of clsModuleAchat).CheckInstall(modif))
             Assert.False(modif)
+            Assert.True(h.ModuleOf(Of clsModuleAchat).CheckSQLInstall())
             Assert.Equal(before, counts())
         End Using
     End Sub

@@ -56,8 +56,20 @@ Public Class BaseRefTests
             Assert.Equal("QryGroup1", h.Rows("SELECT ""U_OITMNAME"" FROM ""@MG2S_DVT_OITM_P"" WHERE ""U_UDT_Prop""='Property1'")(0)(0))
             Assert.Equal("Y", h.Rows("SELECT ""U_TradEnabled"" FROM ""@MG2S_DVT_OITM_P"" WHERE ""U_UDT_Prop""='ItemName'")(0)(0))
             Assert.NotEmpty(h.Rows("SELECT 1 FROM CUFD WHERE ""TableID""='OITM' AND ""AliasID""='SYMETIX_DVT_ItemCode'"))
-            ' SQLite has no CREATE FUNCTION: the SQL install stops there and says so.
-            Assert.Contains(h.App.Messages, Function(s) s.StartsWith("B1SolriTixAchatTools : Base Référence Articles : installation SQL : #Err:-1 : ") AndAlso s.Contains("FUNCTION"))
+            ' The SQL install: its function, views and procedures, with no error; the menu's reinstall drops and makes
+            ' them again, and they answer as before.
+            Dim objects As Func(Of Object()) = Function() h.Rows("SELECT name FROM sqlite_master WHERE type='view' AND instr(name, 'MG2S_DVT_')=1 UNION ALL SELECT Name FROM SQLSCRIPT_OBJECTS WHERE instr(Name, 'MG2S_DVT_')=1 OR Name LIKE 'SYMETIX%' ORDER BY 1").Select(Function(r) r(0)).ToArray
+            Dim made As Object() = objects()
+            Assert.Equal(New Object() {"MG2S_DVT_ListeArticles", "MG2S_DVT_ListesPrix", "MG2S_DVT_SPPRICE_COPY_SAP", "MG2S_DVT_SPPRICE_OSPP_ADD", "MG2S_DVT_SPPRICE_SPP1_ADD", "MG2S_DVT_SPPRICE_SPP2_ADD",
+                                       "MG2S_DVT_vwITM10", "MG2S_DVT_vwMLT1", "MG2S_DVT_vwOSPP", "MG2S_DVT_vwSPP1", "MG2S_DVT_vwSPP2", "SYMETIX_DTVC_fnGetItemCode"}, made)
+            Assert.DoesNotContain(h.App.Messages, Function(s) s.Contains("installation SQL"))
+            h.Exec("INSERT INTO OITM (""ItemCode"", ""ItemName"", ""U_SYMETIX_DVT_ItemCode"") VALUES ('A1', 'Vis', 'ALT-1')")
+            Assert.Equal({"A1", "A1"}, {h.Rows("SELECT ""ItemCode"" FROM ""SYMETIX_DTVC_fnGetItemCode""('ALT-1')")(0)(0), h.Rows("SELECT ""ItemCode"" FROM ""MG2S_DVT_ListeArticles"" WHERE ""ItemCode""='A1'")(0)(0)})
+            h.App.NextAnswers.Enqueue(1) ' confirm the reinstall
+            h.App.ActivateMenuItem("IXVINOR_DVT_REF_INSTSQL")
+            Assert.Contains("Procedures SQL ré-installées", h.App.Messages)
+            Assert.Equal(made, objects())
+            Assert.Equal("A1", h.Rows("SELECT ""ItemCode"" FROM ""SYMETIX_DTVC_fnGetItemCode""('ALT-1')")(0)(0))
         End Using
     End Sub
 
@@ -247,7 +259,7 @@ Public Class BaseRefTests
     End Sub
 
     <Fact>
-    Public Sub Job21_ImportTranslations_UserTable_SpecialPricesReverseMapped_StopAtTheirProcedures()
+    Public Sub Job21_ImportTranslations_UserTable_SpecialPricesReverseMapped()
         Using h As New AchatToolsHost(AddressOf Company)
             h.Exec("INSERT INTO OITM (""ItemCode"", ""ItemName"") VALUES ('REF001', 'Vis inox 4x20')")
             h.Exec("INSERT INTO ""@MG2S_DVT_OITM"" (""Code"", ""Name"", """ & RefColumn(h, "ItemCode") & """) VALUES ('00000001', '00000001', 'REF001')")
@@ -270,8 +282,7 @@ Public Class BaseRefTests
             Assert.Equal("Allemagne", h.Rows("SELECT ""U_Target"" FROM ""@MG2S_DVT_RECOD_REF"" WHERE ""Code""='11'")(0)(0))
 
             ' Special prices, mapped in reverse (each file column to its destination) with the quantity breaks of one
-            ' column read by an interpreter: one row a break. They go through the SQL procedures of the install, which
-            ' SQLite cannot hold: each row reports it.
+            ' column read by an interpreter: one row a break, each kept by the SQL procedures of the install.
             h.App.ActivateMenuItem("IXVINOR_DVT_REF_Prix")
             f = h.App.Forms.ActiveForm
             CType(f.Items.Item("cSeparator").Specific, SAPbouiCOM.ComboBox).Select(",", SAPbouiCOM.BoSearchKey.psk_ByValue)
@@ -290,12 +301,75 @@ Public Class BaseRefTests
                 map.SetValue("Champ destination", map.Rows.Count - 1, dests(c))
             Next
             Assert.Equal(4, map.Rows.Count)
-            RunImport(h, f, "bImportP", {2, 1, 2}, Function() h.App.Messages.Exists(Function(s) s.StartsWith("Des erreurs se sont produite")))
             Dim preview As SAPbouiCOM.DataTable = CType(f.Items.Item("ZePrevisu").Specific, SAPbouiCOM.Grid).DataTable
+            RunImport(h, f, "bImportP", {2, 1}, Function() Not {"", "Non Traité"}.Contains(CStr(preview.GetValue("Statut Import", 1))))
             Assert.Equal({10.0, 50.0}, {CDbl(preview.GetValue("SPP2.Amount", 0)), CDbl(preview.GetValue("SPP2.Amount", 1))})
             Assert.Equal({9.0, 8.0}, {CDbl(preview.GetValue("SPP2.Price", 0)), CDbl(preview.GetValue("SPP2.Price", 1))})
-            Assert.Equal("ERREUR", preview.GetValue("Statut Import", 0))
-            Assert.Contains("MG2S_DVT_SPPRICE", CStr(preview.GetValue("Détail", 0)))
+            Assert.Equal({"OK", "OK"}, {preview.GetValue("Statut Import", 0), preview.GetValue("Statut Import", 1)})
+            ' No period mapped: the header alone, in the reference base and in SAP.
+            Assert.Equal({"REF001|C001|10", "REF001|C001|10"}, h.Rows("SELECT ""U_ItemCode"" || '|' || ""U_CardCode"" || '|' || ""U_Price"" FROM ""@MG2S_DVT_OSPP"" UNION ALL SELECT ""ItemCode"" || '|' || ""CardCode"" || '|' || ""Price"" FROM OSPP").Select(Function(r) CStr(r(0))).ToArray)
+        End Using
+    End Sub
+
+    ''' <summary>Job 21, special prices mapped forward (a file column chosen for each destination): a partner's prices of
+    ''' two SAP items, the first with special prices in SAP (copied into the reference base first), and of a reference
+    ''' item; each row through the install's procedures, then into SAP for the SAP items; the views read them back. A row
+    ''' without its item is refused.</summary>
+    <Fact>
+    Public Sub Job21_ImportSpecialPrices_MappedForward_ProceduresViewsAndSap()
+        Using h As New AchatToolsHost(Sub(x)
+                                          x.Exec("INSERT INTO OCRD (""CardCode"", ""CardName"", ""CardType"") VALUES ('C001', 'Client', 'C')")
+                                          x.Exec("INSERT INTO OITM (""ItemCode"", ""ItemName"") VALUES ('REF001', 'Vis'), ('REF002', 'Ecrou')")
+                                          x.Exec("INSERT INTO OSPP (""ItemCode"", ""CardCode"", ""ListNum"", ""Price"", ""Currency"", ""Discount"", ""AutoUpdt"") VALUES ('REF001', 'C001', 1, 11, 'EUR', 0, 'N')")
+                                          x.Exec("INSERT INTO SPP1 (""ItemCode"", ""CardCode"", ""LINENUM"", ""FromDate"", ""ListNum"", ""Price"", ""Currency"", ""Discount"", ""AutoUpdt"") VALUES ('REF001', 'C001', 0, '2025-01-01', 1, 10.5, 'EUR', 0, 'N')")
+                                          x.Exec("INSERT INTO SPP2 (""ItemCode"", ""CardCode"", ""SPP1LNum"", ""SPP2LNum"", ""Amount"", ""Price"", ""Currency"", ""Discount"") VALUES ('REF001', 'C001', 0, 0, 100, 9.5, 'EUR', 0)")
+                                      End Sub)
+            h.App.ActivateMenuItem("IXVINOR_DVT_REF_Prix")
+            Dim f As SAPbouiCOM.Form = h.App.Forms.ActiveForm
+            CType(f.Items.Item("cSeparator").Specific, SAPbouiCOM.ComboBox).Select(",", SAPbouiCOM.BoSearchKey.psk_ByValue)
+            CType(f.Items.Item("tFileName").Specific, SAPbouiCOM.EditText).Value = Path.Combine(Data, "prix.csv")
+            CType(f.Items.Item("tStartData").Specific, SAPbouiCOM.EditText).Value = "2"
+            h.App.NextAnswers.Enqueue(1)
+            f.Items.Item("bSuivant").Click()
+            Dim map As SAPbouiCOM.DataTable = CType(f.Items.Item("ZeMapRules").Specific, SAPbouiCOM.Grid).DataTable
+            For Each m As String() In {New String() {"OSPP.ItemCode", "0"}, New String() {"OSPP.CardCode", "1"}, New String() {"OSPP.Price", "2"}, New String() {"SPP1.FromDate", "3"}, New String() {"SPP2.Amount", "4"}, New String() {"SPP2.Price", "5"}}
+                map.SetValue("Champ Source", MapRow(f, m(0)), m(1))
+            Next
+            Dim preview As SAPbouiCOM.DataTable = CType(f.Items.Item("ZePrevisu").Specific, SAPbouiCOM.Grid).DataTable
+            RunImport(h, f, "bImportP", {2, 1, 2}, Function() h.App.Messages.Exists(Function(s) s.StartsWith("Des erreurs se sont produite")))
+            Assert.Equal({"|ERREUR", "REF001|OK", "REF002|OK", "REF999|OK"},
+                         Enumerable.Range(0, 4).Select(Function(r) preview.GetValue("OSPP.ItemCode", r) & "|" & preview.GetValue("Statut Import", r)).OrderBy(Function(x) x).ToArray)
+
+            ' The reference base: REF001's SAP period copied, its header's price now the file's, the file's period and
+            ' break beside it.
+            Dim text As Func(Of String, String()) = Function(q) h.Rows(q).Select(Function(r) String.Join("|", r.Select(Function(v) If(TypeOf v Is Date, CDate(v).ToString("yyyy-MM-dd"), CStr(v))))).ToArray
+            Assert.Equal({"REF001|1|10", "REF002|0|20", "REF999|0|30"}, text("SELECT ""U_ItemCode"", ""U_ListNum"", ""U_Price"" FROM ""@MG2S_DVT_OSPP"" ORDER BY 1"))
+            Assert.Equal({"REF001|2025-01-01|100|9.5", "REF001|2026-01-01|10|9", "REF002|2026-01-01|5|18", "REF999|2026-01-01|5|25"},
+                         text("SELECT T0.""U_ItemCode"", T1.""U_FromDate"", T2.""U_Amount"", T2.""U_Price"" FROM ""@MG2S_DVT_OSPP"" T0 INNER JOIN ""@MG2S_DVT_SPP1"" T1 ON T1.""U_OSPP_ID""=T0.""Code"" INNER JOIN ""@MG2S_DVT_SPP2"" T2 ON T2.""U_SPP1_ID""=T1.""Code"" ORDER BY 1, 2"))
+            ' SAP: the prices of its items, each period with its own break.
+            Assert.Equal({"REF001|2025-01-01|100|9.5", "REF001|2026-01-01|10|9", "REF002|2026-01-01|5|18"},
+                         text("SELECT T1.""ItemCode"", T1.""FromDate"", T2.""Amount"", T2.""Price"" FROM SPP1 T1 INNER JOIN SPP2 T2 ON T2.""ItemCode""=T1.""ItemCode"" AND T2.""CardCode""=T1.""CardCode"" AND T2.""SPP1LNum""=T1.""LINENUM"" ORDER BY 1, 2"))
+            ' The views: SAP's prices, and the reference item's (in the company's currency, with its break).
+            Assert.Equal({"REF|REF999|30|EUR|Y", "SAP|REF001|10|EUR|N", "SAP|REF002|20||N"}, text("SELECT ""SOURCE"", ""ItemCode"", ""Price"", ""Currency"", ""EXPAND"" FROM ""MG2S_DVT_vwOSPP"" ORDER BY 1, 2"))
+            Assert.Equal({"REF|REF999|2026-01-01", "SAP|REF001|2025-01-01", "SAP|REF001|2026-01-01", "SAP|REF002|2026-01-01"}, text("SELECT ""SOURCE"", ""ItemCode"", ""FromDate"" FROM ""MG2S_DVT_vwSPP1"" ORDER BY 1, 2, 3"))
+            Assert.Equal({"REF|REF999|5|25|EUR"}, text("SELECT ""SOURCE"", ""ItemCode"", ""Amount"", ""Price"", ""Currency"" FROM ""MG2S_DVT_vwSPP2"" WHERE ""SOURCE""='REF'"))
+        End Using
+    End Sub
+
+    ''' <summary>The special-price procedures of the install as 001 calls them, the SQLScript rules job 21 rests on
+    ''' (parameters and variables bound bare and with ":", IF/ELSE, SELECT ... INTO): a header added, then updated
+    ''' where a value is given (-1 and '' stand for none); a break of a period that does not exist finds no row, so
+    ''' it is kept without its period, as the SQL Server form of the procedure does.</summary>
+    <Fact>
+    Public Sub SpecialPriceProcedures_HeaderAddedThenUpdated_BreakOfNoPeriod()
+        Using h As New AchatToolsHost
+            h.Exec("CALL ""MG2S_DVT_SPPRICE_OSPP_ADD"" ('I1', 'C1', -1, 12.5, '', -1, '')")
+            Dim header As Func(Of String) = Function() String.Join("|", h.Rows("SELECT ""U_ListNum"", ""U_Price"", ""U_Currency"", ""U_Discount"", ""U_AutoUpdate"" FROM ""@MG2S_DVT_OSPP"" WHERE ""U_ItemCode""='I1' AND ""U_CardCode""='C1'").Single().Select(Function(v) CStr(v)))
+            Assert.Equal("0|12.5||0|N", header())
+            h.Exec("CALL ""MG2S_DVT_SPPRICE_OSPP_ADD"" ('I1', 'C1', 3, -1, 'EUR', 5, 'Y')")
+            Assert.Equal("3|12.5|EUR|5|Y", header())
+            h.Exec("CALL ""MG2S_DVT_SPPRICE_SPP2_ADD"" ('I1', 'C1', '2026-01-01', 10, 9, '', -1)")
+            Assert.Equal("|10|9", String.Join("|", h.Rows("SELECT ""U_SPP1_ID"", ""U_Amount"", ""U_Price"" FROM ""@MG2S_DVT_SPP2""").Single().Select(Function(v) CStr(v))))
         End Using
     End Sub
 

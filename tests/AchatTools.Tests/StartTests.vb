@@ -16,11 +16,11 @@ Public Class StartTests
             Assert.Equal("B1SolriTixAchatTools", clsModules.AppName)
             Assert.Same(h.App, clsModules.sboapp)
 
-            ' Installed what SQLite holds (Achat's user tables), and reported each module's failures with its
-            ' getLastError: Vente reads Achat's parameters before Achat installs them; SQLite has no CREATE FUNCTION.
+            ' Installed (Achat's user tables, the SQL objects), and reported each module's failures with its
+            ' getLastError: Vente reads Achat's parameters before Achat installs them.
             Assert.NotEmpty(h.Rows("SELECT 1 FROM OUTB WHERE ""TableName""='MG2S_DVTC_PARAMS'"))
             Assert.Contains(h.App.Messages, Function(s) s.StartsWith("B1SolriTixAchatTools : Ventes (module) : installation : #Err:-1 : "))
-            Assert.Contains(h.App.Messages, Function(s) s.StartsWith("B1SolriTixAchatTools : Achats : installation SQL : #Err:-1 : "))
+            Assert.DoesNotContain(h.App.Messages, Function(s) s.Contains("installation SQL"))
 
             ' The base reference's menus (the manager is a superuser: the SQL reinstall entry too); not Vente's
             ' free-goods entry, as free goods are not switched on (U_GratuitesActif); Achat's entries are on the
@@ -37,7 +37,7 @@ Public Class StartTests
             h.App.ActivateMenuItem("IXVINOR_DVT_REF_INSTSQL")
             Dim said As List(Of String) = h.App.Messages.Skip(before).ToList
             Assert.Contains("Confirmez vous la réinstallation des procédures SQL ?", said)
-            Assert.Contains(said, Function(s) s = "Procedures SQL ré-installées" OrElse s.StartsWith("Echec de la réinstallation des procédures SQL : "))
+            Assert.Contains("Procedures SQL ré-installées", said)
             Assert.DoesNotContain(said, Function(s) s.Contains("SBOapp_MenuEvent"))
         Finally
             h.Dispose()
