@@ -1,6 +1,7 @@
 Imports SYMETIX_Notifs
 
-' Shows three notices at the bottom right, updates one, replaces one by key, then closes them all.
+' Shows three notices at the bottom right, updates one, replaces one by key, closes one by key, then closes them all.
+' Ends by itself once every notice's thread has ended.
 ' Optional argument: seconds to wait between steps (default 2).
 Module Program
   Sub Main(ByVal args As String())
@@ -25,6 +26,9 @@ Module Program
     r.Where = "BR"
     r.ShowInThread()
     Console.WriteLine("notice N2 replaced; open: " & clsNotifs.colNotifs.Count)
+    Threading.Thread.Sleep(pause)
+    clsNotifs.Close("N3")
+    Console.WriteLine("notice N3 closed; open: " & clsNotifs.colNotifs.Count)
     Threading.Thread.Sleep(pause)
     clsNotifs.Close("*")
     Console.WriteLine("all closed; open: " & clsNotifs.colNotifs.Count)

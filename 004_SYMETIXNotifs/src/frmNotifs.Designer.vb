@@ -17,8 +17,8 @@ Partial Class frmNotifs
 
   <System.Diagnostics.DebuggerStepThrough()> _
   Private Sub InitializeComponent()
-    Me.Titre = New System.Windows.Forms.Label()
-    Me.Infos = New System.Windows.Forms.Label()
+    Me.Titre = New NoticeLabel()
+    Me.Infos = New NoticeLabel()
     Me.SuspendLayout()
     '
     'Titre
