@@ -62,6 +62,8 @@ Namespace SAPbobsCOM
                 _Cn = New SqliteConnection("Data Source=" & DatabaseFile & ";Default Timeout=30")
                 _Cn.Open()
                 _Cn.CreateFunction("LEFT_", Function(s As String, n As Long) If(s Is Nothing, Nothing, s.Substring(0, CInt(Math.Min(n, s.Length)))))
+                ' HANA's ADD_DAYS(date, n), in the stand-in's stored date form.
+                _Cn.CreateFunction("ADD_DAYS", Function(d As String, n As Double) If(d Is Nothing, Nothing, Date.Parse(d, Globalization.CultureInfo.InvariantCulture).AddDays(n).ToString("yyyy-MM-dd")))
                 ' Beside this assembly where it was loaded from (CodeBase: test runners may run a shadow copy).
                 Dim dir As String = IO.Path.Combine(IO.Path.GetDirectoryName(New Uri(GetType(Company).Assembly.CodeBase).LocalPath), "schema")
                 If IO.Directory.Exists(dir) Then
@@ -217,7 +219,7 @@ Namespace SAPbobsCOM
         Public Shared Function TranslateSql(ByVal sql As String) As String
             sql = Text.RegularExpressions.Regex.Replace(sql, "\bsys\.columns\b", "(SELECT m.name AS table_name, p.name AS column_name, (SELECT file FROM pragma_database_list WHERE name='main') AS schema_name FROM sqlite_master m, pragma_table_info(m.name) p WHERE m.type='table')", Text.RegularExpressions.RegexOptions.IgnoreCase)
             sql = Text.RegularExpressions.Regex.Replace(sql, "\bLEFT\s*\(", "LEFT_(", Text.RegularExpressions.RegexOptions.IgnoreCase)
-            sql = Text.RegularExpressions.Regex.Replace(sql, "\bCAST\s*\(\s*'(\d{4})(\d{2})(\d{2})'\s+AS\s+(?:DATETIME|DATE|TIMESTAMP)\s*\)", "'$1-$2-$3'", Text.RegularExpressions.RegexOptions.IgnoreCase)
+            sql = Text.RegularExpressions.Regex.Replace(sql, "\bCAST\s*\(\s*'(\d{4})-?(\d{2})-?(\d{2})'\s+AS\s+(?:DATETIME|DATE|TIMESTAMP)\s*\)", "'$1-$2-$3'", Text.RegularExpressions.RegexOptions.IgnoreCase)
             ' SELECT TOP n of the statement, or of a sub-query in parentheses.
             Const top As String = "(^\s*|\(\s*)(SELECT\s+(?:DISTINCT\s+)?)TOP\s+(\d+)\s+"
             Dim m As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(sql, top, Text.RegularExpressions.RegexOptions.IgnoreCase)
@@ -231,6 +233,15 @@ Namespace SAPbobsCOM
                 End If
                 m = Text.RegularExpressions.Regex.Match(sql, top, Text.RegularExpressions.RegexOptions.IgnoreCase)
             End While
+            ' UPDATE alias SET alias.col = ... FROM table alias INNER JOIN other ON cond [WHERE w] (HANA): SQLite's UPDATE table
+            ' AS alias SET col = ... FROM other WHERE (cond) [AND (w)].
+            m = Text.RegularExpressions.Regex.Match(sql, "^\s*UPDATE\s+(\w+)\s+SET\s+(.+?)\s+FROM\s+(""[^""]+""|\w+)\s+\1\s+INNER\s+JOIN\s+(.+?)\s+ON\s+(.+?)(?:\s+WHERE\s+(.+))?$",
+                                                     Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.Singleline)
+            If m.Success Then
+                sql = "UPDATE " & m.Groups(3).Value & " AS " & m.Groups(1).Value & " SET " &
+                      Text.RegularExpressions.Regex.Replace(m.Groups(2).Value, "\b" & m.Groups(1).Value & "\.", "") & " FROM " & m.Groups(4).Value &
+                      " WHERE (" & m.Groups(5).Value & ")" & If(m.Groups(6).Success, " AND (" & m.Groups(6).Value & ")", "")
+            End If
             Return sql
         End Function
 

@@ -255,6 +255,8 @@ Namespace SAPbobsCOM
                 Return False
             End If
             Hdr = h(0)
+            ' A draft keeps in ObjType the type of document it will become.
+            If _Type = BoObjectTypes.oDrafts Then _DraftObjectCode = CInt(GetH("ObjType", BoFieldTypes.db_Numeric))
             _Lines = New Document_Lines(Me, False)
             _Lines.Rows.AddRange(ReadRows(_Pref & "1", " WHERE ""DocEntry""=@p0 ORDER BY ""VisOrder""", DocEntry))
             For Each l As DocRow In _Lines.Rows
@@ -334,7 +336,7 @@ Namespace SAPbobsCOM
                     l.Values("DocEntry") = entry
                     l.Values("LineNum") = idx
                     l.Values("VisOrder") = idx
-                    l.Values("ObjType") = CStr(CInt(_Type))
+                    l.Values("ObjType") = CStr(CInt(DocObjectCode))
                     l.Values("LineStatus") = "O"
                     If Not Has(l, "Quantity") Then l.Values("Quantity") = 1
                     l.Values("OpenQty") = l.Values("Quantity")
@@ -353,7 +355,7 @@ Namespace SAPbobsCOM
                         e.Values("DocEntry") = entry
                         e.Values("LineNum") = idx
                         If Not Has(e, "GroupNum") Then e.Values("GroupNum") = g
-                        e.Values("ObjType") = CStr(CInt(_Type))
+                        e.Values("ObjType") = CStr(CInt(DocObjectCode))
                         total += Num(e, "LineTotal")
                         Insert(_Pref & "2", e)
                     Next
@@ -376,7 +378,7 @@ Namespace SAPbobsCOM
                     e.Values("DocEntry") = entry
                     e.Values("LineNum") = i
                     e.Values("Status") = "O"
-                    e.Values("ObjType") = CStr(CInt(_Type))
+                    e.Values("ObjType") = CStr(CInt(DocObjectCode))
                     total += Num(e, "LineTotal")
                     Insert(_Pref & "3", e)
                 Next
@@ -387,7 +389,7 @@ Namespace SAPbobsCOM
                     t.Values("DocEntry") = entry
                     t.Values("LineSeq") = i
                     t.Values("OrderNum") = i + 1
-                    t.Values("ObjType") = CStr(CInt(_Type))
+                    t.Values("ObjType") = CStr(CInt(DocObjectCode))
                     If Not Has(t, "LineType") Then t.Values("LineType") = "T"
                     If Not Has(t, "AftLineNum") Then t.Values("AftLineNum") = -1
                     Insert(_Pref & "10", t)
@@ -405,7 +407,7 @@ Namespace SAPbobsCOM
                 If Not Has(Hdr, "DocDueDate") Then Hdr.Values("DocDueDate") = Hdr.Values("DocDate")
                 Hdr.Values("DocEntry") = entry
                 Hdr.Values("DocNum") = docNum
-                Hdr.Values("ObjType") = CStr(CInt(_Type))
+                Hdr.Values("ObjType") = CStr(CInt(DocObjectCode))
                 Hdr.Values("DocStatus") = "O"
                 Hdr.Values("CANCELED") = "N"
                 Hdr.Values("DocTotal") = total

@@ -20,6 +20,8 @@ Namespace SAPbobsCOM
             Try
                 UpdateRow(_Head, Hdr, "DocEntry")
                 For Each l As DocRow In _Lines.Rows
+                    ' The line total follows the line's price and quantity, as the DI API computes it.
+                    If Has(l, "Price") Then l.Values("LineTotal") = Num(l, "Price") * Num(l, "Quantity")
                     UpdateRow(_Pref & "1", l, "DocEntry", "LineNum")
                 Next
                 If own Then _Comp.EndTransaction(BoWfTransOpt.wf_Commit)

@@ -100,6 +100,11 @@ Namespace SAPbobsCOM
                                 Next
                                 ' An aggregate with no value (MAX over no row) is a number on SQL Server/HANA: the DI API gives 0.
                                 If sample Is Nothing AndAlso Text.RegularExpressions.Regex.IsMatch(Names(i), "^\s*(max|min|sum|avg|count)\s*\(", Text.RegularExpressions.RegexOptions.IgnoreCase) Then decl(i) = "INTEGER"
+                                ' A column given as CAST(NULL AS type) "name" has that type (an integer column with no value gives 0).
+                                If sample Is Nothing Then
+                                    Dim c As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(sql, "cast\s*\(\s*null\s+as\s+(\w+)[^)]*\)\s*(?:as\s+)?""" & Text.RegularExpressions.Regex.Escape(Names(i)) & """", Text.RegularExpressions.RegexOptions.IgnoreCase)
+                                    If c.Success Then decl(i) = c.Groups(1).Value
+                                End If
                                 Kinds.Add(Company.KindOf(decl(i), sample))
                             Next
                             For Each row As Object() In Rows

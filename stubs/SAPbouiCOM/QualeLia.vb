@@ -68,7 +68,9 @@ Namespace SAPbouiCOM
             If Not doc.GetByKey(CInt(ObjectKey)) Then Throw New Runtime.InteropServices.COMException("Document not found [" & ObjectKey & "]", -1)
             Static count As Integer = 0
             count += 1
-            Dim f As New Form(Me) With {.UniqueID = "F_" & count.ToString, .TypeEx = formTypes(CInt(FormType)), .Type = CInt(formTypes(CInt(FormType)))}
+            ' A draft opens in the form of the document it will become.
+            Dim t As String = formTypes(CInt(doc.DocObjectCode))
+            Dim f As New Form(Me) With {.UniqueID = "F_" & count.ToString, .TypeEx = t, .Type = CInt(t)}
             f.Items.Add("8", BoFormItemTypes.it_EDIT).Specific.Value = doc.DocNum.ToString
             f.Items.Add("1", BoFormItemTypes.it_BUTTON).Specific.Caption = "OK"
             _Forms.Register(f)

@@ -5,11 +5,14 @@
 CREATE TABLE IF NOT EXISTS OPOR ("DocEntry" INTEGER PRIMARY KEY, "DocNum" INTEGER, "ObjType" NVARCHAR(20), "DocType" NVARCHAR(1) DEFAULT 'I',
   "CANCELED" NVARCHAR(1) DEFAULT 'N', "DocStatus" NVARCHAR(1) DEFAULT 'O', "DocDate" DATE, "DocDueDate" DATE, "CardCode" NVARCHAR(15),
   "CardName" NVARCHAR(100), "NumAtCard" NVARCHAR(100), "Comments" NVARCHAR(254), "JrnlMemo" NVARCHAR(50), "DocTotal" NUMERIC(19,6),
-  "BPLId" INTEGER, "draftKey" INTEGER);
+  "BPLId" INTEGER, "draftKey" INTEGER, "DocCur" NVARCHAR(3), "DocRate" NUMERIC(19,6),
+  "SlpCode" INTEGER DEFAULT -1, "OwnerCode" INTEGER, "ShipToCode" NVARCHAR(50), "Address2" NVARCHAR(254));
 CREATE TABLE IF NOT EXISTS POR1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "VisOrder" INTEGER, "ObjType" NVARCHAR(20),
   "LineStatus" NVARCHAR(1) DEFAULT 'O', "ItemCode" NVARCHAR(50), "Dscription" NVARCHAR(200), "Quantity" NUMERIC(19,6),
   "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "WhsCode" NVARCHAR(8), "SlpCode" INTEGER,
   "BaseType" INTEGER DEFAULT -1, "BaseEntry" INTEGER, "BaseLine" INTEGER, "TargetType" INTEGER DEFAULT -1, "TrgetEntry" INTEGER,
+  "UseBaseUn" NVARCHAR(1) DEFAULT 'N', "NumPerMsr" NUMERIC(19,6) DEFAULT 1, "unitMsr" NVARCHAR(100), "TotalFrgn" NUMERIC(19,6), "Currency" NVARCHAR(3),
+  "PriceBefDi" NUMERIC(19,6), "UomEntry" INTEGER DEFAULT -1, "ShipDate" DATE,
   PRIMARY KEY ("DocEntry", "LineNum"));
 CREATE TABLE IF NOT EXISTS POR2 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "GroupNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20),
   "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
