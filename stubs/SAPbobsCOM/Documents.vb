@@ -338,7 +338,8 @@ Namespace SAPbobsCOM
                     l.Values("VisOrder") = idx
                     l.Values("ObjType") = CStr(CInt(DocObjectCode))
                     l.Values("LineStatus") = "O"
-                    If Not Has(l, "Quantity") Then l.Values("Quantity") = 1
+                    ' A purchase quotation line given its required quantity only is quoted for that quantity.
+                    If Not Has(l, "Quantity") Then l.Values("Quantity") = If(Has(l, "PQTReqQty"), l.Values("PQTReqQty"), 1)
                     l.Values("OpenQty") = l.Values("Quantity")
                     If Not Has(l, "LineTotal") Then l.Values("LineTotal") = Num(l, "Price") * Num(l, "Quantity")
                     total += Num(l, "LineTotal")

@@ -336,6 +336,8 @@ Namespace SAPbouiCOM
         Friend ReadOnly Item As Item
         Private _Value As String = ""
         Private _Alias As String = ""
+        ''' <summary>The DB data source of the binding ("" for a user data source).</summary>
+        Private _Table As String = ""
 
         Friend Sub New(ByVal pItem As Item)
             Item = pItem
@@ -343,11 +345,12 @@ Namespace SAPbouiCOM
 
         Friend Sub ApplySpecific(ByVal sp As Xml.XmlElement)
             Dim b As Xml.XmlElement = sp.SelectSingleNode("databind")
-            If b IsNot Nothing AndAlso Form.Attr(b, "databound") = "1" AndAlso Form.Attr(b, "table") = "" Then _Alias = Form.Attr(b, "alias")
+            If b IsNot Nothing AndAlso Form.Attr(b, "databound") = "1" Then _Alias = Form.Attr(b, "alias") : _Table = Form.Attr(b, "table")
         End Sub
 
         Public Property Value As String
             Get
+                If _Table <> "" Then Return Item.Form.DataSources.DBDataSources.Item(_Table).GetValue(_Alias, 0)
                 If _Alias <> "" Then Return Item.Form.DataSources.UserDataSources.Item(_Alias).Value
                 Return _Value
             End Get
@@ -373,7 +376,13 @@ Namespace SAPbouiCOM
         End Property
 
         Private Sub SetValue(ByVal v As String)
-            If _Alias <> "" Then Item.Form.DataSources.UserDataSources.Item(_Alias).Value = v Else _Value = v
+            If _Table <> "" Then
+                Item.Form.DataSources.DBDataSources.Item(_Table).SetValue(_Alias, 0, v)
+            ElseIf _Alias <> "" Then
+                Item.Form.DataSources.UserDataSources.Item(_Alias).Value = v
+            Else
+                _Value = v
+            End If
         End Sub
 
         Public Property [String] As String

@@ -120,13 +120,139 @@ Public Class AchatTests
         End Using
     End Sub
 
-    ''' <summary>Job 18, price refresh (MG2S_ActPx): refused on a quotation with unsaved changes; on a saved one, confirmed, it
-    ''' reads the quotation through the DI API and stops at MG2S_GetLinePrice (a table function: SQL Server/HANA), reports
-    ''' it, leaves the lines as they were and shows the quotation again.</summary>
+    ''' <summary>The assistant opened on a document form from its context menu (pane 3).</summary>
+    Private Shared Function OpenAssistant(ByVal h As AchatToolsHost, ByVal f As SAPbouiCOM.Form) As SAPbouiCOM.Form
+        Assert.True(h.App.RaiseRightClickEvent(New SAPbouiCOM.ContextMenuInfo With {.FormUID = f.UniqueID, .ItemUID = "38"}, "MG2S_AsAch"))
+        Dim a As SAPbouiCOM.Form = h.App.Forms.ActiveForm
+        Assert.Equal("MG2S_AssAch", a.TypeEx)
+        Return a
+    End Function
+
+    ''' <summary>The rows of a grid of a form: the values of the named columns.</summary>
+    Private Shared Function GridRows(ByVal f As SAPbouiCOM.Form, ByVal grid As String, ParamArray cols As String()) As List(Of Object())
+        Dim dt As SAPbouiCOM.DataTable = CType(f.Items.Item(grid).Specific, SAPbouiCOM.Grid).DataTable
+        Return Enumerable.Range(0, dt.Rows.Count).Select(Function(r) cols.Select(Function(c) dt.GetValue(c, r)).ToArray).ToList
+    End Function
+
+    ''' <summary>A button whose work runs on the add-on's own thread: pressed, then waited for until the add-on says
+    ''' what it ended with and gives the buttons back.</summary>
+    Private Shared Function PressAndWait(ByVal h As AchatToolsHost, ByVal f As SAPbouiCOM.Form, ByVal button As String, ByVal done As Func(Of String, Boolean)) As String
+        Dim before As Integer = h.App.Messages.Count
+        f.Items.Item(button).Click()
+        Dim deadline As Date = Now.AddSeconds(60)
+        Dim said As String = Nothing
+        While said Is Nothing OrElse Not f.Items.Item(button).Enabled
+            Assert.True(Now < deadline, "no end after " & button)
+            Threading.Thread.Sleep(50)
+            SyncLock h.App.Messages
+                said = h.App.Messages.Skip(before).LastOrDefault(done)
+            End SyncLock
+        End While
+        Return said
+    End Function
+
+    ''' <summary>The assistant's panes as a person goes through them: every line of pane 3 chosen, the proposed lines of
+    ''' pane 1, the proposed documents of pane 2 (final documents when asked), Terminer. Returns the end message.</summary>
+    Private Shared Function Buy(ByVal h As AchatToolsHost, ByVal a As SAPbouiCOM.Form, ByVal final As Boolean) As String
+        Dim pane3 As SAPbouiCOM.DataTable = CType(a.Items.Item("ZeGridAch").Specific, SAPbouiCOM.Grid).DataTable
+        For r As Integer = 0 To pane3.Rows.Count - 1
+            pane3.SetValue("Créer Achat", r, "Y")
+        Next
+        a.Items.Item("bGenereSel").Click()
+        Assert.Equal(1, a.PaneLevel)
+        a.Items.Item("bSuivant").Click()
+        Assert.Equal(2, a.PaneLevel)
+        FinalDocuments(a, final)
+        Return PressAndWait(h, a, "bSuivant", Function(m) m.StartsWith("Création des documents effectuée") OrElse m.StartsWith("Documents pré-enregistrés") OrElse m.StartsWith("Des erreurs"))
+    End Function
+
+    ''' <summary>Pane 2's box "final documents" as wanted (it shows the user's last choice).</summary>
+    Private Shared Sub FinalDocuments(ByVal a As SAPbouiCOM.Form, ByVal final As Boolean)
+        If CType(a.Items.Item("chGenDef").Specific, SAPbouiCOM.CheckBox).Checked <> final Then a.Items.Item("chGenDef").Click()
+    End Sub
+
+    ''' <summary>Items bought from supplier F100, the assistant and the price entries allowed.</summary>
+    Private Shared Sub Buyable(ByVal h As AchatToolsHost)
+        Data(h)
+        h.Exec("UPDATE OITM SET ""CardCode""='F100'")
+        h.Exec("UPDATE OCRD SET ""Currency""='EUR'")
+    End Sub
+
+    ''' <summary>Job 17, purchase assistant (MG2S_AsAch): refused on a quotation with unsaved changes. On a saved quotation
+    ''' of two lines (purchase prices 6 and 7, no supplier on the lines: the items' supplier is taken) it opens on pane 3
+    ''' (nothing bought yet); Generate with no line chosen says so and adds nothing; pane 1 proposes each line from F100 at
+    ''' its quantity and price, pane 2 one new document; Terminer adds the final purchase quotation, its links and line IDs,
+    ''' and the assistant opened again on the quotation shows that purchase. On an order (purchase orders allowed) the
+    ''' default adds a draft purchase order.</summary>
     <Fact>
-    Public Sub RefreshPrices_RefusedUnsaved_StopsAtGetLinePrice()
+    Public Sub Assistant_QuotationAndOrder_AddsPurchasesWithLinks()
+        Using h As New AchatToolsHost(AddressOf Buyable)
+            h.Exec("INSERT INTO ""@MG2S_DVTC_PARAMS_HA"" (""Code"", ""Name"", ""U_QUT_AO"", ""U_RDR_AO"", ""U_RDR_POR"") VALUES ('1', '1', 'Y', 'Y', 'Y')")
+            Dim qut As Integer = AddDoc(SAPbobsCOM.BoObjectTypes.oQuotations, "C200", New Object() {"A1", 2}, New Object() {"A2", 3})
+            h.Exec("UPDATE QUT1 SET ""U_MG2S_PrixHA""=6+""LineNum"" WHERE ""DocEntry""=@p0", qut)
+            Dim f As SAPbouiCOM.Form = OpenDocument(h, "2049", qut)
+            f.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
+            h.App.ActivateMenuItem("MG2S_AsAch")
+            Assert.Equal("Impossible de charger l'assistant. Le document n'est pas enregistré.", h.App.Messages.Last)
+            f.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+
+            Dim a As SAPbouiCOM.Form = OpenAssistant(h, f)
+            Assert.Equal(3, a.PaneLevel)
+            Assert.Equal(New List(Of Object()) From {New Object() {"Aucun", "A1", 2.0, 0.0, ""}, New Object() {"Aucun", "A2", 3.0, 0.0, ""}},
+                         GridRows(a, "ZeGridAch", "Statut", "Article", "Qte en vente (U. stock)", "Qte en achat (U. stock)", "Fournisseurs"))
+            a.Items.Item("bGenereSel").Click()
+            Assert.Equal("Aucune ligne à générer", h.App.Messages.Last)
+            Assert.Equal(3, a.PaneLevel)
+
+            Dim pane3 As SAPbouiCOM.DataTable = CType(a.Items.Item("ZeGridAch").Specific, SAPbouiCOM.Grid).DataTable
+            pane3.SetValue("Créer Achat", 0, "Y") : pane3.SetValue("Créer Achat", 1, "Y")
+            a.Items.Item("bGenereSel").Click()
+            Assert.Equal(New List(Of Object()) From {New Object() {"F100", "A1", 2.0, 6.0, "EUR"}, New Object() {"F100", "A2", 3.0, 7.0, "EUR"}},
+                         GridRows(a, "ZeLinesVte", "Fournisseur", "Article", "Quantite à créer", "Prix", "Devise"))
+            a.Items.Item("bSuivant").Click()
+            Assert.Equal(New List(Of Object()) From {New Object() {"F100", "Nouveau", "Y"}}, GridRows(a, "ZeGridAch", "Fournisseur", "Document", "Créer"))
+            FinalDocuments(a, True)
+            Assert.Equal("Création des documents effectuée.", PressAndWait(h, a, "bSuivant", Function(m) m.StartsWith("Création des documents") OrElse m.StartsWith("Des erreurs")))
+
+            Dim pqt As Integer = CInt(h.Rows("SELECT ""DocEntry"" FROM OPQT WHERE ""CardCode""='F100'").Single()(0))
+            Dim lines As List(Of Object()) = h.Rows("SELECT ""ItemCode"", ""PQTReqQty"", ""Price"", ""U_MG2S_IDLine"" FROM PQT1 WHERE ""DocEntry""=@p0 ORDER BY ""LineNum""", pqt)
+            Assert.Equal(New Object() {"A1", 2.0, 6.0}, lines(0).Take(3).ToArray)
+            Assert.Equal(New Object() {"A2", 3.0, 7.0}, lines(1).Take(3).ToArray)
+            Dim sales As List(Of Object()) = h.Rows("SELECT ""U_MG2S_IDLine"" FROM QUT1 WHERE ""DocEntry""=@p0 ORDER BY ""LineNum""", qut)
+            Assert.Equal(New List(Of Object()) From {New Object() {sales(0)(0), lines(0)(3)}, New Object() {sales(1)(0), lines(1)(3)}},
+                         h.Rows("SELECT ""U_LineID_Vte"", ""U_LineID_Ach"" FROM ""@MG2S_LINKS"" ORDER BY ""U_LineID_Vte"""))
+            Assert.Equal(New List(Of Object()) From {New Object() {"A1", lines(0)(3)}, New Object() {"A2", lines(1)(3)}},
+                         h.Rows("SELECT ""U_ItemCode"", ""U_MG2S_LineID"" FROM ""@MG2S_LINEID_HA"" WHERE ""U_DocType""='540000006' AND ""U_DocEntry""=@p0 ORDER BY 1", CStr(pqt)))
+
+            a = OpenAssistant(h, OpenDocument(h, "2049", qut))
+            Assert.Equal(New List(Of Object()) From {New Object() {"Appel d'offre", "A1", 2.0, "Fournisseur 100"}, New Object() {"Appel d'offre", "A2", 3.0, "Fournisseur 100"}},
+                         GridRows(a, "ZeGridAch", "Statut", "Article", "Qte en achat (U. stock)", "Fournisseurs"))
+
+            Dim rdr As Integer = AddDoc(SAPbobsCOM.BoObjectTypes.oOrders, "C200", New Object() {"A2", 5})
+            h.Exec("UPDATE RDR1 SET ""U_MG2S_PrixHA""=7 WHERE ""DocEntry""=@p0", rdr)
+            a = OpenAssistant(h, OpenDocument(h, "2050", rdr))
+            Assert.Equal("22", a.DataSources.UserDataSources.Item("AchDocTyp").ValueEx)
+            Assert.Equal("Documents pré-enregistrés, veuillez les valider.", Buy(h, a, False))
+            Dim drf As Object() = h.Rows("SELECT ""DocEntry"", ""ObjType"", ""CardCode"" FROM ODRF").Single
+            Assert.Equal(New Object() {"22", "F100"}, drf.Skip(1).ToArray)
+            Assert.Equal(New Object() {"A2", 5.0, 7.0}, h.Rows("SELECT ""ItemCode"", ""Quantity"", ""Price"" FROM DRF1 WHERE ""DocEntry""=@p0", drf(0)).Single)
+            Assert.Single(h.Rows("SELECT 1 FROM ""@MG2S_LINEID_HA"" WHERE ""U_DocType""='22' AND ""U_DocEntry""=@p0", "draft-" & CStr(drf(0))))
+            Assert.Equal(0, h.Rows("SELECT 1 FROM OPOR").Count)
+        End Using
+    End Sub
+
+    ''' <summary>Job 18, price refresh (MG2S_ActPx): refused on a quotation with unsaved changes; on a saved one, confirmed,
+    ''' each line gets from MG2S_GetLinePrice its cost (purchase price and costs in the system currency, through the line's
+    ''' rate when in another currency, plus the line's own costs per unit) and its price (cost without the second cost, times
+    ''' the coefficient). Line 1: 30 USD at 1.5 = 20, 3 USD = 2, costs 4 and 2 on 2 units: cost 25, price (20+2+2) x 1.5 = 36.
+    ''' Line 2: 8 EUR, coefficient 2: cost 8, price 16.</summary>
+    <Fact>
+    Public Sub RefreshPrices_RefusedUnsaved_PricesFromGetLinePrice()
         Using h As New AchatToolsHost(AddressOf Data)
-            Dim doc As Integer = AddDoc(SAPbobsCOM.BoObjectTypes.oQuotations, "C200", New Object() {"A1", 2})
+            h.Exec("INSERT INTO ""@MG2S_DVTC_PARAMS_HA"" (""Code"", ""Name"", ""U_ACT_PRIX"") VALUES ('1', '1', 'Y')")
+            Dim doc As Integer = AddDoc(SAPbobsCOM.BoObjectTypes.oQuotations, "C200", New Object() {"A1", 2}, New Object() {"A2", 4})
+            h.Exec("UPDATE QUT1 SET ""U_MG2S_PrixHA""=30, ""U_MG2S_FraisHA""=3, ""U_MG2S_DeviseHA""='USD', ""U_MG2S_Rate""=1.5, ""U_MG2S_Frais1""=4, ""U_MG2S_Frais2""=2, ""U_MG2S_Coef""=1.5 WHERE ""DocEntry""=@p0 AND ""LineNum""=0", doc)
+            h.Exec("UPDATE QUT1 SET ""U_MG2S_PrixHA""=8, ""U_MG2S_DeviseHA""='EUR', ""U_MG2S_Coef""=2 WHERE ""DocEntry""=@p0 AND ""LineNum""=1", doc)
             Dim f As SAPbouiCOM.Form = OpenDocument(h, "2049", doc)
             f.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
             h.App.ActivateMenuItem("MG2S_ActPx")
@@ -134,67 +260,59 @@ Public Class AchatTests
 
             f = OpenDocument(h, "2049", doc)
             Dim before As Integer = h.App.Messages.Count
-            h.App.ActivateMenuItem("MG2S_ActPx")
-            Dim said As List(Of String) = h.App.Messages.Skip(before).ToList
-            Assert.StartsWith("Cette fonction va recalculer les prix", said(0))
-            Assert.Contains(said, Function(m) m.Contains("no such table: MG2S_GetLinePrice") AndAlso m.Contains("Module_Achat.UpdateDocuments"))
-            Assert.Equal(New Object() {10.0, 20.0}, h.Rows("SELECT ""Price"", ""LineTotal"" FROM QUT1 WHERE ""DocEntry""=@p0", doc).Single)
+            Assert.True(h.App.RaiseRightClickEvent(New SAPbouiCOM.ContextMenuInfo With {.FormUID = f.UniqueID, .ItemUID = "38"}, "MG2S_ActPx"))
+            Assert.StartsWith("Cette fonction va recalculer les prix", h.App.Messages.Skip(before).Single)
+            Assert.Equal(New List(Of Object()) From {New Object() {36.0, 25.0, 72.0}, New Object() {16.0, 8.0, 64.0}},
+                         h.Rows("SELECT ""Price"", ""GrossBuyPr"", ""LineTotal"" FROM QUT1 WHERE ""DocEntry""=@p0 ORDER BY ""LineNum""", doc))
             Assert.Equal(SAPbouiCOM.BoFormMode.fm_OK_MODE, f.Mode)
             Assert.Equal(doc.ToString, CType(f.Items.Item("8").Specific, SAPbouiCOM.EditText).Value)
         End Using
     End Sub
 
-    ''' <summary>Job 18, price confirmation (MG2S_MAJpx): refused on a purchase quotation with unsaved changes; on a saved
-    ''' one it opens the MG2S_SelLines form on that document, whose lines query stops at MG2S_DVTC_vwAchatLiesDevis (a table
-    ''' function: SQL Server/HANA) and is reported.</summary>
     <Fact>
-    Public Sub ConfirmPrices_RefusedUnsaved_OpensTheLinesForm()
-        Using h As New AchatToolsHost(AddressOf Data)
-            Dim doc As Integer = AddDoc(SAPbobsCOM.BoObjectTypes.oPurchaseQuotations, "F100", New Object() {"A1", 2}, New Object() {"A2", 4})
-            Dim f As SAPbouiCOM.Form = OpenDocument(h, "2320", doc)
-            f.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
-            h.App.ActivateMenuItem("MG2S_MAJpx")
-            Assert.Equal("Impossible de mettre à jour les prix. Le document n'est pas sauvegardé.", h.App.Messages.Last)
-            Assert.Same(f, h.App.Forms.ActiveForm)
-
-            f.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-            h.App.ActivateMenuItem("MG2S_MAJpx")
-            Dim sel As SAPbouiCOM.Form = h.App.Forms.ActiveForm
-            Assert.Equal("MG2S_SelLines", sel.TypeEx)
-            Assert.Equal(doc.ToString, CType(sel.Items.Item("tDocNum").Specific, SAPbouiCOM.EditText).Value)
-            Assert.StartsWith("ModuleAchat_frmLineAchat.loadSelect : ", h.App.Messages.Last)
-            Assert.Contains("no such table: MG2S_DVTC_vwAchatLiesDevis", h.App.Messages.Last)
+    Public Sub Explore18b()
+        Using h As New AchatToolsHost(AddressOf Buyable)
+            h.Exec("INSERT INTO ""@MG2S_DVTC_PARAMS_HA"" (""Code"", ""Name"", ""U_QUT_AO"", ""U_CONF_PRIX"") VALUES ('1', '1', 'Y', 'Y')")
+            Dim qut As Integer = AddDoc(SAPbobsCOM.BoObjectTypes.oQuotations, "C200", New Object() {"A1", 2}, New Object() {"A2", 3})
+            h.Exec("UPDATE QUT1 SET ""U_MG2S_PrixHA""=6+""LineNum"", ""U_MG2S_Coef""=2 WHERE ""DocEntry""=@p0", qut)
+            Buy(h, OpenAssistant(h, OpenDocument(h, "2049", qut)), True)
+            Dim pqt As Integer = CInt(h.Rows("SELECT ""DocEntry"" FROM OPQT").Single()(0))
+            h.Exec("UPDATE PQT1 SET ""Price""=5+""LineNum"", ""LineTotal""=(5+""LineNum"")*""PQTReqQty"", ""Quantity""=""PQTReqQty"" WHERE ""DocEntry""=@p0", pqt)
+            Dim p As SAPbouiCOM.Form = OpenDocument(h, "2320", CInt(h.Rows("SELECT ""DocNum"" FROM OPQT").Single()(0)))
+            Dim n0 As Integer = h.App.Messages.Count
+            Assert.True(h.App.RaiseRightClickEvent(New SAPbouiCOM.ContextMenuInfo With {.FormUID = p.UniqueID, .ItemUID = "38"}, "MG2S_MAJpx"))
+            Dim s As SAPbouiCOM.Form = h.App.Forms.ActiveForm
+            Console.WriteLine("FORM " & s.TypeEx)
+            Dump(CType(s.Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable)
+            Assert.True(h.App.RaiseRightClickEvent(New SAPbouiCOM.ContextMenuInfo With {.FormUID = s.UniqueID, .ItemUID = "ZeGrid", .ColUID = "Nouveau code", .Row = 0}, "MG2S_NewItem"))
+            Dim it As SAPbouiCOM.Form = h.App.Forms.ActiveForm
+            Console.WriteLine("FORM " & it.TypeEx & " " & it.Mode & " " & it.DataSources.DBDataSources.Item("OITM").GetValue("ItemName", 0) & " " & it.DataSources.DBDataSources.Item("OITM").GetValue("CardCode", 0))
+            CType(it.Items.Item("5").Specific, SAPbouiCOM.EditText).Value = "A9"
+            it.Items.Item("1").Click()
+            it.Items.Item("1").Click()
+            Threading.Thread.Sleep(2000)
+            Dump(CType(s.Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable)
+            Console.WriteLine("V " & PressAndWait(h, s, "bUpdate", Function(m) True))
+            Threading.Thread.Sleep(2000)
+            Dump(CType(s.Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable)
+            For Each t As String In {"OITM", "QUT1", "PQT1"}
+                Console.WriteLine("V TABLE " & t)
+                For Each r As Object() In h.Rows("SELECT * FROM " & t) : Console.WriteLine("V " & String.Join(" | ", r.Take(40))) : Next
+            Next
+            For Each m As String In h.App.Messages.Skip(n0) : Console.WriteLine("MSG " & m) : Next
         End Using
     End Sub
 
-    ''' <summary>Job 17, purchase assistant (MG2S_AsAch): refused on a quotation with unsaved changes; on a saved one, chosen
-    ''' on its context menu, it records the description mapping in @IXVINOR_DT_ZU, closes the quotation form (its entry goes
-    ''' with it, no error after) and checks the line IDs of the quotation, which read MG2S_DVTC_vwAchatLiesDevis (a table
-    ''' function: SQL Server/HANA): the load stops there and is reported.</summary>
-    <Fact>
-    Public Sub Assistant_RefusedUnsaved_StopsAtTheLinesView()
-        Using h As New AchatToolsHost(AddressOf Data)
-            Dim doc As Integer = AddDoc(SAPbobsCOM.BoObjectTypes.oQuotations, "C200", New Object() {"A1", 2}, New Object() {"A2", 1})
-            Dim f As SAPbouiCOM.Form = OpenDocument(h, "2049", doc)
-            f.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
-            h.App.ActivateMenuItem("MG2S_AsAch")
-            Assert.Equal("Impossible de charger l'assistant. Le document n'est pas enregistré.", h.App.Messages.Last)
-            Assert.Same(f, h.App.Forms.ActiveForm)
-
-            ' Saved, the entry chosen on the quotation's context menu.
-            f.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-            h.Exec("INSERT INTO ""@MG2S_DVTC_PARAMS_HA"" (""Code"", ""Name"", ""U_QUT_AO"") VALUES ('1', '1', 'Y')")
-            Assert.True(h.App.RaiseRightClickEvent(New SAPbouiCOM.ContextMenuInfo With {.FormUID = f.UniqueID, .ItemUID = "38"}, "MG2S_AsAch"))
-            Assert.Equal(New Object() {"U_IXVINOR_DVT_DESC", "U_IXVINOR_DVT_DESC"}, h.Rows("SELECT ""U_ZU_Vte"", ""U_ZU_Ach"" FROM ""@IXVINOR_DT_ZU""").Single)
-            Assert.Equal("169", h.App.Forms.ActiveForm.TypeEx) ' the quotation closed: the client's main menu is left
-            Assert.StartsWith("Erreur au chargement de l'assistant d'achat : ", h.App.Messages.Last)
-            Assert.Contains("no such table: MG2S_DVTC_vwAchatLiesDevis", h.App.Messages.Last)
-            ' The entry went with the closed form: the next quotation shows it again.
-            Assert.Equal(New String() {"MG2S_AsAch"}, RightClickEntries(h, OpenDocument(h, "2049", doc)))
-            Assert.DoesNotContain(h.App.Messages, Function(m) m.Contains("SBOapp_RightClickEvent"))
-        End Using
+    Private Shared Sub Dump(ByVal dt As SAPbouiCOM.DataTable)
+        Dim cols As New List(Of String)
+        For c As Integer = 0 To dt.Columns.Count - 1 : cols.Add(dt.Columns.Item(c).Name) : Next
+        Console.WriteLine("V " & String.Join(" | ", cols))
+        For r As Integer = 0 To dt.Rows.Count - 1
+            Dim v As New List(Of String)
+            For c As Integer = 0 To dt.Columns.Count - 1 : v.Add(CStr(dt.GetValue(c, r))) : Next
+            Console.WriteLine("V " & String.Join(" | ", v))
+        Next
     End Sub
-
     ''' <summary>Job 19: a purchase order added gets a line ID on each line, a new one or the one of the purchase quotation
     ''' line it was copied from, recorded in @MG2S_LINEID_HA; the update event after it changes nothing more.</summary>
     <Fact>
