@@ -338,6 +338,8 @@ Namespace SAPbobsCOM
                     l.Values("VisOrder") = idx
                     l.Values("ObjType") = CStr(CInt(DocObjectCode))
                     l.Values("LineStatus") = "O"
+                    ' A line given its item only takes the item's name as description.
+                    If Not Has(l, "Dscription") AndAlso Has(l, "ItemCode") Then l.Values("Dscription") = _Comp.Scalar("SELECT ""ItemName"" FROM OITM WHERE ""ItemCode""=@p0", l.Values("ItemCode"))
                     ' A purchase quotation line given its required quantity only is quoted for that quantity.
                     If Not Has(l, "Quantity") Then l.Values("Quantity") = If(Has(l, "PQTReqQty"), l.Values("PQTReqQty"), 1)
                     l.Values("OpenQty") = l.Values("Quantity")

@@ -130,6 +130,8 @@ Namespace SAPbouiCOM
         Public Sub ClickCell(ByVal Row As Integer, ByVal ColUID As String, Optional ByVal ClickType As BoCellClickType = BoCellClickType.ct_Regular)
             If Not Item.Enabled OrElse Not Item.OnPane Then Return
             If Row >= Rows.Count Then Throw New Runtime.InteropServices.COMException("Grid - Invalid row [" & Row & "]", -1)
+            ' The cell clicked gets the focus.
+            If Row >= 0 AndAlso ColUID <> "" Then SetCellFocus(Row, Columns.List.IndexOf(Columns.Item(ColUID)))
             Item.Form.App.RaiseItemAction(Item.Form, Item.UniqueID, If(ClickType = BoCellClickType.ct_Double, BoEventTypes.et_DOUBLE_CLICK, BoEventTypes.et_CLICK), Row, ColUID)
         End Sub
     End Class

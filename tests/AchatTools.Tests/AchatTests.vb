@@ -2,8 +2,7 @@ Imports B1_SolriTix_Achat_Tools
 Imports Xunit
 
 ''' <summary>Jobs 16 to 19: the purchase module of 006 (clsModuleAchat and its forms) from the add-on's start, on the
-''' stand-in client. The table functions and the procedure of CheckSQLInstall can't exist on SQLite: the steps that
-''' read them stop with the error their code reports.</summary>
+''' stand-in client, the table functions of CheckSQLInstall run by the stand-in's SQLScript.</summary>
 Public Class AchatTests
 
     ''' <summary>A supplier, two purchasable items and a warehouse.</summary>
@@ -269,50 +268,65 @@ Public Class AchatTests
         End Using
     End Sub
 
+    ''' <summary>Job 18, price confirmation (MG2S_MAJpx) and item creation: on a quotation bought through the assistant
+    ''' (purchase quotation from F100), the supplier's prices (5 and 6) entered on the purchase quotation. Refused while the
+    ''' purchase quotation has unsaved changes; saved, MG2S_SelLines lists its lines with the quotation they serve. Créer
+    ''' article on line 1's new-code cell opens the item form in add mode filled from that line (name, supplier); the item
+    ''' added there, then saved once more, comes back onto the line. Mettre à jour (the new code taken off again) marks the
+    ''' lines confirmed, copies the prices to the quotation's lines and prices them through MG2S_GetLinePrice (coefficient 2).</summary>
     <Fact>
-    Public Sub Explore18b()
+    Public Sub ConfirmPrices_CreateItem_CopiesPricesToTheQuotation()
         Using h As New AchatToolsHost(AddressOf Buyable)
             h.Exec("INSERT INTO ""@MG2S_DVTC_PARAMS_HA"" (""Code"", ""Name"", ""U_QUT_AO"", ""U_CONF_PRIX"") VALUES ('1', '1', 'Y', 'Y')")
             Dim qut As Integer = AddDoc(SAPbobsCOM.BoObjectTypes.oQuotations, "C200", New Object() {"A1", 2}, New Object() {"A2", 3})
             h.Exec("UPDATE QUT1 SET ""U_MG2S_PrixHA""=6+""LineNum"", ""U_MG2S_Coef""=2 WHERE ""DocEntry""=@p0", qut)
-            Buy(h, OpenAssistant(h, OpenDocument(h, "2049", qut)), True)
-            Dim pqt As Integer = CInt(h.Rows("SELECT ""DocEntry"" FROM OPQT").Single()(0))
-            h.Exec("UPDATE PQT1 SET ""Price""=5+""LineNum"", ""LineTotal""=(5+""LineNum"")*""PQTReqQty"", ""Quantity""=""PQTReqQty"" WHERE ""DocEntry""=@p0", pqt)
-            Dim p As SAPbouiCOM.Form = OpenDocument(h, "2320", CInt(h.Rows("SELECT ""DocNum"" FROM OPQT").Single()(0)))
-            Dim n0 As Integer = h.App.Messages.Count
-            Assert.True(h.App.RaiseRightClickEvent(New SAPbouiCOM.ContextMenuInfo With {.FormUID = p.UniqueID, .ItemUID = "38"}, "MG2S_MAJpx"))
+            Assert.Equal("Création des documents effectuée.", Buy(h, OpenAssistant(h, OpenDocument(h, "2049", qut)), True))
+            Dim pqt As Object() = h.Rows("SELECT ""DocEntry"", ""DocNum"" FROM OPQT").Single
+            h.Exec("UPDATE PQT1 SET ""Price""=5+""LineNum"", ""LineTotal""=(5+""LineNum"")*""Quantity"" WHERE ""DocEntry""=@p0", pqt(0))
+
+            Dim f As SAPbouiCOM.Form = OpenDocument(h, "2320", CInt(pqt(1)))
+            f.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
+            h.App.ActivateMenuItem("MG2S_MAJpx")
+            Assert.Equal("Impossible de mettre à jour les prix. Le document n'est pas sauvegardé.", h.App.Messages.Last)
+            f.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+            Assert.True(h.App.RaiseRightClickEvent(New SAPbouiCOM.ContextMenuInfo With {.FormUID = f.UniqueID, .ItemUID = "38"}, "MG2S_MAJpx"))
             Dim s As SAPbouiCOM.Form = h.App.Forms.ActiveForm
-            Console.WriteLine("FORM " & s.TypeEx)
-            Dump(CType(s.Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable)
+            Assert.Equal("MG2S_SelLines", s.TypeEx)
+            Assert.Equal(New List(Of Object()) From {New Object() {"A1", 2.0, 1, "En cours", "Y"}, New Object() {"A2", 3.0, 1, "En cours", "Y"}},
+                         GridRows(s, "ZeGrid", "Code", "Qte", "Devis", "Statut", "Mettre à jour"))
+
             Assert.True(h.App.RaiseRightClickEvent(New SAPbouiCOM.ContextMenuInfo With {.FormUID = s.UniqueID, .ItemUID = "ZeGrid", .ColUID = "Nouveau code", .Row = 0}, "MG2S_NewItem"))
             Dim it As SAPbouiCOM.Form = h.App.Forms.ActiveForm
-            Console.WriteLine("FORM " & it.TypeEx & " " & it.Mode & " " & it.DataSources.DBDataSources.Item("OITM").GetValue("ItemName", 0) & " " & it.DataSources.DBDataSources.Item("OITM").GetValue("CardCode", 0))
+            Assert.Equal(New Object() {"150", SAPbouiCOM.BoFormMode.fm_ADD_MODE, "Article 1", "F100"},
+                         New Object() {it.TypeEx, it.Mode, it.DataSources.DBDataSources.Item("OITM").GetValue("ItemName", 0), it.DataSources.DBDataSources.Item("OITM").GetValue("CardCode", 0)})
             CType(it.Items.Item("5").Specific, SAPbouiCOM.EditText).Value = "A9"
             it.Items.Item("1").Click()
+            Assert.Equal(New Object() {"Article 1", "F100"}, h.Rows("SELECT ""ItemName"", ""CardCode"" FROM OITM WHERE ""ItemCode""='A9'").Single)
             it.Items.Item("1").Click()
-            Threading.Thread.Sleep(2000)
-            Dump(CType(s.Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable)
-            Console.WriteLine("V " & PressAndWait(h, s, "bUpdate", Function(m) True))
-            Threading.Thread.Sleep(2000)
-            Dump(CType(s.Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable)
-            For Each t As String In {"OITM", "QUT1", "PQT1"}
-                Console.WriteLine("V TABLE " & t)
-                For Each r As Object() In h.Rows("SELECT * FROM " & t) : Console.WriteLine("V " & String.Join(" | ", r.Take(40))) : Next
-            Next
-            For Each m As String In h.App.Messages.Skip(n0) : Console.WriteLine("MSG " & m) : Next
+            Dim deadline As Date = Now.AddSeconds(30)
+            While CStr(CType(s.Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable.GetValue("Nouveau code", 0)) <> "A9"
+                Assert.True(Now < deadline, "the new item did not come back onto the line")
+                Threading.Thread.Sleep(50)
+            End While
+            Threading.Thread.Sleep(200)
+            Assert.Equal(New Object() {"A9", "Article 1"}, GridRows(s, "ZeGrid", "Nouveau code", "Nouvelle désignation")(0))
+
+            CType(CType(s.Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).Columns.Item("Nouveau code"), SAPbouiCOM.EditTextColumn).Click(0)
+            CType(s.Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable.SetValue("Nouveau code", 0, "")
+            Dim before As Integer = h.App.Messages.Count
+            s.Items.Item("bUpdate").Click()
+            deadline = Now.AddSeconds(60)
+            While Not h.App.Messages.Skip(before).Any(Function(m) m.StartsWith("Les devis suivants ont été mis à jour"))
+                Assert.True(Now < deadline, "no end after Mettre à jour")
+                Threading.Thread.Sleep(50)
+            End While
+            Assert.Equal(New List(Of Object()) From {New Object() {"OK", 5.0}, New Object() {"OK", 6.0}},
+                         h.Rows("SELECT ""U_MG2S_StatutHA"", ""U_MG2S_PrixHA"" FROM PQT1 WHERE ""DocEntry""=@p0 ORDER BY ""LineNum""", pqt(0)))
+            Assert.Equal(New List(Of Object()) From {New Object() {5.0, 5.0, 10.0}, New Object() {6.0, 6.0, 12.0}},
+                         h.Rows("SELECT ""U_MG2S_PrixHA"", ""GrossBuyPr"", ""Price"" FROM QUT1 WHERE ""DocEntry""=@p0 ORDER BY ""LineNum""", qut))
         End Using
     End Sub
 
-    Private Shared Sub Dump(ByVal dt As SAPbouiCOM.DataTable)
-        Dim cols As New List(Of String)
-        For c As Integer = 0 To dt.Columns.Count - 1 : cols.Add(dt.Columns.Item(c).Name) : Next
-        Console.WriteLine("V " & String.Join(" | ", cols))
-        For r As Integer = 0 To dt.Rows.Count - 1
-            Dim v As New List(Of String)
-            For c As Integer = 0 To dt.Columns.Count - 1 : v.Add(CStr(dt.GetValue(c, r))) : Next
-            Console.WriteLine("V " & String.Join(" | ", v))
-        Next
-    End Sub
     ''' <summary>Job 19: a purchase order added gets a line ID on each line, a new one or the one of the purchase quotation
     ''' line it was copied from, recorded in @MG2S_LINEID_HA; the update event after it changes nothing more.</summary>
     <Fact>

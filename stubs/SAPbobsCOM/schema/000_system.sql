@@ -30,7 +30,8 @@ CREATE TABLE IF NOT EXISTS OITM ("ItemCode" NVARCHAR(50) PRIMARY KEY, "ItemName"
   "ItmsGrpCod" INTEGER, "CodeBars" NVARCHAR(254), "SuppCatNum" NVARCHAR(50), "BuyUnitMsr" NVARCHAR(100), "SalUnitMsr" NVARCHAR(100),
   "InvntryUom" NVARCHAR(100), "validFor" NVARCHAR(1) DEFAULT 'Y', "frozenFor" NVARCHAR(1) DEFAULT 'N', "ISCommCode" INTEGER,
   "ISWeight" NUMERIC(19,6), "NumInBuy" NUMERIC(19,6) DEFAULT 1, "LeadTime" INTEGER, "UgpEntry" INTEGER DEFAULT -1,
-  "PUoMEntry" INTEGER DEFAULT -1, "IUoMEntry" INTEGER DEFAULT -1,
+  "PUoMEntry" INTEGER DEFAULT -1, "IUoMEntry" INTEGER DEFAULT -1, "SUoMEntry" INTEGER DEFAULT -1, "NumInSale" NUMERIC(19,6) DEFAULT 1,
+  "UserText" NCLOB,
   -- the item properties 1 to 64 (Items.Properties), Y or N
   "QryGroup1" NVARCHAR(1) DEFAULT 'N', "QryGroup2" NVARCHAR(1) DEFAULT 'N', "QryGroup3" NVARCHAR(1) DEFAULT 'N',
   "QryGroup4" NVARCHAR(1) DEFAULT 'N', "QryGroup5" NVARCHAR(1) DEFAULT 'N', "QryGroup6" NVARCHAR(1) DEFAULT 'N',

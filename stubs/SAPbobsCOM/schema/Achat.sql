@@ -7,7 +7,7 @@ CREATE TABLE IF NOT EXISTS OQUT ("DocEntry" INTEGER PRIMARY KEY, "DocNum" INTEGE
   "CANCELED" NVARCHAR(1) DEFAULT 'N', "DocStatus" NVARCHAR(1) DEFAULT 'O', "DocDate" DATE, "DocDueDate" DATE, "CardCode" NVARCHAR(15),
   "CardName" NVARCHAR(100), "NumAtCard" NVARCHAR(100), "Comments" NVARCHAR(254), "JrnlMemo" NVARCHAR(50), "DocTotal" NUMERIC(19,6),
   "BPLId" INTEGER, "DocCur" NVARCHAR(3), "DocRate" NUMERIC(19,6), "draftKey" INTEGER, "PQTGrpNum" INTEGER, "ShipToCode" NVARCHAR(50), "Address2" NVARCHAR(254),
-  "SlpCode" INTEGER DEFAULT -1, "OwnerCode" INTEGER, "ReqDate" DATE);
+  "SlpCode" INTEGER DEFAULT -1, "OwnerCode" INTEGER, "ReqDate" DATE, "Series" INTEGER DEFAULT 1);
 CREATE TABLE IF NOT EXISTS QUT1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "VisOrder" INTEGER, "ObjType" NVARCHAR(20),
   "LineStatus" NVARCHAR(1) DEFAULT 'O', "ItemCode" NVARCHAR(50), "Dscription" NVARCHAR(200), "Quantity" NUMERIC(19,6),
   "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "WhsCode" NVARCHAR(8), "SlpCode" INTEGER,
@@ -16,7 +16,7 @@ CREATE TABLE IF NOT EXISTS QUT1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER 
   "LineType" NVARCHAR(1) DEFAULT 'R', "Currency" NVARCHAR(3), "TotalFrgn" NUMERIC(19,6), "PQTReqQty" NUMERIC(19,6), "GrossBuyPr" NUMERIC(19,6), "PriceBefDi" NUMERIC(19,6),
   PRIMARY KEY ("DocEntry", "LineNum"));
 CREATE TABLE IF NOT EXISTS QUT2 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "GroupNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20),
-  "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
+  "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "TotalFrgn" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
 CREATE TABLE IF NOT EXISTS QUT3 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "ExpnsCode" INTEGER,
   "LineTotal" NUMERIC(19,6), "Status" NVARCHAR(1) DEFAULT 'O', "BaseType" INTEGER DEFAULT -1, "BaseAbsEnt" INTEGER, "BaseLnNum" INTEGER,
   PRIMARY KEY ("DocEntry", "LineNum"));
@@ -28,7 +28,7 @@ CREATE TABLE IF NOT EXISTS ORDR ("DocEntry" INTEGER PRIMARY KEY, "DocNum" INTEGE
   "CANCELED" NVARCHAR(1) DEFAULT 'N', "DocStatus" NVARCHAR(1) DEFAULT 'O', "DocDate" DATE, "DocDueDate" DATE, "CardCode" NVARCHAR(15),
   "CardName" NVARCHAR(100), "NumAtCard" NVARCHAR(100), "Comments" NVARCHAR(254), "JrnlMemo" NVARCHAR(50), "DocTotal" NUMERIC(19,6),
   "BPLId" INTEGER, "DocCur" NVARCHAR(3), "DocRate" NUMERIC(19,6), "draftKey" INTEGER, "PQTGrpNum" INTEGER, "ShipToCode" NVARCHAR(50), "Address2" NVARCHAR(254),
-  "SlpCode" INTEGER DEFAULT -1, "OwnerCode" INTEGER, "ReqDate" DATE);
+  "SlpCode" INTEGER DEFAULT -1, "OwnerCode" INTEGER, "ReqDate" DATE, "Series" INTEGER DEFAULT 1);
 CREATE TABLE IF NOT EXISTS RDR1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "VisOrder" INTEGER, "ObjType" NVARCHAR(20),
   "LineStatus" NVARCHAR(1) DEFAULT 'O', "ItemCode" NVARCHAR(50), "Dscription" NVARCHAR(200), "Quantity" NUMERIC(19,6),
   "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "WhsCode" NVARCHAR(8), "SlpCode" INTEGER,
@@ -37,7 +37,7 @@ CREATE TABLE IF NOT EXISTS RDR1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER 
   "LineType" NVARCHAR(1) DEFAULT 'R', "Currency" NVARCHAR(3), "TotalFrgn" NUMERIC(19,6), "PQTReqQty" NUMERIC(19,6), "GrossBuyPr" NUMERIC(19,6), "PriceBefDi" NUMERIC(19,6),
   PRIMARY KEY ("DocEntry", "LineNum"));
 CREATE TABLE IF NOT EXISTS RDR2 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "GroupNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20),
-  "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
+  "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "TotalFrgn" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
 CREATE TABLE IF NOT EXISTS RDR3 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "ExpnsCode" INTEGER,
   "LineTotal" NUMERIC(19,6), "Status" NVARCHAR(1) DEFAULT 'O', "BaseType" INTEGER DEFAULT -1, "BaseAbsEnt" INTEGER, "BaseLnNum" INTEGER,
   PRIMARY KEY ("DocEntry", "LineNum"));
@@ -49,7 +49,7 @@ CREATE TABLE IF NOT EXISTS OPQT ("DocEntry" INTEGER PRIMARY KEY, "DocNum" INTEGE
   "CANCELED" NVARCHAR(1) DEFAULT 'N', "DocStatus" NVARCHAR(1) DEFAULT 'O', "DocDate" DATE, "DocDueDate" DATE, "CardCode" NVARCHAR(15),
   "CardName" NVARCHAR(100), "NumAtCard" NVARCHAR(100), "Comments" NVARCHAR(254), "JrnlMemo" NVARCHAR(50), "DocTotal" NUMERIC(19,6),
   "BPLId" INTEGER, "DocCur" NVARCHAR(3), "DocRate" NUMERIC(19,6), "draftKey" INTEGER, "PQTGrpNum" INTEGER, "ShipToCode" NVARCHAR(50), "Address2" NVARCHAR(254),
-  "SlpCode" INTEGER DEFAULT -1, "OwnerCode" INTEGER, "ReqDate" DATE);
+  "SlpCode" INTEGER DEFAULT -1, "OwnerCode" INTEGER, "ReqDate" DATE, "Series" INTEGER DEFAULT 1);
 CREATE TABLE IF NOT EXISTS PQT1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "VisOrder" INTEGER, "ObjType" NVARCHAR(20),
   "LineStatus" NVARCHAR(1) DEFAULT 'O', "ItemCode" NVARCHAR(50), "Dscription" NVARCHAR(200), "Quantity" NUMERIC(19,6),
   "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "WhsCode" NVARCHAR(8), "SlpCode" INTEGER,
@@ -58,7 +58,7 @@ CREATE TABLE IF NOT EXISTS PQT1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER 
   "LineType" NVARCHAR(1) DEFAULT 'R', "Currency" NVARCHAR(3), "TotalFrgn" NUMERIC(19,6), "PQTReqQty" NUMERIC(19,6), "GrossBuyPr" NUMERIC(19,6), "PriceBefDi" NUMERIC(19,6),
   PRIMARY KEY ("DocEntry", "LineNum"));
 CREATE TABLE IF NOT EXISTS PQT2 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "GroupNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20),
-  "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
+  "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "TotalFrgn" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
 CREATE TABLE IF NOT EXISTS PQT3 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "ExpnsCode" INTEGER,
   "LineTotal" NUMERIC(19,6), "Status" NVARCHAR(1) DEFAULT 'O', "BaseType" INTEGER DEFAULT -1, "BaseAbsEnt" INTEGER, "BaseLnNum" INTEGER,
   PRIMARY KEY ("DocEntry", "LineNum"));
@@ -70,7 +70,7 @@ CREATE TABLE IF NOT EXISTS ODRF ("DocEntry" INTEGER PRIMARY KEY, "DocNum" INTEGE
   "CANCELED" NVARCHAR(1) DEFAULT 'N', "DocStatus" NVARCHAR(1) DEFAULT 'O', "DocDate" DATE, "DocDueDate" DATE, "CardCode" NVARCHAR(15),
   "CardName" NVARCHAR(100), "NumAtCard" NVARCHAR(100), "Comments" NVARCHAR(254), "JrnlMemo" NVARCHAR(50), "DocTotal" NUMERIC(19,6),
   "BPLId" INTEGER, "DocCur" NVARCHAR(3), "DocRate" NUMERIC(19,6), "draftKey" INTEGER, "PQTGrpNum" INTEGER, "ShipToCode" NVARCHAR(50), "Address2" NVARCHAR(254),
-  "SlpCode" INTEGER DEFAULT -1, "OwnerCode" INTEGER, "ReqDate" DATE);
+  "SlpCode" INTEGER DEFAULT -1, "OwnerCode" INTEGER, "ReqDate" DATE, "Series" INTEGER DEFAULT 1);
 CREATE TABLE IF NOT EXISTS DRF1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "VisOrder" INTEGER, "ObjType" NVARCHAR(20),
   "LineStatus" NVARCHAR(1) DEFAULT 'O', "ItemCode" NVARCHAR(50), "Dscription" NVARCHAR(200), "Quantity" NUMERIC(19,6),
   "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "WhsCode" NVARCHAR(8), "SlpCode" INTEGER,
@@ -79,7 +79,7 @@ CREATE TABLE IF NOT EXISTS DRF1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER 
   "LineType" NVARCHAR(1) DEFAULT 'R', "Currency" NVARCHAR(3), "TotalFrgn" NUMERIC(19,6), "PQTReqQty" NUMERIC(19,6), "GrossBuyPr" NUMERIC(19,6), "PriceBefDi" NUMERIC(19,6),
   PRIMARY KEY ("DocEntry", "LineNum"));
 CREATE TABLE IF NOT EXISTS DRF2 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "GroupNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20),
-  "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
+  "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "TotalFrgn" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
 CREATE TABLE IF NOT EXISTS DRF3 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20), "ExpnsCode" INTEGER,
   "LineTotal" NUMERIC(19,6), "Status" NVARCHAR(1) DEFAULT 'O', "BaseType" INTEGER DEFAULT -1, "BaseAbsEnt" INTEGER, "BaseLnNum" INTEGER,
   PRIMARY KEY ("DocEntry", "LineNum"));
