@@ -304,12 +304,11 @@ Public Class AchatTests
             Assert.Equal(New Object() {"Article 1", "F100"}, h.Rows("SELECT ""ItemName"", ""CardCode"" FROM OITM WHERE ""ItemCode""='A9'").Single)
             it.Items.Item("1").Click()
             Dim deadline As Date = Now.AddSeconds(30)
-            While CStr(CType(s.Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable.GetValue("Nouveau code", 0)) <> "A9"
+            ' The add-on brings the item back on its own thread.
+            While Not GridRows(s, "ZeGrid", "Nouveau code", "Nouvelle désignation")(0).SequenceEqual(New Object() {"A9", "Article 1"})
                 Assert.True(Now < deadline, "the new item did not come back onto the line")
                 Threading.Thread.Sleep(50)
             End While
-            Threading.Thread.Sleep(200)
-            Assert.Equal(New Object() {"A9", "Article 1"}, GridRows(s, "ZeGrid", "Nouveau code", "Nouvelle désignation")(0))
 
             CType(CType(s.Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).Columns.Item("Nouveau code"), SAPbouiCOM.EditTextColumn).Click(0)
             CType(s.Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable.SetValue("Nouveau code", 0, "")
