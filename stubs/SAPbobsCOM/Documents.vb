@@ -255,6 +255,8 @@ Namespace SAPbobsCOM
                 Return False
             End If
             Hdr = h(0)
+            ' A draft keeps in ObjType the type of document it will become.
+            If _Type = BoObjectTypes.oDrafts Then _DraftObjectCode = CInt(GetH("ObjType", BoFieldTypes.db_Numeric))
             _Lines = New Document_Lines(Me, False)
             _Lines.Rows.AddRange(ReadRows(_Pref & "1", " WHERE ""DocEntry""=@p0 ORDER BY ""VisOrder""", DocEntry))
             For Each l As DocRow In _Lines.Rows
@@ -334,9 +336,12 @@ Namespace SAPbobsCOM
                     l.Values("DocEntry") = entry
                     l.Values("LineNum") = idx
                     l.Values("VisOrder") = idx
-                    l.Values("ObjType") = CStr(CInt(_Type))
+                    l.Values("ObjType") = CStr(CInt(DocObjectCode))
                     l.Values("LineStatus") = "O"
-                    If Not Has(l, "Quantity") Then l.Values("Quantity") = 1
+                    ' A line given its item only takes the item's name as description.
+                    If Not Has(l, "Dscription") AndAlso Has(l, "ItemCode") Then l.Values("Dscription") = _Comp.Scalar("SELECT ""ItemName"" FROM OITM WHERE ""ItemCode""=@p0", l.Values("ItemCode"))
+                    ' A purchase quotation line given its required quantity only is quoted for that quantity.
+                    If Not Has(l, "Quantity") Then l.Values("Quantity") = If(Has(l, "PQTReqQty"), l.Values("PQTReqQty"), 1)
                     l.Values("OpenQty") = l.Values("Quantity")
                     If Not Has(l, "LineTotal") Then l.Values("LineTotal") = Num(l, "Price") * Num(l, "Quantity")
                     total += Num(l, "LineTotal")
@@ -353,7 +358,7 @@ Namespace SAPbobsCOM
                         e.Values("DocEntry") = entry
                         e.Values("LineNum") = idx
                         If Not Has(e, "GroupNum") Then e.Values("GroupNum") = g
-                        e.Values("ObjType") = CStr(CInt(_Type))
+                        e.Values("ObjType") = CStr(CInt(DocObjectCode))
                         total += Num(e, "LineTotal")
                         Insert(_Pref & "2", e)
                     Next
@@ -376,7 +381,7 @@ Namespace SAPbobsCOM
                     e.Values("DocEntry") = entry
                     e.Values("LineNum") = i
                     e.Values("Status") = "O"
-                    e.Values("ObjType") = CStr(CInt(_Type))
+                    e.Values("ObjType") = CStr(CInt(DocObjectCode))
                     total += Num(e, "LineTotal")
                     Insert(_Pref & "3", e)
                 Next
@@ -387,7 +392,7 @@ Namespace SAPbobsCOM
                     t.Values("DocEntry") = entry
                     t.Values("LineSeq") = i
                     t.Values("OrderNum") = i + 1
-                    t.Values("ObjType") = CStr(CInt(_Type))
+                    t.Values("ObjType") = CStr(CInt(DocObjectCode))
                     If Not Has(t, "LineType") Then t.Values("LineType") = "T"
                     If Not Has(t, "AftLineNum") Then t.Values("AftLineNum") = -1
                     Insert(_Pref & "10", t)
@@ -405,7 +410,7 @@ Namespace SAPbobsCOM
                 If Not Has(Hdr, "DocDueDate") Then Hdr.Values("DocDueDate") = Hdr.Values("DocDate")
                 Hdr.Values("DocEntry") = entry
                 Hdr.Values("DocNum") = docNum
-                Hdr.Values("ObjType") = CStr(CInt(_Type))
+                Hdr.Values("ObjType") = CStr(CInt(DocObjectCode))
                 Hdr.Values("DocStatus") = "O"
                 Hdr.Values("CANCELED") = "N"
                 Hdr.Values("DocTotal") = total
