@@ -1032,6 +1032,10 @@ Namespace SAPbobsCOM
             bo.AppendChild(x.CreateElement("AdmInfo")).AppendChild(x.CreateElement("Object")).InnerText = CStr(CInt(_Type))
             AppendRows(bo.AppendChild(x.CreateElement("Documents")), New List(Of DocRow) From {Hdr})
             AppendRows(bo.AppendChild(x.CreateElement("Document_Lines")), _Lines.Rows)
+            ' Each line's tax total, read-only: given here, not taken back by ReadXml.
+            For Each row As Xml.XmlNode In bo.SelectNodes("Document_Lines/row")
+                row.AppendChild(x.CreateElement("TaxTotal")).InnerText = If(row.SelectSingleNode("VatSum")?.InnerText, "0")
+            Next
             Return x.OuterXml
         End Function
 
@@ -1057,7 +1061,7 @@ Namespace SAPbobsCOM
             For Each row As Xml.XmlNode In x.SelectNodes("/BOM/BO/Document_Lines/row")
                 Dim l As DocRow = _Lines.NewRow
                 For Each f As Xml.XmlNode In row.ChildNodes
-                    l.Values(f.Name) = f.InnerText
+                    If f.Name <> "TaxTotal" Then l.Values(f.Name) = f.InnerText
                 Next
                 _Lines.Rows.Add(l)
             Next

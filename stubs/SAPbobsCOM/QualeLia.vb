@@ -12,17 +12,27 @@ Namespace SAPbobsCOM
     End Class
 
     Partial Public Class Documents
-        ''' <summary>Saves the changed values of the document loaded by GetByKey (header and lines), in one transaction.
-        ''' 0 on success, else an error code with GetLastErrorDescription.</summary>
+        ''' <summary>Saves the document loaded by GetByKey as it now stands (header and lines: changed values written, a
+        ''' line added inserted, a line deleted removed), in one transaction. 0 on success, else an error code with
+        ''' GetLastErrorDescription.</summary>
         Public Function Update() As Integer
             Dim own As Boolean = Not _Comp.InTransaction
             If own Then _Comp.StartTransaction()
             Try
                 UpdateRow(_Head, Hdr, "DocEntry")
+                Dim stored As List(Of DocRow) = ReadRows(_Pref & "1", " WHERE ""DocEntry""=@p0", Hdr.Values("DocEntry"))
+                Dim kept As New List(Of Long)
                 For Each l As DocRow In _Lines.Rows
+                    l.Values("VisOrder") = kept.Count ' the line's place in the document, as Add gives it
                     ' The line total follows the line's price and quantity, as the DI API computes it.
                     If Has(l, "Price") Then l.Values("LineTotal") = Num(l, "Price") * Num(l, "Quantity")
-                    UpdateRow(_Pref & "1", l, "DocEntry", "LineNum")
+                    If Not Has(l, "LineNum") Then l.Values("LineNum") = stored.Concat(_Lines.Rows).Where(Function(r) Has(r, "LineNum")).Select(Function(r) CLng(Num(r, "LineNum")) + 1).DefaultIfEmpty(0).Max
+                    l.Values("DocEntry") = Hdr.Values("DocEntry")
+                    kept.Add(CLng(Num(l, "LineNum")))
+                    If stored.Exists(Function(r) Num(r, "LineNum") = Num(l, "LineNum")) Then UpdateRow(_Pref & "1", l, "DocEntry", "LineNum") Else Insert(_Pref & "1", l)
+                Next
+                For Each r As DocRow In stored.Where(Function(x) Not kept.Contains(CLng(Num(x, "LineNum"))))
+                    _Comp.Execute("DELETE FROM """ & _Pref & "1"" WHERE ""DocEntry""=@p0 AND ""LineNum""=@p1", r.Values("DocEntry"), r.Values("LineNum"))
                 Next
                 If own Then _Comp.EndTransaction(BoWfTransOpt.wf_Commit)
                 Return _Comp.SetError(0, "")

@@ -139,9 +139,9 @@ Namespace SAPbouiCOM
         ''' menu's entries go with it.</summary>
         Public Sub Close()
             If Not App.RaiseItemEvent(Me, "", BoEventTypes.et_FORM_CLOSE, -1, "", True) Then Return
+            App.RaiseItemEvent(Me, "", BoEventTypes.et_FORM_CLOSE, -1, "", False)
             App.Forms.Unregister(Me)
             DropMenu()
-            App.RaiseItemEvent(Me, "", BoEventTypes.et_FORM_CLOSE, -1, "", False)
             App.RaiseItemEvent(Me, "", BoEventTypes.et_FORM_UNLOAD, -1, "", False)
         End Sub
 

@@ -276,8 +276,9 @@ Public Class AchatTests
     ''' (purchase quotation from F100), the supplier's prices (5 and 6) entered on the purchase quotation. Refused while the
     ''' purchase quotation has unsaved changes; saved, MG2S_SelLines lists its lines with the quotation they serve. Créer
     ''' article on line 1's new-code cell opens the item form in add mode filled from that line (name, supplier); the item
-    ''' added there, then saved once more, comes back onto the line. Mettre à jour (the new code taken off again) marks the
-    ''' lines confirmed, copies the prices to the quotation's lines and prices them through MG2S_GetLinePrice (coefficient 2).</summary>
+    ''' added there, then saved once more, comes back onto the line. Mettre à jour puts the new item in place of the generic
+    ''' one on both documents, marks the lines confirmed, copies the prices to the quotation's lines and prices them
+    ''' through MG2S_GetLinePrice (coefficient 2).</summary>
     <Fact>
     Public Sub ConfirmPrices_CreateItem_CopiesPricesToTheQuotation()
         Using h As New AchatToolsHost(AddressOf Buyable)
@@ -286,7 +287,7 @@ Public Class AchatTests
             h.Exec("UPDATE QUT1 SET ""U_MG2S_PrixHA""=6+""LineNum"", ""U_MG2S_Coef""=2 WHERE ""DocEntry""=@p0", qut)
             Assert.Equal("Création des documents effectuée.", Buy(h, OpenAssistant(h, OpenDocument(h, "2049", qut)), True))
             Dim pqt As Object() = h.Rows("SELECT ""DocEntry"", ""DocNum"" FROM OPQT").Single
-            h.Exec("UPDATE PQT1 SET ""Price""=5+""LineNum"", ""LineTotal""=(5+""LineNum"")*""Quantity"" WHERE ""DocEntry""=@p0", pqt(0))
+            h.Exec("UPDATE PQT1 SET ""Price""=5+""LineNum"", ""PriceBefDi""=5+""LineNum"", ""LineTotal""=(5+""LineNum"")*""Quantity"" WHERE ""DocEntry""=@p0", pqt(0))
 
             Dim f As SAPbouiCOM.Form = OpenDocument(h, "2320", CInt(pqt(1)))
             f.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
@@ -314,8 +315,6 @@ Public Class AchatTests
                 Threading.Thread.Sleep(50)
             End While
 
-            CType(CType(s.Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).Columns.Item("Nouveau code"), SAPbouiCOM.EditTextColumn).Click(0)
-            CType(s.Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable.SetValue("Nouveau code", 0, "")
             Dim before As Integer = h.App.Messages.Count
             s.Items.Item("bUpdate").Click()
             deadline = Now.AddSeconds(60)
@@ -323,10 +322,15 @@ Public Class AchatTests
                 Assert.True(Now < deadline, "no end after Mettre à jour")
                 Threading.Thread.Sleep(50)
             End While
+            ' The new item in place of the generic one on the purchase and the sales quotation.
+            For Each d As Object() In {New Object() {"PQT1", pqt(0)}, New Object() {"QUT1", qut}}
+                Assert.Equal(New Object() {"A9", "A2"}, h.Rows("SELECT ""ItemCode"" FROM " & CStr(d(0)) & " WHERE ""DocEntry""=@p0 ORDER BY ""VisOrder""", d(1)).Select(Function(r) r(0)).ToArray)
+            Next
             Assert.Equal(New List(Of Object()) From {New Object() {"OK", 5.0}, New Object() {"OK", 6.0}},
                          h.Rows("SELECT ""U_MG2S_StatutHA"", ""U_MG2S_PrixHA"" FROM PQT1 WHERE ""DocEntry""=@p0 ORDER BY ""LineNum""", pqt(0)))
             Assert.Equal(New List(Of Object()) From {New Object() {5.0, 5.0, 10.0}, New Object() {6.0, 6.0, 12.0}},
                          h.Rows("SELECT ""U_MG2S_PrixHA"", ""GrossBuyPr"", ""Price"" FROM QUT1 WHERE ""DocEntry""=@p0 ORDER BY ""LineNum""", qut))
+            Assert.DoesNotContain(h.App.Messages, Function(m) m.Contains("Invalid Form"))
         End Using
     End Sub
 

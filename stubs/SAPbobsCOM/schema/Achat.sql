@@ -13,7 +13,7 @@ CREATE TABLE IF NOT EXISTS QUT1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER 
   "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "WhsCode" NVARCHAR(8), "SlpCode" INTEGER,
   "BaseType" INTEGER DEFAULT -1, "BaseEntry" INTEGER, "BaseLine" INTEGER, "TargetType" INTEGER DEFAULT -1, "TrgetEntry" INTEGER,
   "UseBaseUn" NVARCHAR(1) DEFAULT 'N', "NumPerMsr" NUMERIC(19,6) DEFAULT 1, "unitMsr" NVARCHAR(100), "UomEntry" INTEGER DEFAULT -1, "ShipDate" DATE,
-  "LineType" NVARCHAR(1) DEFAULT 'R', "Currency" NVARCHAR(3), "TotalFrgn" NUMERIC(19,6), "PQTReqQty" NUMERIC(19,6), "GrossBuyPr" NUMERIC(19,6), "PriceBefDi" NUMERIC(19,6),
+  "LineType" NVARCHAR(1) DEFAULT 'R', "Currency" NVARCHAR(3), "TotalFrgn" NUMERIC(19,6), "PQTReqQty" NUMERIC(19,6), "GrossBuyPr" NUMERIC(19,6), "PriceBefDi" NUMERIC(19,6), "InvQty" NUMERIC(19,6),
   PRIMARY KEY ("DocEntry", "LineNum"));
 CREATE TABLE IF NOT EXISTS QUT2 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "GroupNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20),
   "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "TotalFrgn" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
@@ -34,7 +34,7 @@ CREATE TABLE IF NOT EXISTS RDR1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER 
   "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "WhsCode" NVARCHAR(8), "SlpCode" INTEGER,
   "BaseType" INTEGER DEFAULT -1, "BaseEntry" INTEGER, "BaseLine" INTEGER, "TargetType" INTEGER DEFAULT -1, "TrgetEntry" INTEGER,
   "UseBaseUn" NVARCHAR(1) DEFAULT 'N', "NumPerMsr" NUMERIC(19,6) DEFAULT 1, "unitMsr" NVARCHAR(100), "UomEntry" INTEGER DEFAULT -1, "ShipDate" DATE,
-  "LineType" NVARCHAR(1) DEFAULT 'R', "Currency" NVARCHAR(3), "TotalFrgn" NUMERIC(19,6), "PQTReqQty" NUMERIC(19,6), "GrossBuyPr" NUMERIC(19,6), "PriceBefDi" NUMERIC(19,6),
+  "LineType" NVARCHAR(1) DEFAULT 'R', "Currency" NVARCHAR(3), "TotalFrgn" NUMERIC(19,6), "PQTReqQty" NUMERIC(19,6), "GrossBuyPr" NUMERIC(19,6), "PriceBefDi" NUMERIC(19,6), "InvQty" NUMERIC(19,6),
   PRIMARY KEY ("DocEntry", "LineNum"));
 CREATE TABLE IF NOT EXISTS RDR2 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "GroupNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20),
   "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "TotalFrgn" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
@@ -55,7 +55,7 @@ CREATE TABLE IF NOT EXISTS PQT1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER 
   "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "WhsCode" NVARCHAR(8), "SlpCode" INTEGER,
   "BaseType" INTEGER DEFAULT -1, "BaseEntry" INTEGER, "BaseLine" INTEGER, "TargetType" INTEGER DEFAULT -1, "TrgetEntry" INTEGER,
   "UseBaseUn" NVARCHAR(1) DEFAULT 'N', "NumPerMsr" NUMERIC(19,6) DEFAULT 1, "unitMsr" NVARCHAR(100), "UomEntry" INTEGER DEFAULT -1, "ShipDate" DATE,
-  "LineType" NVARCHAR(1) DEFAULT 'R', "Currency" NVARCHAR(3), "TotalFrgn" NUMERIC(19,6), "PQTReqQty" NUMERIC(19,6), "GrossBuyPr" NUMERIC(19,6), "PriceBefDi" NUMERIC(19,6),
+  "LineType" NVARCHAR(1) DEFAULT 'R', "Currency" NVARCHAR(3), "TotalFrgn" NUMERIC(19,6), "PQTReqQty" NUMERIC(19,6), "GrossBuyPr" NUMERIC(19,6), "PriceBefDi" NUMERIC(19,6), "InvQty" NUMERIC(19,6),
   PRIMARY KEY ("DocEntry", "LineNum"));
 CREATE TABLE IF NOT EXISTS PQT2 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "GroupNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20),
   "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "TotalFrgn" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
@@ -76,7 +76,7 @@ CREATE TABLE IF NOT EXISTS DRF1 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER 
   "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "WhsCode" NVARCHAR(8), "SlpCode" INTEGER,
   "BaseType" INTEGER DEFAULT -1, "BaseEntry" INTEGER, "BaseLine" INTEGER, "TargetType" INTEGER DEFAULT -1, "TrgetEntry" INTEGER,
   "UseBaseUn" NVARCHAR(1) DEFAULT 'N', "NumPerMsr" NUMERIC(19,6) DEFAULT 1, "unitMsr" NVARCHAR(100), "UomEntry" INTEGER DEFAULT -1, "ShipDate" DATE,
-  "LineType" NVARCHAR(1) DEFAULT 'R', "Currency" NVARCHAR(3), "TotalFrgn" NUMERIC(19,6), "PQTReqQty" NUMERIC(19,6), "GrossBuyPr" NUMERIC(19,6), "PriceBefDi" NUMERIC(19,6),
+  "LineType" NVARCHAR(1) DEFAULT 'R', "Currency" NVARCHAR(3), "TotalFrgn" NUMERIC(19,6), "PQTReqQty" NUMERIC(19,6), "GrossBuyPr" NUMERIC(19,6), "PriceBefDi" NUMERIC(19,6), "InvQty" NUMERIC(19,6),
   PRIMARY KEY ("DocEntry", "LineNum"));
 CREATE TABLE IF NOT EXISTS DRF2 ("DocEntry" INTEGER NOT NULL, "LineNum" INTEGER NOT NULL, "GroupNum" INTEGER NOT NULL, "ObjType" NVARCHAR(20),
   "ExpnsCode" INTEGER, "LineTotal" NUMERIC(19,6), "TotalFrgn" NUMERIC(19,6), "BaseGroup" INTEGER, PRIMARY KEY ("DocEntry", "LineNum", "GroupNum"));
