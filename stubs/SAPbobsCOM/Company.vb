@@ -170,9 +170,13 @@ Namespace SAPbobsCOM
         End Sub
 
         ''' <summary>A command on the company file, in the open transaction if any; values bound as @p0, @p1...</summary>
+        Friend Const DecimalType As String = "\b(?:NUMERIC|DECIMAL)\s*\(\s*\d+\s*,\s*[1-9]\d*\s*\)"
+
         Friend Function NewCommand(ByVal sql As String, ParamArray values As Object()) As SqliteCommand
             Dim cmd As SqliteCommand = Cn.CreateCommand()
-            cmd.CommandText = sql
+            ' A decimal type (NUMERIC/DECIMAL with a scale) is made REAL: SQLite's NUMERIC keeps a whole value as an
+            ' integer and divides two integers as integers, where SQL Server's and HANA's decimals keep the fraction.
+            cmd.CommandText = Text.RegularExpressions.Regex.Replace(sql, DecimalType, "REAL", Text.RegularExpressions.RegexOptions.IgnoreCase)
             cmd.Transaction = _Tx
             For i As Integer = 0 To values.Length - 1
                 cmd.Parameters.AddWithValue("@p" & i, ToDb(values(i)))

@@ -20,7 +20,7 @@ Namespace SAPbobsCOM
             Public Value As Object
 
             Public Sub New(ByVal type As String, ByVal v As Object)
-                Affinity = If(Regex.IsMatch(type, "CHAR|TEXT|CLOB|DATE|TIME", RegexOptions.IgnoreCase), "TEXT", "NUMERIC")
+                Affinity = If(Regex.IsMatch(type, "CHAR|TEXT|CLOB|DATE|TIME", RegexOptions.IgnoreCase), "TEXT", If(Regex.IsMatch(type, Company.DecimalType, RegexOptions.IgnoreCase), "REAL", "NUMERIC"))
                 _IsDate = Regex.IsMatch(type, "DATE|TIME", RegexOptions.IgnoreCase)
                 Assign(v)
             End Sub

@@ -248,14 +248,14 @@ Public Class AchatTests
     ''' each line gets from MG2S_GetLinePrice its cost (purchase price and costs in the system currency, through the line's
     ''' rate when in another currency, plus the line's own costs per unit) and its price (cost without the second cost, times
     ''' the coefficient). Line 1: 30 USD at 1.5 = 20, 3 USD = 2, costs 4 and 2 on 2 units: cost 25, price (20+2+2) x 1.5 = 36.
-    ''' Line 2: 8 EUR, coefficient 2: cost 8, price 16.</summary>
+    ''' Line 2: 8 EUR, costs 6 on 4 units (1.5 each, a decimal quotient of whole amounts), coefficient 2: cost 9.5, price 19.</summary>
     <Fact>
     Public Sub RefreshPrices_RefusedUnsaved_PricesFromGetLinePrice()
         Using h As New AchatToolsHost(AddressOf Data)
             h.Exec("INSERT INTO ""@MG2S_DVTC_PARAMS_HA"" (""Code"", ""Name"", ""U_ACT_PRIX"") VALUES ('1', '1', 'Y')")
             Dim doc As Integer = AddDoc(SAPbobsCOM.BoObjectTypes.oQuotations, "C200", New Object() {"A1", 2}, New Object() {"A2", 4})
             h.Exec("UPDATE QUT1 SET ""U_MG2S_PrixHA""=30, ""U_MG2S_FraisHA""=3, ""U_MG2S_DeviseHA""='USD', ""U_MG2S_Rate""=1.5, ""U_MG2S_Frais1""=4, ""U_MG2S_Frais2""=2, ""U_MG2S_Coef""=1.5 WHERE ""DocEntry""=@p0 AND ""LineNum""=0", doc)
-            h.Exec("UPDATE QUT1 SET ""U_MG2S_PrixHA""=8, ""U_MG2S_DeviseHA""='EUR', ""U_MG2S_Coef""=2 WHERE ""DocEntry""=@p0 AND ""LineNum""=1", doc)
+            h.Exec("UPDATE QUT1 SET ""U_MG2S_PrixHA""=8, ""U_MG2S_DeviseHA""='EUR', ""U_MG2S_Frais1""=6, ""U_MG2S_Coef""=2 WHERE ""DocEntry""=@p0 AND ""LineNum""=1", doc)
             Dim f As SAPbouiCOM.Form = OpenDocument(h, "2049", doc)
             f.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
             h.App.ActivateMenuItem("MG2S_ActPx")
@@ -265,7 +265,7 @@ Public Class AchatTests
             Dim before As Integer = h.App.Messages.Count
             Assert.True(h.App.RaiseRightClickEvent(New SAPbouiCOM.ContextMenuInfo With {.FormUID = f.UniqueID, .ItemUID = "38"}, "MG2S_ActPx"))
             Assert.StartsWith("Cette fonction va recalculer les prix", h.App.Messages.Skip(before).Single)
-            Assert.Equal(New List(Of Object()) From {New Object() {36.0, 25.0, 72.0}, New Object() {16.0, 8.0, 64.0}},
+            Assert.Equal(New List(Of Object()) From {New Object() {36.0, 25.0, 72.0}, New Object() {19.0, 9.5, 76.0}},
                          h.Rows("SELECT ""Price"", ""GrossBuyPr"", ""LineTotal"" FROM QUT1 WHERE ""DocEntry""=@p0 ORDER BY ""LineNum""", doc))
             Assert.Equal(SAPbouiCOM.BoFormMode.fm_OK_MODE, f.Mode)
             Assert.Equal(doc.ToString, CType(f.Items.Item("8").Specific, SAPbouiCOM.EditText).Value)

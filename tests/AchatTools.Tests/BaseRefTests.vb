@@ -307,7 +307,7 @@ Public Class BaseRefTests
             Assert.Equal({9.0, 8.0}, {CDbl(preview.GetValue("SPP2.Price", 0)), CDbl(preview.GetValue("SPP2.Price", 1))})
             Assert.Equal({"OK", "OK"}, {preview.GetValue("Statut Import", 0), preview.GetValue("Statut Import", 1)})
             ' No period mapped: the header alone, in the reference base and in SAP.
-            Assert.Equal({"REF001|C001|10", "REF001|C001|10"}, h.Rows("SELECT ""U_ItemCode"" || '|' || ""U_CardCode"" || '|' || ""U_Price"" FROM ""@MG2S_DVT_OSPP"" UNION ALL SELECT ""ItemCode"" || '|' || ""CardCode"" || '|' || ""Price"" FROM OSPP").Select(Function(r) CStr(r(0))).ToArray)
+            Assert.Equal({"REF001|C001|10", "REF001|C001|10"}, h.Rows("SELECT ""U_ItemCode"", ""U_CardCode"", ""U_Price"" FROM ""@MG2S_DVT_OSPP"" UNION ALL SELECT ""ItemCode"", ""CardCode"", ""Price"" FROM OSPP").Select(Function(r) String.Join("|", r)).ToArray)
         End Using
     End Sub
 
