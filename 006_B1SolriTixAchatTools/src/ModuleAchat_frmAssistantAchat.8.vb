@@ -57,7 +57,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
 
                     Ligne.ItemCode = dt.GetValue("Article", z)
                     Ligne.ItemName = dt.GetValue("Désignation", z)
-                    Ligne.Prix = dt.GetValue("Prix", z) * dt.GetValue("Article par unité", z)
+                    Ligne.Prix = dt.GetValue("Prix", z)
                     Ligne.Devise = dt.GetValue("Devise", z)
                     Ligne.DateLiv = dt.GetValue("Livraison", z)
                     If dt.GetValue("UgpEntry", z) <> -1 Then

@@ -182,16 +182,17 @@ Public Class AchatTests
     End Sub
 
     ''' <summary>Job 17, purchase assistant (MG2S_AsAch): refused on a quotation with unsaved changes. On a saved quotation
-    ''' of two lines (purchase prices 6 and 7, no supplier on the lines: the items' supplier is taken) it opens on pane 3
-    ''' (nothing bought yet); Generate with no line chosen says so and adds nothing; pane 1 proposes each line from F100 at
-    ''' its quantity and price, pane 2 one new document; Terminer adds the final purchase quotation, its links and line IDs,
+    ''' of two lines (purchase prices 6 and 7, no supplier on the lines: the items' supplier is taken; A1, 12 sold, bought by
+    ''' cartons of 6) it opens on pane 3 (nothing bought yet); Generate with no line chosen says so and adds nothing; pane 1
+    ''' proposes each line from F100 in its purchase unit (2 cartons at 36, 3 of A2 at 7), pane 2 one new document; Terminer adds the final purchase quotation, its links and line IDs,
     ''' and the assistant opened again on the quotation shows that purchase. On an order (purchase orders allowed) the
     ''' default adds a draft purchase order.</summary>
     <Fact>
     Public Sub Assistant_QuotationAndOrder_AddsPurchasesWithLinks()
         Using h As New AchatToolsHost(AddressOf Buyable)
             h.Exec("INSERT INTO ""@MG2S_DVTC_PARAMS_HA"" (""Code"", ""Name"", ""U_QUT_AO"", ""U_RDR_AO"", ""U_RDR_POR"") VALUES ('1', '1', 'Y', 'Y', 'Y')")
-            Dim qut As Integer = AddDoc(SAPbobsCOM.BoObjectTypes.oQuotations, "C200", New Object() {"A1", 2}, New Object() {"A2", 3})
+            h.Exec("UPDATE OITM SET ""NumInBuy""=6, ""BuyUnitMsr""='Carton' WHERE ""ItemCode""='A1'")
+            Dim qut As Integer = AddDoc(SAPbobsCOM.BoObjectTypes.oQuotations, "C200", New Object() {"A1", 12}, New Object() {"A2", 3})
             h.Exec("UPDATE QUT1 SET ""U_MG2S_PrixHA""=6+""LineNum"" WHERE ""DocEntry""=@p0", qut)
             Dim f As SAPbouiCOM.Form = OpenDocument(h, "2049", qut)
             f.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
@@ -201,7 +202,7 @@ Public Class AchatTests
 
             Dim a As SAPbouiCOM.Form = OpenAssistant(h, f)
             Assert.Equal(3, a.PaneLevel)
-            Assert.Equal(New List(Of Object()) From {New Object() {"Aucun", "A1", 2.0, 0.0, ""}, New Object() {"Aucun", "A2", 3.0, 0.0, ""}},
+            Assert.Equal(New List(Of Object()) From {New Object() {"Aucun", "A1", 12.0, 0.0, ""}, New Object() {"Aucun", "A2", 3.0, 0.0, ""}},
                          GridRows(a, "ZeGridAch", "Statut", "Article", "Qte en vente (U. stock)", "Qte en achat (U. stock)", "Fournisseurs"))
             a.Items.Item("bGenereSel").Click()
             Assert.Equal("Aucune ligne à générer", h.App.Messages.Last)
@@ -210,7 +211,7 @@ Public Class AchatTests
             Dim pane3 As SAPbouiCOM.DataTable = CType(a.Items.Item("ZeGridAch").Specific, SAPbouiCOM.Grid).DataTable
             pane3.SetValue("Créer Achat", 0, "Y") : pane3.SetValue("Créer Achat", 1, "Y")
             a.Items.Item("bGenereSel").Click()
-            Assert.Equal(New List(Of Object()) From {New Object() {"F100", "A1", 2.0, 6.0, "EUR"}, New Object() {"F100", "A2", 3.0, 7.0, "EUR"}},
+            Assert.Equal(New List(Of Object()) From {New Object() {"F100", "A1", 2.0, 36.0, "EUR"}, New Object() {"F100", "A2", 3.0, 7.0, "EUR"}},
                          GridRows(a, "ZeLinesVte", "Fournisseur", "Article", "Quantite à créer", "Prix", "Devise"))
             a.Items.Item("bSuivant").Click()
             Assert.Equal(New List(Of Object()) From {New Object() {"F100", "Nouveau", "Y"}}, GridRows(a, "ZeGridAch", "Fournisseur", "Document", "Créer"))
@@ -218,17 +219,17 @@ Public Class AchatTests
             Assert.Equal("Création des documents effectuée.", PressAndWait(h, a, "bSuivant", Function(m) m.StartsWith("Création des documents") OrElse m.StartsWith("Des erreurs")))
 
             Dim pqt As Integer = CInt(h.Rows("SELECT ""DocEntry"" FROM OPQT WHERE ""CardCode""='F100'").Single()(0))
-            Dim lines As List(Of Object()) = h.Rows("SELECT ""ItemCode"", ""PQTReqQty"", ""Price"", ""U_MG2S_IDLine"" FROM PQT1 WHERE ""DocEntry""=@p0 ORDER BY ""LineNum""", pqt)
-            Assert.Equal(New Object() {"A1", 2.0, 6.0}, lines(0).Take(3).ToArray)
-            Assert.Equal(New Object() {"A2", 3.0, 7.0}, lines(1).Take(3).ToArray)
+            Dim lines As List(Of Object()) = h.Rows("SELECT ""ItemCode"", ""PQTReqQty"", ""Price"", ""LineTotal"", ""U_MG2S_IDLine"" FROM PQT1 WHERE ""DocEntry""=@p0 ORDER BY ""LineNum""", pqt)
+            Assert.Equal(New Object() {"A1", 2.0, 36.0, 72.0}, lines(0).Take(4).ToArray)
+            Assert.Equal(New Object() {"A2", 3.0, 7.0, 21.0}, lines(1).Take(4).ToArray)
             Dim sales As List(Of Object()) = h.Rows("SELECT ""U_MG2S_IDLine"" FROM QUT1 WHERE ""DocEntry""=@p0 ORDER BY ""LineNum""", qut)
-            Assert.Equal(New List(Of Object()) From {New Object() {sales(0)(0), lines(0)(3)}, New Object() {sales(1)(0), lines(1)(3)}},
+            Assert.Equal(New List(Of Object()) From {New Object() {sales(0)(0), lines(0)(4)}, New Object() {sales(1)(0), lines(1)(4)}},
                          h.Rows("SELECT ""U_LineID_Vte"", ""U_LineID_Ach"" FROM ""@MG2S_LINKS"" ORDER BY ""U_LineID_Vte"""))
-            Assert.Equal(New List(Of Object()) From {New Object() {"A1", lines(0)(3)}, New Object() {"A2", lines(1)(3)}},
+            Assert.Equal(New List(Of Object()) From {New Object() {"A1", lines(0)(4)}, New Object() {"A2", lines(1)(4)}},
                          h.Rows("SELECT ""U_ItemCode"", ""U_MG2S_LineID"" FROM ""@MG2S_LINEID_HA"" WHERE ""U_DocType""='540000006' AND ""U_DocEntry""=@p0 ORDER BY 1", CStr(pqt)))
 
             a = OpenAssistant(h, OpenDocument(h, "2049", qut))
-            Assert.Equal(New List(Of Object()) From {New Object() {"Appel d'offre", "A1", 2.0, "Fournisseur 100"}, New Object() {"Appel d'offre", "A2", 3.0, "Fournisseur 100"}},
+            Assert.Equal(New List(Of Object()) From {New Object() {"Appel d'offre", "A1", 12.0, "Fournisseur 100"}, New Object() {"Appel d'offre", "A2", 3.0, "Fournisseur 100"}},
                          GridRows(a, "ZeGridAch", "Statut", "Article", "Qte en achat (U. stock)", "Fournisseurs"))
 
             Dim rdr As Integer = AddDoc(SAPbobsCOM.BoObjectTypes.oOrders, "C200", New Object() {"A2", 5})
