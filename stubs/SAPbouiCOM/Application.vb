@@ -165,24 +165,23 @@ Namespace SAPbouiCOM
 
         ''' <summary>Stand-in only: a person's right click, before then after action. False when refused.</summary>
         Public Function RaiseRightClickEvent(ByVal info As SAPbouiCOM.ContextMenuInfo) As Boolean
-            Dim bubble As Boolean = True
-            info.BeforeAction = True
-            InHandlers += 1
-            Try
-                RaiseEvent RightClickEvent(info, bubble)
-            Finally
-                InHandlers -= 1
-            End Try
-            If Not bubble Then Return False
-            info.BeforeAction = False
-            info.ActionSuccess = True
-            InHandlers += 1
-            Try
-                RaiseEvent RightClickEvent(info, bubble)
-            Finally
-                InHandlers -= 1
-            End Try
+            If Not RaiseRightClick(info, True) Then Return False
+            RaiseRightClick(info, False)
             Return True
+        End Function
+
+        ''' <summary>Raises the right-click event, before or after action (then a success); returns BubbleEvent.</summary>
+        Private Function RaiseRightClick(ByVal info As SAPbouiCOM.ContextMenuInfo, ByVal before As Boolean) As Boolean
+            Dim bubble As Boolean = True
+            info.BeforeAction = before
+            If Not before Then info.ActionSuccess = True
+            InHandlers += 1
+            Try
+                RaiseEvent RightClickEvent(info, bubble)
+            Finally
+                InHandlers -= 1
+            End Try
+            Return bubble
         End Function
 
         ''' <summary>Raises one item event of a form (before or after action); returns BubbleEvent.</summary>

@@ -32,27 +32,12 @@ Namespace SAPbouiCOM
         ''' <summary>Stand-in only: a person's right click on a form, then the choice of the entry MenuUID in the context
         ''' menu shown (when it is there and enabled), then the after event. True when the entry was chosen.</summary>
         Public Function RaiseRightClickEvent(ByVal info As ContextMenuInfo, ByVal MenuUID As String) As Boolean
-            Dim bubble As Boolean = True
-            info.BeforeAction = True
-            InHandlers += 1
-            Try
-                RaiseEvent RightClickEvent(info, bubble)
-            Finally
-                InHandlers -= 1
-            End Try
-            If Not bubble Then Return False
+            If Not RaiseRightClick(info, True) Then Return False
             Dim chosen As Boolean = MenuIndex.ContainsKey(MenuUID) AndAlso MenuIndex(MenuUID).Enabled
             If chosen Then ActivateMenuItem(MenuUID)
             ' No after event for a form that the chosen entry closed.
             If Not _Forms.Exists(info.FormUID) Then Return chosen
-            info.BeforeAction = False
-            info.ActionSuccess = True
-            InHandlers += 1
-            Try
-                RaiseEvent RightClickEvent(info, bubble)
-            Finally
-                InHandlers -= 1
-            End Try
+            RaiseRightClick(info, False)
             Return chosen
         End Function
 
