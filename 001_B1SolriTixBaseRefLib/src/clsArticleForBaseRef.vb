@@ -479,6 +479,7 @@ OitmEnumConvert:
 
         Dim MyDtTable As New DataTable
         Dim LoadDatasource As Boolean
+        Dim TableCreated As Boolean = False
 
         Try
 
@@ -545,6 +546,7 @@ OitmEnumConvert:
             '-------------------------------------------------------
             'On lance la création de la table : 
             AdocnSBO.Execute(LoadTransactionTable.ToString & ")")
+            TableCreated = True
             LoadTransactionTable.Clear()
 
             Dim ValuesDelimiters As New System.Text.StringBuilder("")
@@ -575,7 +577,7 @@ OitmEnumConvert:
                 For Each ZoneZU As String In ListOfTrancodedColumns.Keys
                     If ZoneZU = "Create@SAP" Then
                         If isB1HVersion Then
-                            FieldDef.Replace("[""Créer dans SAP""]", "'" & TrancodedRow.Item(ZoneZU).ToString & "'")
+                            FieldDef.Replace("[""Créer dans SAP""]", "'" & StrClean(TrancodedRow.Item(ZoneZU).ToString, False) & "'")
                         Else
                             CurrentDataRow.Item("Créer dans SAP") = TrancodedRow.Item(ZoneZU)
                         End If
@@ -717,9 +719,8 @@ OitmEnumConvert:
             LastImportErrors = ex.Message
             LoadDatasource = False
         Finally
-            ' The staging table is dropped only on the SQL Server path, after the container has
-            ' read it.
-            If TransactionOK AndAlso isB1HVersion = False Then AdocnSBO.Execute("DROP TABLE " & LoadDBTable)
+            ' The staging table, once created, is dropped after the container has read it.
+            If TransactionOK AndAlso TableCreated Then AdocnSBO.Execute("DROP TABLE " & LoadDBTable)
         End Try
 
         Return LoadDatasource
@@ -1385,13 +1386,13 @@ OitmEnumConvert:
                                     ' not inside the DI transaction committed below.
                                     If isB1HVersion Then
                                         AdocnSBO.Execute("SET SCHEMA """ & dbDVTCName & """")
-                                        AdocnSBO.Execute("Update RDR1 SET ""ItemCode""='" & StrClean(ItemCode, False) & "' Where UPPER(""ItemCode"")='" & StrClean(key, False) & "'")
-                                        AdocnSBO.Execute("Update QUT1 SET ""ItemCode""='" & StrClean(ItemCode, False) & "' Where UPPER(""ItemCode"")='" & StrClean(key, False) & "'")
+                                        AdocnSBO.Execute("Update RDR1 SET ""ItemCode""='" & StrClean(ItemCode, False) & "' Where UPPER(""ItemCode"")=UPPER('" & StrClean(key, False) & "')")
+                                        AdocnSBO.Execute("Update QUT1 SET ""ItemCode""='" & StrClean(ItemCode, False) & "' Where UPPER(""ItemCode"")=UPPER('" & StrClean(key, False) & "')")
 
                                         ' A failure on the LACHL table of the dbDVTCName database
                                         ' is ignored, while the same update in dbB1Name is not.
                                         Try
-                                            AdocnSBO.Execute("Update ""@MG2S_DVTC_LACHL"" SET ""U_ItemCode""='" & StrClean(ItemCode, False) & "' Where UPPER(""U_ItemCode"")='" & StrClean(key, False) & "'")
+                                            AdocnSBO.Execute("Update ""@MG2S_DVTC_LACHL"" SET ""U_ItemCode""='" & StrClean(ItemCode, False) & "' Where UPPER(""U_ItemCode"")=UPPER('" & StrClean(key, False) & "')")
                                         Catch ex As Exception
 
                                         End Try
@@ -1400,20 +1401,20 @@ OitmEnumConvert:
                                         ' must be set back to dbB1Name before the connection is
                                         ' used again.
                                         AdocnSBO.Execute("SET SCHEMA """ & dbB1Name & """")
-                                        AdocnSBO.Execute("Update ""@MG2S_DVTC_LACHL"" SET ""U_ItemCode""='" & StrClean(ItemCode, False) & "' Where UPPER(""U_ItemCode"")='" & StrClean(key, False) & "'")
+                                        AdocnSBO.Execute("Update ""@MG2S_DVTC_LACHL"" SET ""U_ItemCode""='" & StrClean(ItemCode, False) & "' Where UPPER(""U_ItemCode"")=UPPER('" & StrClean(key, False) & "')")
                                     Else
 
                                         'DBO, Attention, c'est pas clair...
-                                        AdocnSBO.Execute("Update """ & dbDVTCName & """..RDR1 SET ""ItemCode""='" & StrClean(ItemCode, False) & "' Where UPPER(""ItemCode"")='" & StrClean(key, False) & "'")
-                                        AdocnSBO.Execute("Update """ & dbDVTCName & """..QUT1 SET ""ItemCode""='" & StrClean(ItemCode, False) & "' Where UPPER(""ItemCode"")='" & StrClean(key, False) & "'")
+                                        AdocnSBO.Execute("Update """ & dbDVTCName & """..RDR1 SET ""ItemCode""='" & StrClean(ItemCode, False) & "' Where UPPER(""ItemCode"")=UPPER('" & StrClean(key, False) & "')")
+                                        AdocnSBO.Execute("Update """ & dbDVTCName & """..QUT1 SET ""ItemCode""='" & StrClean(ItemCode, False) & "' Where UPPER(""ItemCode"")=UPPER('" & StrClean(key, False) & "')")
 
                                         Try
-                                            AdocnSBO.Execute("Update """ & dbDVTCName & """..""@MG2S_DVTC_LACHL"" SET ""U_ItemCode""='" & StrClean(ItemCode, False) & "' Where UPPER(""U_ItemCode"")='" & StrClean(key, False) & "'")
+                                            AdocnSBO.Execute("Update """ & dbDVTCName & """..""@MG2S_DVTC_LACHL"" SET ""U_ItemCode""='" & StrClean(ItemCode, False) & "' Where UPPER(""U_ItemCode"")=UPPER('" & StrClean(key, False) & "')")
                                         Catch ex As Exception
 
                                         End Try
 
-                                        AdocnSBO.Execute("Update """ & dbB1Name & """..""@MG2S_DVTC_LACHL"" SET ""U_ItemCode""='" & StrClean(ItemCode, False) & "' Where UPPER(""U_ItemCode"")='" & StrClean(key, False) & "'")
+                                        AdocnSBO.Execute("Update """ & dbB1Name & """..""@MG2S_DVTC_LACHL"" SET ""U_ItemCode""='" & StrClean(ItemCode, False) & "' Where UPPER(""U_ItemCode"")=UPPER('" & StrClean(key, False) & "')")
                                     End If
 
                                 End If
@@ -1435,7 +1436,7 @@ OitmEnumConvert:
                     If BpTransactionLocked AndAlso sbocomp.InTransaction Then
                         sbocomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                     End If
-                    AdocnSBO.Execute("SET SCHEMA """ & dbB1Name & """")
+                    If isB1HVersion Then AdocnSBO.Execute("SET SCHEMA """ & dbB1Name & """")
                     Throw
                 End Try
             End If
