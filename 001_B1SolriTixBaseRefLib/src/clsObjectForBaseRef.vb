@@ -228,6 +228,8 @@ Public MustInherit Class clsObjectForBaseRef
                 TotalFile = TotalFile.Replace(psep & """", psep)
                 TotalFile = TotalFile.Replace("""" & psep, psep)
                 TotalFile = TotalFile.Replace("""" & vbNewLine, vbNewLine)
+                TotalFile = TotalFile.Replace(vbNewLine & """", vbNewLine)
+                If TotalFile.StartsWith("""") Then TotalFile = TotalFile.Substring(1)
             End If
 
             Dim AdoReader As New System.IO.StringReader(TotalFile)
@@ -261,6 +263,9 @@ Public MustInherit Class clsObjectForBaseRef
                     'Si pas de nom de colonne on nomme par le numéro de colonne
                     addColumn()
                 Next
+                AdoReader.Close()
+                AdoReader = New System.IO.StringReader(TotalFile)
+                RowNum = -1
             End If
 
             Dim StartTime As Date = Now
@@ -450,6 +455,7 @@ Public MustInherit Class clsObjectForBaseRef
         Dim StartTime As Date = Now
         Dim NewCOntainerLoad As New System.Data.DataTable
         Dim LoadContainer As Boolean = True
+        Dim TableCreated As Boolean = False
 
         Try
             Dim ColumnList As String = " [""#RowNum""] "
@@ -487,6 +493,7 @@ Public MustInherit Class clsObjectForBaseRef
             Next
             SQLValue.Append(")")
             AdocnSBO.Execute(SQLInsert.ToString & ")")
+            TableCreated = True
             SQLInsert.Clear()
 
             'Pour les inserts SQL sur HaNa, il faut linéariser tous les Insert en UNION ALL deserait + performant de faire plus de 1000 ligne par insert
@@ -597,7 +604,7 @@ Public MustInherit Class clsObjectForBaseRef
             LastImportErrors = ex.Message
             TranscoddedLoad = False
         Finally
-            If LoadContainer AndAlso Not isB1HVersion Then
+            If TableCreated Then
                 AdocnSBO.Execute("DROP TABLE " & TempFileTableName)
             End If
         End Try
@@ -736,6 +743,7 @@ Public MustInherit Class clsObjectForBaseRef
         Dim RetList As New SortedDictionary(Of String, String)
         For CrspRowNum As Integer = 0 To ListOfFileRow.Count - 1
             Dim Rowvalue As String = Me.GetValue(SourceField, SourceValue, ListOfFileRow.Item(CrspRowNum))
+            If Rowvalue Is Nothing Then Rowvalue = ""
             If Not RetList.ContainsKey(Rowvalue) Then
                 RetList.Add(Rowvalue, Rowvalue)
             End If
