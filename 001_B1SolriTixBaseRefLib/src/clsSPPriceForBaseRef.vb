@@ -324,7 +324,7 @@ Public Class clsSPPriceForBaseRef
     Public Overrides Function TranscoddedLoad(ByRef pContainer As Object, Optional ByVal pWithProceedInfo As Boolean = False) As Boolean
         Dim vStr As New System.Text.StringBuilder("")
         Dim vProceedStr As System.Text.StringBuilder
-        Dim dtInserted As Boolean = True
+        Dim dtInserted As Boolean = False
 
         Dim oBob As SAPbobsCOM.SBObob = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
         Dim resultats As Boolean
@@ -390,6 +390,7 @@ Public Class clsSPPriceForBaseRef
             SelectRowInfo.Append(") ")
 
             AdocnSBO.Execute(vStr.ToString & " )")
+            dtInserted = True
 
             '***************************************************
             'REMPLISSAGE DE LA TABLE TEMPORAIRE
@@ -406,9 +407,9 @@ Public Class clsSPPriceForBaseRef
 
                 Dim vNewRow As DataRow = InternalDT.NewRow
                 ' Prix groups the rows of one special price: "Article : 'A1' ; Part. :'C1'" by
-                ' partner or "Article : 'A1' ; Liste n°2" by list. The partner wins when both are
-                ' mapped. Mapping neither aborts the whole load.
-                If ListOfTrancodedColumns.ContainsKey("OSPP.CardCode") Then
+                ' partner or "Article : 'A1' ; Liste n°2" by list. The partner wins when the row
+                ' has one. Mapping neither aborts the whole load.
+                If ListOfTrancodedColumns.ContainsKey("OSPP.CardCode") AndAlso Not TrancodedRow("OSPP.CardCode") Is Nothing Then
                     vNewRow("Prix") = "Article : '" + TrancodedRow("OSPP.ItemCode") + "' ; Part. :'" + TrancodedRow("OSPP.CardCode").ToString + "'"
                 ElseIf ListOfTrancodedColumns.ContainsKey("OSPP.ListNum") Then
                     vNewRow("Prix") = "Article : '" + TrancodedRow("OSPP.ItemCode") + "' ; Liste n°" + TrancodedRow("OSPP.ListNum").ToString
@@ -630,8 +631,8 @@ Public Class clsSPPriceForBaseRef
                         Return returnValue
                     End If
 
-                    If InternalDT.Columns.Contains("OSPP.CardCode") Then vCardCodeInBP = vDataRow("OSPP.CardCode")
-                    If InternalDT.Columns.Contains("OSPP.ListNum") Then vItemListNum = vDataRow("OSPP.ListNum")
+                    If InternalDT.Columns.Contains("OSPP.CardCode") AndAlso Not vDataRow("OSPP.CardCode") Is DBNull.Value Then vCardCodeInBP = vDataRow("OSPP.CardCode")
+                    If InternalDT.Columns.Contains("OSPP.ListNum") AndAlso Not vDataRow("OSPP.ListNum") Is DBNull.Value Then vItemListNum = vDataRow("OSPP.ListNum")
 
 
                     ' A price needs a partner or a non-zero list number; ListNum 0 counts as
