@@ -275,6 +275,8 @@ SBOTest_Restart:
                 pReturn.SetValue(ex.Message, 2)
             End If
 
+        Finally
+            If System.Runtime.InteropServices.Marshal.IsComObject(SBORecordSet) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(SBORecordSet)
         End Try
 
         Return pReturn
