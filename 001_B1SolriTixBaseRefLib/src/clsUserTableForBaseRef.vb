@@ -133,6 +133,10 @@ Public Class clsUserTableForBaseRef
                     Code = aRow(zKey)
                 ElseIf zKey = "Name" Then
                     Name = aRow(zKey)
+                    If exists Then
+                        If UpdateSet <> "" Then UpdateSet += ", "
+                        UpdateSet += " ""Name""='" + MG2S_ClassLib.Objets.StrClean(Name, False) + "' "
+                    End If
                 ElseIf zKey.StartsWith("U_") Then
                     Dim uFldKey As String = zKey
                     If UpdateSet <> "" Then UpdateSet += ", "
@@ -168,7 +172,9 @@ Public Class clsUserTableForBaseRef
                 lRst.DoQuery("INSERT INTO """ + TableName + """ (""Code"",""Name"") Values ('" + MG2S_ClassLib.Objets.StrClean(Code, False) + "','" + MG2S_ClassLib.Objets.StrClean(Name, False) + "')")
             End If
 
-            lRst.DoQuery("UPDATE """ + TableName + """ SET " + UpdateSet + " Where ""Code"" = '" + MG2S_ClassLib.Objets.StrClean(Code, False) + "' ")
+            If UpdateSet <> "" Then
+                lRst.DoQuery("UPDATE """ + TableName + """ SET " + UpdateSet + " Where ""Code"" = '" + MG2S_ClassLib.Objets.StrClean(Code, False) + "' ")
+            End If
 
             If pTest = True Then
                 sbocomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
@@ -189,6 +195,7 @@ Public Class clsUserTableForBaseRef
         End Try
 
 EndImport:
+        If System.Runtime.InteropServices.Marshal.IsComObject(lRst) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(lRst)
         Return mret
     End Function
 
