@@ -65,8 +65,8 @@ Public Class frmParams
     Private Sub cReplaceLogin_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cReplaceLogin.CheckedChanged
         If cReplaceLogin.Checked Then
             tServer.Enabled = True
-            tLogin.Enabled = True
-            tPassword.Enabled = True
+            tLogin.Enabled = Not cAuthWin.Checked
+            tPassword.Enabled = Not cAuthWin.Checked
             tBase.Enabled = True
             cAuthWin.Enabled = True
         Else
