@@ -194,8 +194,7 @@ Public Class modMaster
                         pReport.setLogon(GlobalGetSetting(AppName, "Params", "tServer", ""), GlobalGetSetting(AppName, "Params", "tBase", ""), lUsr, lMdp)
                     Else
                         If pAuthWin = True Then
-                            ' lSrv and lCnxTo are always empty in this branch.
-                            pReport.setTrustedLogon(lSrv, lCnxTo, True)
+                            pReport.setTrustedLogon(GlobalGetSetting(AppName, "Params", "tServer", ""), GlobalGetSetting(AppName, "Params", "tBase", ""), True)
                         End If
                     End If
                 Else
@@ -237,11 +236,11 @@ Public Class modMaster
             If pCommand.IndexOf("/debug") > -1 Then
                 MsgBox("Paramètre : " & pName & vbCrLf & "Valeur : " & lVal)
             End If
-            ' A quoted value runs to the next quote and may hold "/", so the closing quote is
-            ' required. An unquoted value ends at the next "/".
+            ' A quoted value runs to the next quote, or to the end when there is none, and may
+            ' hold "/". An unquoted value ends at the next "/".
             If lVal.StartsWith("""") Then
                 lVal = lVal.Substring(1)
-                lVal = lVal.Substring(0, lVal.IndexOf(""""))
+                If lVal.IndexOf("""") > -1 Then lVal = lVal.Substring(0, lVal.IndexOf(""""))
             Else
                 If lVal.IndexOf("/") > 0 Then
                     lVal = lVal.Substring(0, lVal.IndexOf("/")).Trim()
@@ -323,6 +322,7 @@ Public Class modMaster
         'Init du rapport
         lCrystalReport = Crystal.loadreport(lFileName)
         If ApplySet(lCrystalReport, pCommand) = False Then
+            lCrystalReport.Dispose()
             Return enExportStatut.FAILED
         End If
 
@@ -333,6 +333,7 @@ Public Class modMaster
             If _RunMode = enRunMode.ModeService OrElse _RunMode = enRunMode.ModeDLL OrElse (_RunMode = enRunMode.ModeAuto AndAlso pCommand <> Command()) Then
                 _ExportedFile = ""
                 _LastErrorString = ""
+                lCrystalReport.Dispose()
                 Return enExportStatut.NOROW
             Else
                 End
@@ -417,6 +418,7 @@ Public Class modMaster
                     _LastErrorString = "Echec à l'attachement de l'export au mail : " & lMailTools.LastErrorString
                     If _RunMode = enRunMode.ModeService OrElse _RunMode = enRunMode.ModeDLL OrElse (_RunMode = enRunMode.ModeAuto AndAlso pCommand <> Command()) Then
                         AddLog(_LastErrorString)
+                        lCrystalReport.Dispose()
                         Return enExportStatut.FAILED
                     Else
                         MsgBox(_LastErrorString)
@@ -439,6 +441,7 @@ Public Class modMaster
                 _LastErrorString = "Echec à l'envoi du mail : " & lMailTools.LastErrorString
                 If _RunMode = enRunMode.ModeService OrElse _RunMode = enRunMode.ModeDLL OrElse (_RunMode = enRunMode.ModeAuto AndAlso pCommand <> Command()) Then
                     AddLog(_LastErrorString)
+                    lCrystalReport.Dispose()
                     Return enExportStatut.FAILED
                 Else
                     MsgBox(_LastErrorString)
@@ -476,7 +479,10 @@ Public Class modMaster
         End If
 
         lCrystalReports = Crystal.loadreport(lFileName)
-        ApplySet(lCrystalReports, pCommand)
+        If ApplySet(lCrystalReports, pCommand) = False Then
+            lCrystalReports.Dispose()
+            Return enExportStatut.FAILED
+        End If
 
         If pCommand.Contains("/nb:") Then
             Dim lNb As String = pCommand.Substring(pCommand.IndexOf("/nb:") + "/nb:".Length).Trim
@@ -490,6 +496,7 @@ Public Class modMaster
             If _RunMode = enRunMode.ModeService OrElse _RunMode = enRunMode.ModeDLL OrElse (_RunMode = enRunMode.ModeAuto AndAlso pCommand <> Command()) Then
                 _ExportedFile = ""
                 _LastErrorString = ""
+                lCrystalReports.Dispose()
                 Return enExportStatut.NOROW
             Else
                 End
