@@ -596,6 +596,7 @@ Partial Public Class clsUpdateLinesDocs
                     Try
                         ' Each property is resolved once by reflection and reused for every line.
                         DIPropType = oDOc.Lines.GetType().GetProperty(HashDIPropName(key))
+                        If DIPropType Is Nothing Then Throw New System.MissingMemberException(CStr(HashDIPropName(key)))
                         DIPropInfo.Add(key, DIPropType)
                     Catch ex As Exception
                         sboapp.MessageBox("Impossible de retrouver la propriété nommée " & HashDIPropName(key) & " dans Document_Lines. Veuillez vérifier les paramètres.", 1, "Ok")
