@@ -67,6 +67,7 @@ Public Class clsNotifs
       Case Else
         hWaitForm.Top = (Screen.PrimaryScreen.WorkingArea.Height - hWaitForm.Height) / 2
     End Select
+    g.Dispose()
     Select Case Right(pWhere, 1)
       Case "L"
         hWaitForm.Left = 10
@@ -209,6 +210,7 @@ Public Class clsNotifs
             End If
             ' The next notice is stacked above this one's top.
             LastTop = Notifs.hWaitForm.Top
+            gNotifs.Dispose()
           Next
         End If
       Case "T"
@@ -240,11 +242,12 @@ Public Class clsNotifs
                 Dim m1 As dMAJTopBulle = System.Delegate.CreateDelegate(GetType(dMAJTopBulle), Notifs, methodeTop, False)
                 Notifs.hWaitForm.Invoke(m1)
               Else
-                Notifs.hWaitForm.Top = LastTop + Notifs.hWaitForm.Height + 5 * gNotifs.DpiY / 96  'Marge = 5 pixel selon la PPP
+                Notifs.hWaitForm.Top = LastTop + LastHeight + 5 * gNotifs.DpiY / 96  'Marge = 5 pixel selon la PPP
               End If
             End If
             LastTop = Notifs.hWaitForm.Top
             LastHeight = Notifs.hWaitForm.Height
+            gNotifs.Dispose()
           Next
         End If
       Case Else
