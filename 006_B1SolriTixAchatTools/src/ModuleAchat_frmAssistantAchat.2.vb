@@ -10,8 +10,9 @@ Partial Public Class ModuleAchat_frmAssistantAchat
     ''' other case it returns True, including panes 2 and 3 with empty results.
     ''' </summary>
     Private Function loadselect(Optional ByVal RenewSelection As Boolean = False) As Boolean
+        Dim rst As SAPbobsCOM.Recordset = Nothing
         Try
-            Dim rst As SAPbobsCOM.Recordset = clsModules.sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rst = clsModules.sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             Dim StrSQL As String = ""
             Dim idxGroup As Integer
             Select Case SBOForm.PaneLevel
@@ -294,13 +295,17 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                         ' the partner and 'Standard' for the address, which must match the
                         ' values shown in ZeGridAchats.
                         Dim selIdx As Integer = ZeGridAchats.GetDataTableRowIndex(ZeGridAchats.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))
-                        StrSQL += " and ""Nom""='" & StrClean(ZeGridAchats.DataTable.GetValue("Nom", selIdx), False) & _
-                            "' and ""Fournisseur""='" & StrClean(ZeGridAchats.DataTable.GetValue("Fournisseur", selIdx), False) & _
-                            "' and ""Groupe""='" & StrClean(ZeGridAchats.DataTable.GetValue("Groupe", selIdx), False) & _
-                            "' and ""Document""='" & StrClean(ZeGridAchats.DataTable.GetValue("Document", selIdx), False) & _
-                            "' and Coalesce(T2.""CardCode"",'')='" & StrClean(ZeGridAchats.DataTable.GetValue("Livré à", selIdx), False) & _
-                            "'  and Coalesce(T2.""Address"",'Standard')='" & StrClean(ZeGridAchats.DataTable.GetValue("Adresse", selIdx), False) & _
-                            "' and ""Validation""='" & Date2SQL(ZeGridAchats.DataTable.GetValue("Validation", selIdx), False, False) & "'"
+                        If selIdx >= 0 Then
+                            StrSQL += " and ""Nom""='" & StrClean(ZeGridAchats.DataTable.GetValue("Nom", selIdx), False) & _
+                                "' and ""Fournisseur""='" & StrClean(ZeGridAchats.DataTable.GetValue("Fournisseur", selIdx), False) & _
+                                "' and ""Groupe""='" & StrClean(ZeGridAchats.DataTable.GetValue("Groupe", selIdx), False) & _
+                                "' and ""Document""='" & StrClean(ZeGridAchats.DataTable.GetValue("Document", selIdx), False) & _
+                                "' and Coalesce(T2.""CardCode"",'')='" & StrClean(ZeGridAchats.DataTable.GetValue("Livré à", selIdx), False) & _
+                                "'  and Coalesce(T2.""Address"",'Standard')='" & StrClean(ZeGridAchats.DataTable.GetValue("Adresse", selIdx), False) & _
+                                "' and ""Validation""='" & Date2SQL(ZeGridAchats.DataTable.GetValue("Validation", selIdx), False, False) & "'"
+                        Else
+                            StrSQL += " and 1=2 "
+                        End If
                     Else
                         ' With no single selection, the query returns no rows, but the grid
                         ' still gets its columns for the LinkedObjectType settings below.
@@ -375,6 +380,8 @@ Partial Public Class ModuleAchat_frmAssistantAchat
             ' result as for an empty selection.
             SBOTools.SetStatusBarMessage("Assistant d'achat : LoadSelect : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
             Return False
+        Finally
+            If rst IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(rst) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rst)
         End Try
         Return True
 
