@@ -89,6 +89,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                             End If
 
                         Case "bGenereSel"
+                            Dim vAll As Boolean = False
                             Dim vCancel As Boolean = False
                             Dim iLine As Integer = 0
                             For i = 0 To ZeGridAchats.DataTable.Rows.Count - 1
@@ -104,17 +105,17 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                                         ' Stock-unit quantities are compared, so units don't
                                         ' matter. Example: 10 sold against 12 already purchased
                                         ' means demand is covered and the user is asked.
-                                        If ZeGridAchats.DataTable.GetValue("Qte en vente (U. stock)", i) <= ZeGridAchats.DataTable.GetValue("Qte en achat (U. stock)", i) Then
+                                        If ZeGridAchats.DataTable.GetValue("Qte en vente (U. stock)", i) <= ZeGridAchats.DataTable.GetValue("Qte en achat (U. stock)", i) AndAlso vAll = False Then
                                             ' Button 1 "Non" unflags the row and takes back its
-                                            ' count. Button 3 "Oui pour tout" ends the scan,
-                                            ' leaving this row flagged and counted and later rows
-                                            ' unchecked.
+                                            ' count. Button 3 "Oui pour tout" keeps this row
+                                            ' flagged and counted and skips this question for
+                                            ' later rows.
                                             Select Case sboapp.MessageBox("Attention. La quantité des achats en cours couvre déja la quantité de la vente pour l'article '" & ZeGridAchats.DataTable.GetValue("Article", i) & "'. Confirmez-vous la génération de cet achat?", 1, "Non", "Oui", "Oui pour tout")
                                                 Case 1
                                                     ZeGridAchats.DataTable.SetValue("Créer Achat", i, "N")
                                                     iLine -= 1
                                                 Case 3
-                                                    Exit For
+                                                    vAll = True
                                             End Select
                                         End If
                                     End If
