@@ -254,6 +254,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                             If Not Rset.EoF Then conli.Relationship = BoConditionRelationship.cr_OR
                         End While
 
+                        If System.Runtime.InteropServices.Marshal.IsComObject(Rset) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Rset)
                         SBOForm.ChooseFromLists.Item("CFL_UOM").SetConditions(conlis)
                     End If
 
