@@ -19,6 +19,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
 #Region "Populate"
 
     Private Function LoadDocuments() As Boolean
+        Dim ocorectset As SAPbobsCOM.Recordset = Nothing
         Try
             Dim stIsTTC As String = ""
             Dim isTTC As Boolean = CBool(SBOForm.DataSources.UserDataSources.Item("AchDocTyp").ValueEx = "540000006")
@@ -88,7 +89,12 @@ Partial Public Class ModuleAchat_frmAssistantAchat
             Next
             dt = Nothing
 
-            Dim ocorectset As SAPbobsCOM.Recordset = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            If stIsTTC = "" Then
+                sboapp.SetStatusBarMessage("Aucune ligne sélectionnée pour la création", SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                Return False
+            End If
+
+            ocorectset = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             Dim strsql As String = "Select ""Fournisseur""  " & _
                                    " from (" & stIsTTC & ") V inner join OCRD on OCRD.""CardCode""=v.""Fournisseur""" & _
                                    " and OCRD.""frozenFor""='Y' group by ""Fournisseur"" having sum( V.""Qte"")>0 "
@@ -185,8 +191,12 @@ Partial Public Class ModuleAchat_frmAssistantAchat
             Next
             CType(ZeGridAchats.Columns.Item("Devise"), SAPbouiCOM.GridColumn).Type = SAPbouiCOM.BoGridColumnType.gct_ComboBox
             SBOTools.UI.Grid.LoadValidValuesByInLine(ZeGridAchats.Columns.Item("Devise"), "select ""CurrCode"" , ""CurrName""  from OCRN ", False)
+            Dim idxDevise As Integer = 0
+            For c As Integer = 0 To ZeGridAchats.Columns.Count - 1
+                If ZeGridAchats.Columns.Item(c).UniqueID = "Devise" Then idxDevise = c + 1
+            Next
             For index As Integer = 0 To ZeGridAchats.Rows.Count - 1
-                ZeGridAchats.CommonSetting.SetCellEditable(index + 1, 10, SBOTools.GetSelect("Select 1 from OCRD where ""CardCode"" ='" & MG2S_ClassLib.Objets.StrClean(ZeGridAchats.DataTable.GetValue("Fournisseur", index), False) & "' and ""Currency""='##'") = "1")
+                ZeGridAchats.CommonSetting.SetCellEditable(index + 1, idxDevise, SBOTools.GetSelect("Select 1 from OCRD where ""CardCode"" ='" & MG2S_ClassLib.Objets.StrClean(ZeGridAchats.DataTable.GetValue("Fournisseur", index), False) & "' and ""Currency""='##'") = "1")
             Next
             CType(ZeGridAchats.Columns.Item("Fournisseur"), EditTextColumn).LinkedObjectType = CInt(BoLinkedObject.lf_BusinessPartner)
             CType(ZeGridAchats.Columns.Item("Livré à"), EditTextColumn).LinkedObjectType = CInt(BoLinkedObject.lf_BusinessPartner)
@@ -219,6 +229,8 @@ Partial Public Class ModuleAchat_frmAssistantAchat
             Return True
         Catch ex As Exception
             SBOTools.SetStatusBarMessage("Assistant d'achat : LoadDocuments : " & ex.Message, BoMessageTime.bmt_Long, True)
+        Finally
+            If ocorectset IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(ocorectset) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ocorectset)
         End Try
     End Function
 #End Region
