@@ -30,6 +30,13 @@ Public Class ModuleBaseRef_frmAssistantCreation
 
 
     Private Shared TypeCount As Integer = 0
+    Private LoadDone As Boolean = False
+
+    Private Function LoadPending() As Boolean
+        If LoadDone Then Return False
+        SetStatusBarMessage("Chargement en cours, veuillez patienter", SAPbouiCOM.BoMessageTime.bmt_Short, False)
+        Return True
+    End Function
 
     Public Overrides Sub Form_Load(Optional ByVal pformUid As String = "")  'Load par default d'une form
 
@@ -124,6 +131,7 @@ Public Class ModuleBaseRef_frmAssistantCreation
         ' Unfreezing happens outside the Try so that the form is released even when loading
         ' fails.
         SBOForm.Freeze(False)
+        LoadDone = True
 
     End Sub
 
@@ -218,9 +226,7 @@ Public Class ModuleBaseRef_frmAssistantCreation
                 If ParamCO.Selected.Value <> "" Then
                     LocalSaveSetting(AppName, "FormCreate", "ParamType" & Count.ToString, ParamCO.Selected.Value)
                     ParamTX = SBOForm.Items.Item("tValF" & i.ToString).Specific
-                    If ParamTX.String <> "" Then
-                        LocalSaveSetting(AppName, "FormCreate", "ParamVal" & Count.ToString, ParamTX.String)
-                    End If
+                    LocalSaveSetting(AppName, "FormCreate", "ParamVal" & Count.ToString, ParamTX.String)
                     Count += 1
                 End If
             Next
@@ -246,11 +252,11 @@ Public Class ModuleBaseRef_frmAssistantCreation
             If LocalGetSetting(AppName, "FormCreate", "ParamType" & i.ToString, "") <> "" Then
                 Try
                     ParamCO = SBOForm.Items.Item("cTypeF" & CompChamp.ToString).Specific
-                    ParamCO.Select(LocalGetSetting(AppName, "FormCreate", "ParamType" & CompChamp.ToString, ""))
-                    ParamTX = SBOForm.Items.Item("tValF" & i.ToString).Specific
+                    ParamCO.Select(LocalGetSetting(AppName, "FormCreate", "ParamType" & i.ToString, ""))
+                    ParamTX = SBOForm.Items.Item("tValF" & CompChamp.ToString).Specific
                     ' The value is written after the type is selected, because FilterSelected
                     ' empties the value field when a type is chosen.
-                    ParamTX.String = LocalGetSetting(AppName, "FormCreate", "ParamVal" & CompChamp.ToString, "")
+                    ParamTX.String = LocalGetSetting(AppName, "FormCreate", "ParamVal" & i.ToString, "")
                     CompChamp += 1
                 Catch ex As Exception
 
@@ -295,7 +301,7 @@ Public Class ModuleBaseRef_frmAssistantCreation
                                 PropValues.Add(CInt(val).ToString, [Enum].GetName(MySubType, val))
                             Next
 
-                            Corresps.Add(RSPropVal, PropValues)
+                            Corresps.Add("U_" & rset.Fields.Item("AliasID").Value.ToString, PropValues)
                         Catch ex As Exception
 
                         End Try
@@ -318,7 +324,7 @@ Public Class ModuleBaseRef_frmAssistantCreation
                             For Each val As Object In [Enum].GetValues(MySubType)
                                 PropValues.Add(CInt(val).ToString, [Enum].GetName(MySubType, val))
                             Next
-                            Corresps.Add(RSPropVal, PropValues)
+                            Corresps.Add("U_" & rset.Fields.Item("AliasID").Value.ToString, PropValues)
                         Catch ex As Exception
 
                         End Try
@@ -410,9 +416,9 @@ Public Class ModuleBaseRef_frmAssistantCreation
                     If CorrespName.ContainsKey(col.UniqueID) Then
                         col.TitleObject.Caption = CorrespName.Item(col.UniqueID)
                     End If
-                    If Corresps.ContainsKey(col.TitleObject.Caption) Then
+                    If Corresps.ContainsKey(col.UniqueID) Then
                         col.Type = SAPbouiCOM.BoGridColumnType.gct_ComboBox
-                        Dim SubCorresp As Hashtable = Corresps.Item(col.TitleObject.Caption)
+                        Dim SubCorresp As Hashtable = Corresps.Item(col.UniqueID)
                         Dim CombCol As SAPbouiCOM.ComboBoxColumn = Articles.Columns.Item(col.UniqueID)
                         CombCol.DisplayType = SAPbouiCOM.BoComboDisplayType.cdt_Description
                         For Each Key As String In SubCorresp.Keys
@@ -471,11 +477,13 @@ Public Class ModuleBaseRef_frmAssistantCreation
                 Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED
                     Select Case pEvent.ItemUID
                         Case "bRecherche"
+                            If LoadPending() Then Exit Sub
                             Loadselect()
 
                         Case "bGoSel"
                             ' The display settings must save before pane 1 reloads, because
                             ' Loadselect reads them back from the table.
+                            If LoadPending() Then Exit Sub
                             If SaveDisplayParams() Then
                                 SBOForm.PaneLevel = 1
                                 Loadselect(True)
@@ -484,6 +492,7 @@ Public Class ModuleBaseRef_frmAssistantCreation
                             SBOForm.PaneLevel = 2
                             LoadDisplayParams()
                         Case "bCreer", "bDelete"
+                            If LoadPending() Then Exit Sub
                             Dim Action As String = "A" 'A pour Add et D pour Delete
                             If pEvent.ItemUID = "bDelete" Then
 
