@@ -235,7 +235,7 @@ Public Class ModuleBaseRef_frmAssistantImport
                                     LoadMapRules()
                                 Case 2
                                     If ApplyMapps() Then
-                                        If SBOForm.PaneLevel = 4 Then
+                                        If ImportObjectType = enImportObjectType.eBusinessPartner OrElse ImportObjectType = enImportObjectType.ePriceList Then
                                             SBOForm.DataSources.UserDataSources.Item("DelPer").ValueEx = clt.LocalGetSetting(clsModules.AppName, "Import" & ImportObjectType.ToString, "DelPer", "N")
                                             SBOForm.DataSources.UserDataSources.Item("DelQte").ValueEx = clt.LocalGetSetting(clsModules.AppName, "Import" & ImportObjectType.ToString, "DelQte", "N")
                                         End If
@@ -1174,6 +1174,7 @@ K_Exit:
     End Sub
     Public Sub openFile()
         Dim LoadWaiter As IXVINOR_Waiter.clsWaiter = Nothing
+        Dim rep As OpenFileDialog = Nothing
 
 
         Try
@@ -1181,7 +1182,7 @@ K_Exit:
             LoadWaiter = New IXVINOR_Waiter.clsWaiter
             LoadWaiter.Show("Selection du fichier à importer", "BC")
             Dim olddate As DateTime = Now
-            Dim rep As New OpenFileDialog
+            rep = New OpenFileDialog
             rep.Title = "Sélection du fichier d'import"
             ' The folder and filter index of the last pick are remembered. The default filter
             ' index 2 is the csv entry, because FilterIndex is 1-based.
@@ -1208,6 +1209,7 @@ K_Exit:
         End Try
 K_Exit:
         If Not LoadWaiter Is Nothing Then LoadWaiter.Close()
+        If Not rep Is Nothing Then rep.Dispose()
 
 
     End Sub
