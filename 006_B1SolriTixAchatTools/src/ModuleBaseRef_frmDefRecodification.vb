@@ -172,7 +172,7 @@ Public Class ModuleBaseRef_frmDefRecodification
             For Each key In FileSourceValue.Keys
                 If Not Hash.ContainsKey(key) Then
                     ' A trailing row with an empty source is reused instead of adding another.
-                    If oDT.GetValue("Valeur Fichier", oDT.Rows.Count - 1) <> "" Then
+                    If oDT.Rows.Count = 0 OrElse oDT.GetValue("Valeur Fichier", oDT.Rows.Count - 1) <> "" Then
                         oDT.Rows.Add()
                     End If
                     ' Values taken from the file are always added as strict matches.
