@@ -57,7 +57,7 @@ Public Class clsModuleAchat
                 ouserfields1 = pComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
                 ouserfields1.TableName = pTableName
                 ouserfields1.Name = "MG2S_Four" & IIf(i = 0, "", i.ToString)
-                ouserfields1.Description = "B1SolriTix : Fournisseur " & IIf(i = 0, "", i.ToString)
+                ouserfields1.Description = "B1SolriTix : Fournisseur" & IIf(i = 0, "", " " & i.ToString)
                 ouserfields1.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
                 ouserfields1.Size = 20
                 If ouserfields1.Add <> 0 Then Throw New Exception("Echec à la création de UDF MG2S_Four" & IIf(i = 0, "", i.ToString) & "  pour " & pTableName & " : " & pComp.GetLastErrorDescription & " (" & pComp.GetLastErrorCode.ToString + ")")
@@ -65,7 +65,7 @@ Public Class clsModuleAchat
                 CheckInstall_ZUAssAchats = True
             ElseIf MG2S_SBOClass.SBOTools.GetUDFDescription(pTableName, "MG2S_Four" & IIf(i = 0, "", i.ToString)) <> "B1SolriTix : Fournisseur" & IIf(i = 0, "", " " & i.ToString) Then
                 'Mise à jour de la zone MG2S_Four
-                If MG2S_SBOClass.SBOTools.RenameUDF(pTableName, "MG2S_Four" & IIf(i = 0, "", i.ToString), "B1SolriTix : Fournisseur " & IIf(i = 0, "", i.ToString)) <> 0 Then Throw New Exception("Echec à la Modification de UDF MG2S_Four" & IIf(i = 0, "", i.ToString) & " pour " & pTableName & " : " & pComp.GetLastErrorDescription & " (" & pComp.GetLastErrorCode.ToString & ")")
+                If MG2S_SBOClass.SBOTools.RenameUDF(pTableName, "MG2S_Four" & IIf(i = 0, "", i.ToString), "B1SolriTix : Fournisseur" & IIf(i = 0, "", " " & i.ToString)) <> 0 Then Throw New Exception("Echec à la Modification de UDF MG2S_Four" & IIf(i = 0, "", i.ToString) & " pour " & pTableName & " : " & pComp.GetLastErrorDescription & " (" & pComp.GetLastErrorCode.ToString & ")")
                 CheckInstall_ZUAssAchats = True
             End If
             If MG2S_SBOClass.SBOTools.IndexExists(pTableName, "MG2S_IFR" & IIf(i = 0, "", i.ToString)) = False Then
@@ -167,7 +167,7 @@ Public Class clsModuleAchat
 
         ' Frais1 and Frais2 are not created on this table; the pairing views always take them from
         ' the sales line.
-        If pTableName <> "MG2S_DTVC_LACHL" Then
+        If pTableName <> "MG2S_DVTC_LACHL" Then
             'Création de la zone MG2S_Frais1
             If MG2S_SBOClass.SBOTools.UDFExists(pTableName, "MG2S_Frais1") = False Then
                 Dim ouserfields As SAPbobsCOM.UserFieldsMD
