@@ -564,7 +564,7 @@ Partial Public Class clsModuleBaseReference : Inherits clsModules
                 Else
                     sUDFFld = oRs.Fields.Item(0).Value.ToString
                 End If
-                oRs.DoQuery("select 1 from CUFD where TableID='@IXVINOR_DVT_OITM_P' and AliasID='Field" & sUDFFld & "'")
+                oRs.DoQuery("select 1 from CUFD where TableID='@IXVINOR_DVT_OITM' and AliasID='Field" & sUDFFld & "'")
                 If oRs.EoF Then
                     oRs.DoQuery("Delete from ""@IXVINOR_DVT_OITM_P"" where U_UDT_ZU=" & sUDFFld)
                     oRs.DoQuery("Insert into ""@IXVINOR_DVT_OITM_P"" (Code, Name, U_UDT_ZU, U_UDT_Prop) Values ('" & sUDFFld & "','" &
