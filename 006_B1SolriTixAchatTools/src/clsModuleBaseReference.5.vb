@@ -138,7 +138,7 @@ Partial Public Class clsModuleBaseReference
                 ADOcnSBO.Execute("CREATE VIEW ""MG2S_DVT_ListesPrix"" AS " & vbCrLf &
                                 "SELECT 'ITM1' as ""SOURCE"", ""ItemCode"", ""PriceList"", ""Price"", ""Currency"", ""Ovrwritten"", ""Factor"", ""LogInstanc"", ""ObjType"" FROM ITM1 " & vbCrLf &
                                 IIf(InclBothCode, "Union ALL" & vbCrLf & "SELECT 'ITM1' as ""SOURCE"", T1.""U_SYMETIX_DVT_ItemCode"", T0.""PriceList"", T0.""Price"", T0.""Currency"", T0.""Ovrwritten"", T0.""Factor"", T0.""LogInstanc"", T0.""ObjType"" FROM ITM1 T0 INNER JOIN OITM T1 on T0.""ItemCode""= T1.""ItemCode"" where  COALESCE(T1.""U_SYMETIX_DVT_ItemCode"",'')<>'' and COALESCE(T1.""U_SYMETIX_DVT_ItemCode"",'')<>T1.""ItemCode"" " & vbCrLf, "") & "UNION ALL" & vbCrLf &
-                                "SELECT 'REF' as ""SOURCE"", " & Filter & " as ""ItemCode"", ""U_PriceList"", ""U_Price"", ""U_Currency"", 'Y',1,0,4 from ""@MG2S_DVT_ITM1"" T0 inner join ""@MG2S_DVT_OITM"" T1 ON T1.""Code""=T0.""U_ParentKey"" Where  T1." & Filter & " not in (SELECT ""ItemCode"" from OITM) and T1." & Filter & " not in (SELECT ""U_SYMETIX_DVT_ItemCode"" from OITM) ")
+                                "SELECT 'REF' as ""SOURCE"", " & Filter & " as ""ItemCode"", ""U_PriceList"", ""U_Price"", ""U_Currency"", 'Y',1,0,4 from ""@MG2S_DVT_ITM1"" T0 inner join ""@MG2S_DVT_OITM"" T1 ON T1.""Code""=T0.""U_ParentKey"" Where  T1." & Filter & " not in (SELECT ""ItemCode"" from OITM) and T1." & Filter & " not in (SELECT ""U_SYMETIX_DVT_ItemCode"" from OITM where ""U_SYMETIX_DVT_ItemCode"" is not null) ")
 
                 ' Translations of item fields, taken from OMLT and MLT1 for table OITM, with each
                 ' language given by its OLNG short name. Reference translations are keyed by their
@@ -225,14 +225,13 @@ Partial Public Class clsModuleBaseReference
                                     ") V ;  " & vbCrLf &
                                     "END ;")
                 Else
-                    ' Same copy, written in T-SQL. @ItemCodeBaseRef takes U_SYMETIX_DVT_ItemCode as
-                    ' stored. When that value is NULL, the three DELETE conditions compare with
-                    ' NULL and remove no rows.
+                    ' Same copy, written in T-SQL. @ItemCodeBaseRef takes U_SYMETIX_DVT_ItemCode when
+                    ' that value is not empty, and the item code otherwise.
                     ADOcnSBO.Execute("CREATE Procedure [dbo].[MG2S_DVT_SPPRICE_COPY_SAP](@CardCode nvarchar(max) , @ItemCode nvarchar(max)) " & vbCrLf &
                                     "as  " & vbCrLf &
                                     "Begin  " & vbCrLf &
                                     "DECLARE @ItemCodeBaseRef as nvarchar(200)" & vbCrLf &
-                                    "SELECT @ItemCodeBaseRef= U_SYMETIX_DVT_ItemCode from OITM Where ItemCode = @ItemCode " & vbCrLf &
+                                    "SELECT @ItemCodeBaseRef= case when COALESCE(U_SYMETIX_DVT_ItemCode,'')<>'' then U_SYMETIX_DVT_ItemCode else ItemCode end from OITM Where ItemCode = @ItemCode " & vbCrLf &
                                     "DELETE FROM [@MG2S_DVT_SPP2] Where U_SPP1_ID in(SELECT Code from [@MG2S_DVT_SPP1] where U_OSPP_ID in (Select Code from [@MG2S_DVT_OSPP] Where U_ItemCode = @ItemCodeBaseRef  and U_CardCode=@CardCode)) " & vbCrLf &
                                     "DELETE FROM [@MG2S_DVT_SPP1] where U_OSPP_ID in (Select Code from [@MG2S_DVT_OSPP] Where U_ItemCode = @ItemCodeBaseRef  and U_CardCode=@CardCode) " & vbCrLf &
                                     "DELETE FROM [@MG2S_DVT_OSPP] Where U_ItemCode = @ItemCodeBaseRef  and U_CardCode=@CardCode " & vbCrLf &
