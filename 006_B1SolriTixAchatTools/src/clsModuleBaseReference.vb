@@ -295,7 +295,7 @@ Partial Public Class clsModuleBaseReference
             Else
                 Indx = objRS.Fields.Item(0).Value.ToString()
             End If
-            objRS.DoQuery("select 1 from CUFD where ""TableID""='@MG2S_DVT_" & pTableName & "_P' and ""AliasID""='Field" & Indx & "'")
+            objRS.DoQuery("select 1 from CUFD where ""TableID""='@MG2S_DVT_" & pTableName & "' and ""AliasID""='Field" & Indx & "'")
             If objRS.EoF Then
 
                 objRS.DoQuery("Delete from ""@MG2S_DVT_" & pTableName & "_P"" where ""U_UDT_ZU""=" & Indx & "")
