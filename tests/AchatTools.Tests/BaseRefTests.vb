@@ -70,6 +70,11 @@ Public Class BaseRefTests
             Assert.Contains("Procedures SQL ré-installées", h.App.Messages)
             Assert.Equal(made, objects())
             Assert.Equal("A1", h.Rows("SELECT ""ItemCode"" FROM ""SYMETIX_DTVC_fnGetItemCode""('ALT-1')")(0)(0))
+            ' A reference item's price is listed, also while a SAP item has no alternate code.
+            h.Exec("INSERT INTO OITM (""ItemCode"", ""ItemName"") VALUES ('A2', 'Ecrou')")
+            h.Exec("INSERT INTO ""@MG2S_DVT_OITM"" (""Code"", ""Name"", """ & RefColumn(h, "ItemCode") & """) VALUES ('00000001', '00000001', 'R-1')")
+            h.Exec("INSERT INTO ""@MG2S_DVT_ITM1"" (""Code"", ""Name"", ""U_ParentKey"", ""U_PriceList"", ""U_Price"", ""U_Currency"") VALUES ('1', '1', '00000001', 1, 12, 'EUR')")
+            Assert.Equal(12.0, CDbl(h.Rows("SELECT ""Price"" FROM ""MG2S_DVT_ListesPrix"" WHERE ""ItemCode""='R-1'")(0)(0)))
         End Using
     End Sub
 
@@ -100,6 +105,8 @@ Public Class BaseRefTests
             Assert.Equal({"REF001|Y", "REF002|Y"}, h.Rows("SELECT ""ItemCode"" || '|' || ""QryGroup1"" FROM OITM ORDER BY 1").Select(Function(r) CStr(r(0))).ToArray)
             Assert.Equal("ERREUR", preview.GetValue("Statut Import", 2))
             Assert.Contains("Code article non défini", CStr(preview.GetValue("Détail", 2)))
+            ' The staging tables of the preview and the import are dropped.
+            Assert.Empty(h.Rows("SELECT name FROM sqlite_master WHERE name LIKE 'TMP_%'"))
         End Using
     End Sub
 
@@ -144,6 +151,7 @@ Public Class BaseRefTests
             For Each r As String() In {New String() {"00000001", "R-VIS", "Vis"}, New String() {"00000002", "R-ECR", "Ecrou"}, New String() {"00000003", "R-RON", "Rondelle"}}
                 h.Exec("INSERT INTO ""@MG2S_DVT_OITM"" (""Code"", ""Name"", """ & code & """, """ & name & """) VALUES (@p0, @p0, @p1, @p2)", r(0), r(1), r(2))
             Next
+            MG2S_ClassLib.Objets.LocalSaveSetting(clsModules.AppName, "FormCreate", "ParamType1", "") ' no filter kept from an earlier run
             h.App.ActivateMenuItem("IXVINOR_DVT_REF_MAINT")
             Dim f As SAPbouiCOM.Form = h.App.Forms.ActiveForm
             Dim grid As SAPbouiCOM.Grid = f.Items.Item("gSelection").Specific
@@ -180,6 +188,18 @@ Public Class BaseRefTests
             f.Items.Item("bDelete").Click()
             Assert.Equal({"R-RON", "R-VIS"}, h.Rows("SELECT """ & code & """ FROM ""@MG2S_DVT_OITM"" ORDER BY 1").Select(Function(r) CStr(r(0))).ToArray)
             Assert.Equal(1, grid.DataTable.Rows.Count)
+
+            ' The filter is kept when the window closes: a value typed, then cleared, opens again typed, then empty.
+            For Each value As String In {"V*", ""}
+                CType(f.Items.Item("tValF1").Specific, SAPbouiCOM.EditText).Value = value
+                f.Close()
+                h.App.ActivateMenuItem("IXVINOR_DVT_REF_MAINT")
+                f = h.App.Forms.ActiveForm
+                grid = f.Items.Item("gSelection").Specific
+                Assert.True(Wait(h, Function() grid.DataTable.Rows.Count = 1))
+                Assert.Equal("ItemName", CType(f.Items.Item("cTypeF1").Specific, SAPbouiCOM.ComboBox).Selected.Value)
+                Assert.Equal(value, CType(f.Items.Item("tValF1").Specific, SAPbouiCOM.EditText).Value)
+            Next
         End Using
     End Sub
 
@@ -249,7 +269,6 @@ Public Class BaseRefTests
     ''' <summary>From the mapping (pane 2) to the end of an import run: go on at each question, no simulation in SAP, no
     ''' error file; done when the assistant says so or the rows are in.</summary>
     Private Shared Sub RunImport(ByVal h As AchatToolsHost, ByVal f As SAPbouiCOM.Form, ByVal button As String, ByVal answers As Integer(), ByVal done As Func(Of Boolean))
-        Thread.Sleep(1000) ' a person's pace: the preview's staging table is named after the second
         f.Items.Item("bSuivant").Click()
         For Each a As Integer In answers
             h.App.NextAnswers.Enqueue(a)
@@ -422,7 +441,6 @@ Public Class BaseRefTests
             Dim target As String = Path.Combine(Path.GetTempPath(), "baseref_err_" & Guid.NewGuid.ToString("N") & ".csv")
             Try
                 RunImport(h, f, "bRunImport", {2, 1, 1}, Function() h.App.Messages.Exists(Function(s) s.StartsWith("Des erreurs se sont produite")))
-                Thread.Sleep(1000) ' a person's pace: the error file's staging table is named after the second
                 Assert.True(AnswerFileDialog(target, "Save"))
                 Assert.True(Wait(h, Function() h.App.Messages.Exists(Function(s) s.StartsWith("Fichier des erreurs"))))
                 Dim lines As String() = IO.File.ReadAllLines(target, Text.Encoding.GetEncoding("iso-8859-1"))

@@ -15,7 +15,6 @@ Public Class ErrorFileTests
             Assert.True(o.TranscoddedLoad(preview, True), o.LastImportErrors)
             preview.Rows(1)("Statut Import") = "ERREUR"
 
-            Threading.Thread.Sleep(1100) ' the staging table is named after the second
             Dim csv As String = IO.Path.Combine(h.Dir, "err.csv")
             o.GenereErrorFile(csv, preview)
             Dim lines As String() = IO.File.ReadAllLines(csv, Text.Encoding.GetEncoding("iso-8859-1"))
@@ -24,7 +23,6 @@ Public Class ErrorFileTests
             Assert.Contains("ECR", lines(1).Split(";"c))
             Assert.DoesNotContain("VIS", lines(1).Split(";"c))
 
-            Threading.Thread.Sleep(1100)
             Dim xml As String = IO.Path.Combine(h.Dir, "err.xml")
             o.GenereErrorFile(xml, preview)
             Dim doc As New Xml.XmlDocument

@@ -22,10 +22,19 @@ Public Class LoadFileTests
             Assert.Equal("OK", o.LoadFile(h.File("t.txt", "Code" & vbTab & "Nom", "A1" & vbTab & "Vis", "A2" & vbTab & "Ecrou"), LibHost.Fmt("{TAB}")))
             Assert.Equal({"A1", "A2"}, Col(o, 0))
 
-            ' Without a header line the columns are named after their number.
+            ' Without a header line the columns are named after their number, and the first line is data; an empty cell
+            ' is an empty value.
             o = h.Articles()
-            Assert.Equal("OK", o.LoadFile(h.File("n.csv", "A1;Vis", "A2;Ecrou", "A3;Rondelle"), LibHost.Fmt(";", False)))
+            Assert.Equal("OK", o.LoadFile(h.File("n.csv", "A1;Vis", "A2;Ecrou", "A3;"), LibHost.Fmt(";", False)))
             Assert.Equal("Col no 1", o.colName(1))
+            Assert.Equal({"A1", "A2", "A3"}, Col(o, 0))
+            Assert.Equal({"", "Ecrou", "Vis"}, Col(o, 1))
+
+            ' Quoted values lose their quotes, the first column's too.
+            o = h.Articles()
+            Assert.Equal("OK", o.LoadFile(h.File("q.csv", """Code"";""Nom""", """A1"";""Vis"""), LibHost.Fmt(";")))
+            Assert.Equal("Code", o.colName(0))
+            Assert.Equal({"A1"}, Col(o, 0))
 
             ' Start line 3 with a header: the first data line is skipped; a repeated header name is numbered.
             o = h.Articles()

@@ -90,6 +90,12 @@ Public Class modMasterTests
     ' /authwin: a trusted logon.
     shown = Preview(Sub() modMaster.main("t.rpt /setparm:Client=C2 /setdb:base2 /setserver:srv2 /setlogin:sa /authwin", modMaster.enRunMode.ModeApplication))
     Assert.Contains("Client C2 sur srv2/base2 par (trusted)", shown)
+    ' /authwin alone: a trusted logon on the stored server and database.
+    GlobalSaveSetting(modMaster.AppName, "Params", "tServer", "srv3")
+    GlobalSaveSetting(modMaster.AppName, "Params", "tBase", "base3")
+    GlobalSaveSetting(modMaster.AppName, "Params", "tLogin", "")
+    shown = Preview(Sub() modMaster.main("t.rpt /setparm:Client=C3 /authwin", modMaster.enRunMode.ModeApplication))
+    Assert.Contains("Client C3 sur srv3/base3 par (trusted)", shown)
   End Sub
 
   <Fact>
@@ -98,6 +104,9 @@ Public Class modMasterTests
     modMaster.main("t.rpt /exportto:out.txt /setparm:Client=C7 /setparm:Lignes=L1", modMaster.enRunMode.ModeDLL)
     Assert.Equal("out.txt", modMaster.ExportedFile)
     Assert.Equal("Client C7 sur / par " & vbLf & "L1" & vbLf, File.ReadAllText("out.txt").Replace(vbCrLf, vbLf))
+    ' A quoted value without its closing quote runs to the end of the command.
+    Assert.Equal(modMaster.enExportStatut.OK, modMaster.DoExport("t.rpt /exportto:out.txt /setparm:Client=""C8"))
+    Assert.StartsWith("Client C8 ", File.ReadAllText("out.txt"))
 
     File.Delete("vide.txt")
     modMaster.RunMode = modMaster.enRunMode.ModeDLL
