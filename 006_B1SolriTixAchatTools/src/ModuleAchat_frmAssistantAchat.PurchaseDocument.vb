@@ -97,7 +97,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                 ' Any other value gives purchase orders.
                 If SBOForm.DataSources.UserDataSources.Item("AchDocTyp").ValueEx <> "540000006" Then
                     AchDocType = CType(clsModules.sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oPurchaseOrders), SAPbobsCOM.Documents)
-                    ' Replaced by the real DocEntry once the document is loaded at 163.
+                    ' Replaced by the real DocEntry once the document is loaded below.
                     DocEntryId = "NEWPO" & (New Random).Next(0, 99999).ToString
                     StatusAssitant = "Mise à jour d'une commande en cours"
                     SBOTools.AddLog("Assitant d'achat : Mode mise à jour de commande", MsgType.Info)
@@ -180,7 +180,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
 
                 DocEntryId = CStr(AchDocType.DocEntry)
                 ' Append an empty line so the new lines follow the lines already on the loaded
-                ' document. The loop at 484 relies on the new lines being the last ValRecCount
+                ' document. The line-ID loop relies on the new lines being the last ValRecCount
                 ' lines of the collection.
                 AchDocType.Lines.Add()
 
@@ -226,8 +226,8 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                 End If
 
                 ' IDLine is kept so this reservation row can be deleted once the document is
-                ' added. The reservation is committed at 203, so it is removed only on the success
-                ' path at 536.
+                ' added. The reservation is committed just below, so it is removed only on the
+                ' success path, after the save.
                 IDLine = clsModuleAchat.GetNewLineId(AchDocType.DocObjectCodeEx, DocEntryId, "TEMP")
 
                 SBOTools.AddLog("Assitant d'achat : Réservation DocEntry temporaire : Effectué : " & DocEntryId & " ID : " & IDLine, MsgType.Detail)
@@ -258,7 +258,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                         AchDocType.GroupSeries = AchDocType.GroupSeries
 
                         ' A group is applied only when the grid names an existing one. It is set
-                        ' again after the add at 556.
+                        ' again after the add.
                         AchDocType.GroupNumber = CInt(ZeGridAchats.DataTable.GetValue("Groupe", pRowId))
                     End If
                     If pGenereFinalDocs Then
@@ -394,7 +394,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
 
             TheRecordSet.DoQuery(ArticleSQLSelect)
             If Not TheRecordSet.EoF Then
-                ' ValRecCount is read once here and is used again at 484 to find the new lines.
+                ' ValRecCount is read once here and is used again by the line-ID loop to find the new lines.
                 ValRecCount = TheRecordSet.RecordCount
             End If
             SBOTools.AddLog("Assitant d'achat : Ajout des " & ValRecCount.ToString & " lignes au document", MsgType.Detail)
@@ -448,7 +448,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                     End If
                     ChronoProcessGlob = New MG2S_ClassLib.clsChrono(True, True)
                     ' This temporarily holds the source line ID. It is swapped for the purchase
-                    ' line ID at 490.
+                    ' line ID in the line-ID loop.
                     .UserFields.Fields.Item("U_MG2S_IDLine").Value = TheRecordSet.Fields.Item("LineNum").Value.ToString
 
 
@@ -509,15 +509,15 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                     If DocObjType = "LINK_ACH" Then
                         If pTableSQLVte = "RDR" Then
                             ' For orders, the base document's DocEntry replaces dahVte when
-                            ' reading @MG2S_DVTC_LACHL at 455.
+                            ' reading @MG2S_DVTC_LACHL below.
                             DocEntryIdAchToDel = TheRecordSet2.Fields.Item("BaseEntry").Value.ToString
                         End If
                     End If
                     With TheRecordSet2.Fields
                         If DocObjType <> "LINK_ACH" Then
                             If .Item("U_MG2S_StatutHA").Value = "NC" Then
-                                ' Status changes are only queued here. They run after the commit
-                                ' at 592, so a failed save leaves the sales lines at NC.
+                                ' Status changes are only queued here. They run after the final
+                                ' commit, so a failed save leaves the sales lines at NC.
                                 ArticleRecordSet.Add("Update " & pTableSQLVte & "1 set ""U_MG2S_StatutHA""= 'AE' where ""DocEntry"" = '" & dahVte & "' and ""U_MG2S_IDLine""='" & MG2S_ClassLib.Objets.StrClean(TheRecordSet.Fields.Item("LineNum").Value.ToString, False) & "'")
                             End If
 
@@ -558,7 +558,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
             Loop
             '----
             SBOTools.StartTransaction()
-            ' This transaction stays open until the commit at 592 or a rollback. The line IDs
+            ' This transaction stays open until the final commit or a rollback. The line IDs
             ' reserved here, the document save and the links are therefore kept or undone
             ' together. The numeric filter skips non-numeric IDs so the cast cannot fail.
             TheRecordSet.DoQuery("Select max(Cast(""U_MG2S_LineID"" as integer)), coalesce(max(Cast(""Code"" as integer)) ,0)+1 from  ""@MG2S_LINEID_HA"" where " + IIf(clsModules.isB1HVersion, "length(ltrim(""U_MG2S_LineID"",' +-.0123456789')) = 0", " ISNUMERIC(U_MG2S_LineID)=1"))
@@ -579,7 +579,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                     pFrmWait.SetMessage(StatusAssitant & vbCrLf & "Creation Lien Ligne " & (Tmpi + 1).ToString & "/" & .Count.ToString)
                     .SetCurrentLine(Tmpi)
 
-                    ' U_MG2S_IDLine still holds the source line ID written at 387. It is read
+                    ' U_MG2S_IDLine still holds the source line ID written with the line. It is read
                     ' here before being replaced by the new purchase line ID, so the link source
                     ' is not lost.
                     TmpStr = CStr(.UserFields.Fields.Item("U_MG2S_IDLine").Value)
