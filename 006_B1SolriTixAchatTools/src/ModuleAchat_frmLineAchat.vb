@@ -541,6 +541,7 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
     Public Sub DoValidation()
         Dim DeviseSys, CurrentDevisDevise As String
         Dim FrmWait As clsWaiter = Nothing
+        Dim CloseLock As New Hashtable
         Try
             endUpdate = False
             SBOForm.ActiveItem = "tDocNum"
@@ -549,7 +550,6 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
             ZeGridLines.Columns.Item("Mettre à jour").Editable = False
             ZeGridLines.Columns.Item("Nouveau code").Editable = False
             ZeGridLines.Columns.Item("Nouvelle désignation").Editable = False
-            Dim CloseLock As New Hashtable
             Dim LineNum As Integer
             Dim IsAtLeastOneChecked As Boolean
             ' MessageBox returns the 1-based index of the button pressed, and only 2 (Non) skips
@@ -646,7 +646,7 @@ where PQT1.""DocEntry""='" & ParentDocKey & "' and PQT1.""Quantity""<>0 and PQT1
                         GoTo closing
                     End If
                 Next
-                ' From here on, the closing and cancel labels release each key with WriteClose.
+                ' From here on, the closing and cancel labels and the Catch release each key with WriteClose.
                 For Each TiersLink As String In CloseLock.Keys
                     clsDocMonitor.WriteOpen("Mise à jour des prix", CLng(TiersLink.Split("-")(0)), CLng(TiersLink.Split("-")(1)))
                 Next
@@ -1057,6 +1057,9 @@ cancel:
 bye:
 
         Catch ex As Exception
+            For Each TiersLink As String In CloseLock.Keys
+                clsDocMonitor.WriteClose(CLng(TiersLink.Split("-")(0)), CLng(TiersLink.Split("-")(1)), "")
+            Next
             If Not FrmWait Is Nothing Then FrmWait.Close()
             MG2S_SBOClass.SBOTools.SetStatusBarMessage("ModuleAchat_frmLineAchat.dovalidation : " & ex.Message & vbNewLine & ex.StackTrace, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
             If Not ex.InnerException Is Nothing Then MG2S_SBOClass.SBOTools.SetStatusBarMessage("ModuleAchat_frmLineAchat.dovalidation : " & ex.InnerException.Message & vbNewLine & ex.InnerException.StackTrace, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
@@ -1598,6 +1601,11 @@ bye:
 
                             .Delete()
 
+                        Else
+                            ' A line closed since the window was loaded: items cannot be changed,
+                            ' as for a quotation already partly closed at load.
+                            errormsg = "Le devis n°" & NewXml.DocNum & " est partiellement cloturé. Il n'est pas possible de modifier les articles."
+                            GoTo ExitFunct
                         End If
 
 

@@ -332,6 +332,23 @@ Public Class AchatTests
             Assert.Equal(New List(Of Object()) From {New Object() {5.0, 5.0, 10.0}, New Object() {6.0, 6.0, 12.0}},
                          h.Rows("SELECT ""U_MG2S_PrixHA"", ""GrossBuyPr"", ""Price"" FROM QUT1 WHERE ""DocEntry""=@p0 ORDER BY ""LineNum""", qut))
             Assert.DoesNotContain(h.App.Messages, Function(m) m.Contains("Invalid Form"))
+
+            ' Line 2's new code A1 typed, not loaded: the update stops on its error and frees both documents. Loaded (double
+            ' click), with the quotation's first line closed (turned into an order) since the window opened: the change
+            ' stops with its message and is rolled back.
+            Assert.True(h.App.RaiseRightClickEvent(New SAPbouiCOM.ContextMenuInfo With {.FormUID = OpenDocument(h, "2320", CInt(pqt(1))).UniqueID, .ItemUID = "38"}, "MG2S_MAJpx"))
+            s = h.App.Forms.ActiveForm
+            Dim code As SAPbouiCOM.GridColumn = CType(s.Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).Columns.Item("Nouveau code")
+            code.Click(1)
+            CType(s.Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable.SetValue("Nouveau code", 1, "A1")
+            Assert.StartsWith("ModuleAchat_frmLineAchat.dovalidation", PressAndWait(h, s, "bUpdate", Function(m) m.StartsWith("ModuleAchat_frmLineAchat.dovalidation")))
+            code.Click(1, True)
+            h.Exec("UPDATE QUT1 SET ""LineStatus""='C' WHERE ""DocEntry""=@p0 AND ""VisOrder""=0", qut)
+            Assert.Equal("Le devis n°1 est partiellement cloturé. Il n'est pas possible de modifier les articles.",
+                         PressAndWait(h, s, "bUpdate", Function(m) m.Contains("cloturé. Il n'est pas") OrElse m.StartsWith("Mise à jour des prix impossible")))
+            For Each d As Object() In {New Object() {"PQT1", pqt(0)}, New Object() {"QUT1", qut}}
+                Assert.Equal(New Object() {"A9", "A2"}, h.Rows("SELECT ""ItemCode"" FROM " & CStr(d(0)) & " WHERE ""DocEntry""=@p0 ORDER BY ""VisOrder""", d(1)).Select(Function(r) r(0)).ToArray)
+            Next
         End Using
     End Sub
 
