@@ -491,9 +491,9 @@ Public Class clsMapps
         Dim rsetMapp As SAPbobsCOM.Recordset = ObjForBaseRef.sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
 
-        ' Every stored line of this name and type is removed first, so saving replaces the
+        ' Every stored line of this name, type and table is removed first, so saving replaces the
         ' whole mapping with the current lines rather than merging with them.
-        rsetMapp.DoQuery("delete from ""@IXVINOR_DVT_MAPS"" where ""U_MAP_TYPE""='" & MG2S_ClassLib.Objets.StrClean(TypeMappStr, False) & "' and ""U_MAP_NAME""='" & MG2S_ClassLib.Objets.StrClean(pMappName, False) & "'")
+        rsetMapp.DoQuery("delete from ""@IXVINOR_DVT_MAPS"" where ""U_MAP_TYPE""='" & MG2S_ClassLib.Objets.StrClean(TypeMappStr, False) & "' and ""U_MAP_NAME""='" & MG2S_ClassLib.Objets.StrClean(pMappName, False) & "' and ""U_TABLENAME""='" & MG2S_ClassLib.Objets.StrClean(UserTableName, False) & "'")
 
         For i As Integer = 0 To ListOfMapps.Count - 1
             Dim clMapps As clsMappsLines = ListOfMapps(i)
@@ -505,9 +505,9 @@ Public Class clsMapps
             ' for lines with a currency source.
             rsetMapp.DoQuery("INSERT INTO ""@IXVINOR_DVT_MAPS""(""Code"",""Name"",""U_MAP_NAME"",""U_MAP_TYPE"",""U_TABLENAME"",""U_TARGET"",""U_SOURCE"",""U_VAL"",""U_SOURCED"",""U_REVERSE_MAP"",""U_IT_REC_SEP"",""U_IT_FLD_SEP"")select cast(coalesce(Max(Cast (""Code"" as integer))+1,1) as varchar(8)) , cast(coalesce(Max(Cast (""Code"" as integer))+1,1) as varchar(8)), '" & MG2S_ClassLib.Objets.StrClean(pMappName, False) & "' , '" & MG2S_ClassLib.Objets.StrClean(TypeMappStr, False) & "' ,'" & MG2S_ClassLib.Objets.StrClean(UserTableName, False) & "' ,'" & MG2S_ClassLib.Objets.StrClean(clMapps.TargetField, False) & "' ,'" & MG2S_ClassLib.Objets.StrClean(clMapps.SourceField, False) & "' ,'" & MG2S_ClassLib.Objets.StrClean(clMapps.DefaultValue, False) & "' ,'-1' ,'" & MG2S_ClassLib.Objets.StrClean(IIf(isReverseMapp, "Y", "N"), False) & "' ,'" & MG2S_ClassLib.Objets.StrClean(clMapps.RecordSeperator, False) & "' ,'" & MG2S_ClassLib.Objets.StrClean(clMapps.FieldSeperator, False) & "' from ""@IXVINOR_DVT_MAPS"" ")
             If clMapps.SourceDeviseFileColNum <> "-1" Then
-                ' The update finds the row just inserted by type, name and target, so it
+                ' The update finds the row just inserted by type, name, table and target, so it
                 ' relies on each target appearing once per saved mapping.
-                rsetMapp.DoQuery("Update ""@IXVINOR_DVT_MAPS"" Set ""U_SOURCED""='" & MG2S_ClassLib.Objets.StrClean(clMapps.SourceDeviseField, False) & "' where ""U_MAP_TYPE""='" & MG2S_ClassLib.Objets.StrClean(TypeMappStr, False) & "' and ""U_MAP_NAME""='" & MG2S_ClassLib.Objets.StrClean(pMappName, False) & "' and ""U_TARGET""='" & MG2S_ClassLib.Objets.StrClean(clMapps.TargetField, False) & "' ")
+                rsetMapp.DoQuery("Update ""@IXVINOR_DVT_MAPS"" Set ""U_SOURCED""='" & MG2S_ClassLib.Objets.StrClean(clMapps.SourceDeviseField, False) & "' where ""U_MAP_TYPE""='" & MG2S_ClassLib.Objets.StrClean(TypeMappStr, False) & "' and ""U_MAP_NAME""='" & MG2S_ClassLib.Objets.StrClean(pMappName, False) & "' and ""U_TABLENAME""='" & MG2S_ClassLib.Objets.StrClean(UserTableName, False) & "' and ""U_TARGET""='" & MG2S_ClassLib.Objets.StrClean(clMapps.TargetField, False) & "' ")
             End If
 
         Next
