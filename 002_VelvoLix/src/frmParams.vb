@@ -27,7 +27,7 @@ Public Class frmParams
             tPasswordSMTP.Text = StrDecrypt(tPasswordSMTP.Text, modMaster.K, False)
         End If
         tExpediteur.Text = GlobalGetSetting("VelvoLix", "Params", "tExpediteur", "IXVINOR Crystal Viewer Export <email@societe.example>", Nothing)
-        cFormatMail.Text = GlobalGetSetting("VelvoLix", "Params", "cFormatMail", "HTML", Nothing)
+        cFormatMail.Text = GlobalGetSetting("VelvoLix", "Params", "cFormatMail", "HTML 4.0", Nothing)
 
     End Sub
 

@@ -297,7 +297,7 @@ Public Class modMaster
             ' instead go to TEMP under a timestamped name.
             lOut = My.Computer.FileSystem.GetName(lFileName)
             lOut = lOut.Substring(0, lOut.LastIndexOf("."))
-            Select Case GlobalGetSetting(AppName, "Params", "cFormatMail", "HTML")
+            Select Case GlobalGetSetting(AppName, "Params", "cFormatMail", "HTML 4.0")
                 Case "HTML 4.0"
                     lOut = Environment.GetEnvironmentVariable("TEMP") & "\" & AppName & "_Export_" & Format(Date.Now, "yyyyMMddhhmmss") & ".html"
                 Case "HTML 3.2"

@@ -33,6 +33,14 @@ Public Class modMasterTests
     t.Dispose()
   End Sub
 
+  ''' <summary>Removes a stored setting, as before it is ever saved.</summary>
+  Private Shared Sub Unset(ByVal pKey As String)
+    Dim settings As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, modMaster.AppName & ".settings.xml")
+    Dim x As XDocument = XDocument.Load(settings)
+    x.Root.Elements().Where(Function(e) e.@key = pKey).Remove()
+    x.Save(settings)
+  End Sub
+
   Private Shared Function Ctl(Of T As Control)(ByVal f As Form, ByVal pName As String) As T
     Return CType(f.Controls.Find(pName, True)(0), T)
   End Function
@@ -49,6 +57,7 @@ Public Class modMasterTests
 
   <Fact>
   Public Sub MenuOpensParametersWhichSaveAndReloadTheEncryptedPassword()
+    Unset("cFormatMail")
     Using menu As New frmMenuPrincipal
       menu.Show()
       For Each pwd As String In {"mot de passe é", "second"}
@@ -73,6 +82,8 @@ Public Class modMasterTests
                  Ctl(Of Button)(f, "bAnnuler").PerformClick()
                End Sub, Sub() menu.Controls.OfType(Of Button)().First(Function(b) b.Text.StartsWith("Param")).PerformClick())
       Assert.Equal("second", reloaded)
+      ' The mail format, never chosen, is saved as HTML 4.0.
+      Assert.Equal("HTML 4.0", GlobalGetSetting(modMaster.AppName, "Params", "cFormatMail", ""))
       menu.Close()
     End Using
 
@@ -151,9 +162,9 @@ Public Class modMasterTests
       Assert.Contains(Convert.ToBase64String(File.ReadAllBytes("t.pdf")), smtp.Data.Replace(vbCrLf, ""))
     End Using
 
-    ' HTML formats are sent as the mail's body.
+    ' HTML formats, HTML 4.0 by default, are sent as the mail's body.
     Environment.SetEnvironmentVariable("TEMP", Dir)
-    GlobalSaveSetting(modMaster.AppName, "Params", "cFormatMail", "HTML 4.0")
+    Unset("cFormatMail")
     File.WriteAllText("h.rpt", "[Parameters]" & vbLf & "Client=" & vbLf & "[Body]" & vbLf & "<p>HTML {Client}</p>" & vbLf)
     Using smtp As New SmtpListener
       GlobalSaveSetting(modMaster.AppName, "Params", "tServeurSMTP", smtp.Server)
