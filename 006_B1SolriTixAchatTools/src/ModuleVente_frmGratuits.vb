@@ -189,10 +189,9 @@ Public Class ModuleVente_frmGratuits
         Dim lRow As Integer
 
         Try
-            'Initialise la ligne
-            gGratuits.DataTable.SetValue(pEvent.ColUID, pEvent.Row, "")
-
             If Not pEvent Is Nothing AndAlso CObj(pEvent).SelectedObjects IsNot Nothing Then
+                'Initialise la ligne
+                gGratuits.DataTable.SetValue(pEvent.ColUID, pEvent.Row, "")
 
                 For lRow = 0 To CType(pEvent, SAPbouiCOM.ChooseFromListEvent).SelectedObjects.Rows.Count - 1
                     sType = ""

@@ -5,7 +5,7 @@ Namespace SAPbouiCOM
         ''' <summary>Stand-in only: what a person's choice in the cell's choose-from-list (ChooseFromListUID) does:
         ''' et_CHOOSE_FROM_LIST before action (may be refused), then after action with SelectedObjects, the rows of
         ''' the list's object (2: business partners, OCRD; 4: items, OITM) whose ChooseFromListAlias field holds one
-        ''' of the keys chosen.</summary>
+        ''' of the keys chosen; no key: the list cancelled, SelectedObjects Nothing.</summary>
         Public Sub ChooseFromList(ByVal RowIndex As Integer, ParamArray Keys As String())
             Dim f As Form = Grid.Item.Form
             If Not Grid.Item.Enabled OrElse Not Grid.Item.OnPane OrElse Not Editable Then Throw New Runtime.InteropServices.COMException("Grid - Cell not editable [" & UniqueID & "]", -1)
@@ -23,8 +23,10 @@ Namespace SAPbouiCOM
             Dim rs As SAPbobsCOM.Recordset = f.App.Company.GetDICompany().GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             rs.DoQuery("SELECT * FROM """ & table & """ WHERE """ & ChooseFromListAlias & """ IN (" & String.Join(", ", marks) & ")", Keys)
             Dim after As ChooseFromListEvent = ev(False)
-            after.SelectedObjects = New DataTable(f, cfl.UniqueID)
-            after.SelectedObjects.Load(rs)
+            If Keys.Length > 0 Then
+                after.SelectedObjects = New DataTable(f, cfl.UniqueID)
+                after.SelectedObjects.Load(rs)
+            End If
             f.App.RaiseItemEvent(after)
         End Sub
     End Class

@@ -77,6 +77,9 @@ Public Class VenteTests
             Dim g As SAPbouiCOM.Grid = f.Items.Item("gGratuit").Specific
             Assert.Equal(1, g.DataTable.Rows.Count)
             EnterRule(g, 0, "A3")
+            ' The list opened again on the item and closed without a choice keeps it.
+            CType(g.Columns.Item("Article référent"), SAPbouiCOM.EditTextColumn).ChooseFromList(0)
+            Assert.Equal("A3", g.DataTable.GetValue("Article référent", 0))
             Assert.Equal("Vin blanc", g.DataTable.GetValue("Désignation du référent", 0))
             Assert.Equal("Cave du port", g.DataTable.GetValue("Nom Client", 0))
             ' A line complete with both items and quantities gets the next blank line.
