@@ -2,9 +2,9 @@ Partial Public Class ModuleAchat_frmAssistantAchat
     Inherits clsSBOForms
 
     Private Sub DoValidation()
+        Dim Waiter As IXVINOR_Waiter.clsWaiter = Nothing
         Try
             Dim Cancelled, Erreurs, OpeCreerCommandes, GenDefDoc As Boolean
-            Dim Waiter As IXVINOR_Waiter.clsWaiter
             Dim DestinationDocType As String = "QUT"
             Dim CurRow, ZeObjectKey As Integer
             Dim Statut As String
@@ -113,7 +113,7 @@ Partial Public Class ModuleAchat_frmAssistantAchat
                 End If
             End If
 
-            ' These items were disabled at the start and are enabled again here.
+            ' These items were disabled at the start and are enabled again here, or in the Catch.
             SBOForm.Items.Item("bPrecedent").Enabled = True
             SBOForm.Items.Item("bSuivant").Enabled = True
             SBOForm.Items.Item("2").Enabled = True
@@ -121,6 +121,11 @@ Partial Public Class ModuleAchat_frmAssistantAchat
 
         Catch ex As Exception
             MG2S_SBOClass.SBOTools.SetStatusBarMessage(clsModules.AppName & " DoValidation : " & ex.Message, CType(20, SAPbouiCOM.BoMessageTime), True)
+            If Not Waiter Is Nothing Then Waiter.Close()
+            SBOForm.Freeze(False)
+            SBOForm.Items.Item("bPrecedent").Enabled = True
+            SBOForm.Items.Item("bSuivant").Enabled = True
+            SBOForm.Items.Item("2").Enabled = True
         End Try
     End Sub
 
