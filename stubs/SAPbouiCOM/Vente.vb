@@ -20,10 +20,10 @@ Namespace SAPbouiCOM
             For i As Integer = 0 To Keys.Length - 1
                 marks.Add("@p" & i)
             Next
-            Dim rs As SAPbobsCOM.Recordset = f.App.Company.GetDICompany().GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            rs.DoQuery("SELECT * FROM """ & table & """ WHERE """ & ChooseFromListAlias & """ IN (" & String.Join(", ", marks) & ")", Keys)
             Dim after As ChooseFromListEvent = ev(False)
             If Keys.Length > 0 Then
+                Dim rs As SAPbobsCOM.Recordset = f.App.Company.GetDICompany().GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+                rs.DoQuery("SELECT * FROM """ & table & """ WHERE """ & ChooseFromListAlias & """ IN (" & String.Join(", ", marks) & ")", Keys)
                 after.SelectedObjects = New DataTable(f, cfl.UniqueID)
                 after.SelectedObjects.Load(rs)
             End If

@@ -338,9 +338,10 @@ Public Class AchatTests
             ' stops with its message and is rolled back.
             Assert.True(h.App.RaiseRightClickEvent(New SAPbouiCOM.ContextMenuInfo With {.FormUID = OpenDocument(h, "2320", CInt(pqt(1))).UniqueID, .ItemUID = "38"}, "MG2S_MAJpx"))
             s = h.App.Forms.ActiveForm
-            Dim code As SAPbouiCOM.GridColumn = CType(s.Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).Columns.Item("Nouveau code")
+            Dim grid As SAPbouiCOM.Grid = s.Items.Item("ZeGrid").Specific
+            Dim code As SAPbouiCOM.GridColumn = grid.Columns.Item("Nouveau code")
             code.Click(1)
-            CType(s.Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).DataTable.SetValue("Nouveau code", 1, "A1")
+            grid.DataTable.SetValue("Nouveau code", 1, "A1")
             Assert.StartsWith("ModuleAchat_frmLineAchat.dovalidation", PressAndWait(h, s, "bUpdate", Function(m) m.StartsWith("ModuleAchat_frmLineAchat.dovalidation")))
             code.Click(1, True)
             h.Exec("UPDATE QUT1 SET ""LineStatus""='C' WHERE ""DocEntry""=@p0 AND ""VisOrder""=0", qut)
